@@ -1,0 +1,581 @@
+Imports System.IO
+Imports System.IO.Ports
+Imports System.Net.Sockets
+Imports System.Threading
+Imports EposDatabase
+
+Partial Public Class cTCPSession
+
+    ' And Will Be Re-Set By Socket Accept
+
+    ''' <summary>
+    ''' PortName and IsOpen are read inside Try so a faulted port can still be closed and released.
+    ''' </summary>
+    Private Sub CloseLPTPort()
+
+        If Not m_objLPTPort Is Nothing Then
+
+            Dim bOpen As Boolean = False
+            Dim szPort As String
+
+            Try
+                szPort = m_objLPTPort.PortName
+            Catch ex As Exception
+                szPort = String.Empty
+            End Try
+
+            Try
+                bOpen = m_objLPTPort.IsOpen
+            Catch ex As Exception
+                bOpen = False
+            End Try
+
+            If bOpen Then
+                If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "Closing LPT Port: " & szPort))
+            End If
+
+            Try
+                m_objLPTPort.ClosePort()
+            Catch ex As Exception
+                If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "CloseLPTPort Exception: " & ex.Message))
+            End Try
+
+            ' Cleared even if ClosePort threw, so the port object is never closed twice.
+            m_objLPTPort = Nothing
+
+        End If
+    End Sub ' CloseLPTPort
+
+    Private Sub CloseOPOSPort()
+        If Not m_objOPOSPort Is Nothing Then
+
+            Dim bOpen As Boolean = False
+            Dim szPort As String = m_objOPOSPort.PortName
+
+            Try
+                bOpen = m_objOPOSPort.ISOpen
+            Catch ex As Exception
+                bOpen = False
+            End Try
+
+            If bOpen Then
+                If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "Closing OPOS Port: " & szPort))
+            End If
+
+            Try
+                m_objOPOSPort.ClosePort()
+            Catch ex As Exception
+                If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "CloseOPOSPort Exception: " & ex.Message))
+            End Try
+
+            ' Cleared even if ClosePort threw.
+            m_objOPOSPort = Nothing
+        End If
+    End Sub ' CloseOPOSPort
+
+    Private Sub CloseWindowsPort()
+        If Not m_objWindowsPort Is Nothing Then
+
+            Dim bOpen As Boolean = False
+            Dim szPort As String = m_objWindowsPort.PortName
+
+            Try
+                bOpen = m_objWindowsPort.ISOpen
+            Catch ex As Exception
+                bOpen = False
+            End Try
+
+            If bOpen Then
+                If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "Closing Windows Port: " & szPort))
+            End If
+
+            Try
+                m_objWindowsPort.ClosePort()
+            Catch ex As Exception
+                If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "CloseWindowsPort Exception: " & ex.Message))
+            End Try
+
+            ' Cleared even if ClosePort threw.
+            m_objWindowsPort = Nothing
+        End If
+    End Sub ' CloseWindowsPort
+
+    ''' <summary>
+    ''' Shutdown and Disconnect run only while connected. Each step has its own Try so a failure
+    ''' still lets the later closes run.
+    ''' </summary>
+    Private Sub CloseClient()
+
+        If Not m_Client Is Nothing Then
+            Dim bConnected As Boolean = False
+            Try
+                bConnected = m_Client.Client.Connected
+            Catch ex As Exception
+                bConnected = False
+            End Try
+
+            If bConnected Then
+                Try
+                    m_Client.Client.Shutdown(SocketShutdown.Both)
+                Catch ex As Exception
+                    If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "CloseClient Exception1: " & ex.Message))
+                End Try
+                Try
+                    m_Client.Client.Disconnect(False)
+                Catch ex As Exception
+                    If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "CloseClient Exception2: " & ex.Message))
+                End Try
+            End If
+            Try
+                m_Client.Client.Close()
+            Catch ex As Exception
+                If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "CloseClient Exception3: " & ex.Message))
+            End Try
+            Try
+                m_Client.Close()
+            Catch ex As Exception
+                If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "CloseClient Exception4: " & ex.Message))
+            End Try
+
+            ' Clearing the field makes a repeat call do nothing.
+            m_Client = Nothing
+        End If
+    End Sub ' CloseClient
+
+    ''' <summary>
+    ''' Each Close method clears its own field, so calling this more than once is harmless.
+    ''' </summary>
+    Private Sub ClosePortsAndStreams()
+        cUtilities.CloseFileStream(m_fs)
+        CloseSerialPort()
+        CloseUSBPort()
+        CloseLPTPort()
+        CloseOPOSPort()
+        CloseClient()
+        CloseWindowsPort()
+    End Sub
+
+    Private Sub CloseConnection(ByVal bWasTimeOut As Boolean)
+
+        Dim iCtr As Integer
+
+        ' Ports and the socket are closed first, so m_Client is already Nothing in everything
+        ' below, including the OnPacketsRecieved arguments.
+        ClosePortsAndStreams()
+
+        If Not bWasTimeOut Then
+            Select Case m_eCurrentJob
+                ' KV packets are handed on only for a normal disconnect. After a timeout they stay
+                ' in the list.
+                Case cTCPServer2.IRCJobTypes.ResetKVMonitor, cTCPServer2.IRCJobTypes.PosLinkKV
+                    If m_arrEposKVPackets Is Nothing = False Then
+                        If m_arrEposKVPackets.Count > 0 Then
+                            If m_bEnableOnPacketEvent Then
+                                RaiseEvent OnPacketsRecieved(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, String.Empty, Me, m_arrEposKVPackets, m_szClientIP, m_eCurrentJob, False, Me.SessionGUID, m_Client))
+                            End If
+                        End If
+                        ' The list is cleared even when the event is disabled, so those packets
+                        ' are dropped.
+                        m_arrEposKVPackets.Clear()
+                    End If
+            End Select
+        End If
+
+        Dim bMsgsOK As Boolean = False
+
+        If m_arrBackOfficeClearData Is Nothing = False Then
+            ' Journals the clear and drops the list, so a second disconnect does not journal it
+            ' again.
+            cGlobalFlags.ReCache()
+            cJournalFile.AddJournalEntry(m_szAppPath, "StockLink Z Clear", cTransaction.eManualJournalTypes.SupervisorLogout, m_objThisEcr, Nothing, Nothing, True, 0, 0, Nothing, 0, 0)
+            If m_arrBackOfficeClearData Is Nothing = False Then
+                m_arrBackOfficeClearData.Clear()
+                m_arrBackOfficeClearData = Nothing
+            End If
+        End If
+
+        ' BACK OFFICE PROGRAMS
+        If m_arrBackOfficePrograms Is Nothing = False Then
+
+            ' Joins the program names with commas, e.g. {"A", "B"} gives "A,B", and the TCP
+            ' message becomes "RECACHE,A,B". An empty list sends nothing but is still cleared.
+            Dim szProgFile As String = String.Empty
+            For iCtr = 0 To m_arrBackOfficePrograms.Count - 1
+                szProgFile = szProgFile & m_arrBackOfficePrograms(iCtr)
+                If iCtr <> m_arrBackOfficePrograms.Count - 1 Then
+                    szProgFile = szProgFile & ","
+                End If
+            Next
+
+            If szProgFile.Length > 0 Then ' Then get the message sent
+                bMsgsOK = False
+
+                ' *** Audit trail and local message 
+                If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "Sending RECACHE Message To Pos"))
+                If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "Sending UDP RECACHE Message To Pos"))
+                If Not cGlobal.gblThisEcr Is Nothing Then
+                    Dim obj As New cUDPSender(m_szAppPath, cUDPSender.eIRCJobTypes.eLocalRecache, szProgFile, cGlobal.gblThisEcr, False, 11000, 12000)
+                    bMsgsOK = obj.RunJob(cGlobal.gblThisEcr)
+                    obj.CloseSocket()
+                    If m_bWantStatusEvents Then
+                        If bMsgsOK Then
+                            RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "UDP RECACHE Message OK"))
+                        Else
+                            RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "UDP RECACHE Message FAIL"))
+                        End If
+                    End If
+                Else
+                    If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "NO Global.GblThisEcr"))
+                End If
+
+                ' TCP is tried only when UDP failed or there was no gblThisEcr. It counts as
+                ' success only when it sent and the result is above 0.
+                If bMsgsOK = False Then 'Try the TCP version
+                    Dim objSQLResult As cSendMessage.SENDMESSAGE_RESULT
+
+                    objSQLResult = New cSendMessage().SendMessage(cSendMessage.eApplication.Sysazo, "RECACHE," & szProgFile)
+                    If objSQLResult.bCommOK Then
+                        If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "RECACHE Message Sent OK With Result: " & objSQLResult.iResult))
+                        If objSQLResult.iResult > 0 Then
+                            bMsgsOK = True
+                        End If
+
+                    Else
+                        If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "RECACHE Message Did Not Send"))
+                    End If
+                End If
+
+            Else
+                ' no exe found change return message
+                If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "No RECACHE Message To Send"))
+            End If
+
+            ' The list is cleared whether or not either send succeeded; a failed notice is not
+            ' retried.
+            If m_arrBackOfficePrograms Is Nothing = False Then
+                m_arrBackOfficePrograms.Clear()
+                m_arrBackOfficePrograms = Nothing
+            End If
+        End If
+
+        ' READ BIOENROLL TEMPLATES
+        If m_bReadBioTemplates = True Then
+            ' bMsgsOK is reset for each notice so an earlier success cannot skip this one's TCP
+            ' fallback.
+            bMsgsOK = False
+
+            ' *** Audit trail and local message 
+            If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "Sending READBIOTEMPLATES Message To Pos"))
+
+            If Not cGlobal.gblThisEcr Is Nothing Then
+                Dim obj As New cUDPSender(m_szAppPath, cUDPSender.eIRCJobTypes.eReadBioTemplates, String.Empty, cGlobal.gblThisEcr, False, 11000, 12000)
+                bMsgsOK = obj.RunJob(cGlobal.gblThisEcr)
+                obj.CloseSocket()
+
+                If m_bWantStatusEvents Then
+                    If bMsgsOK Then
+                        RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "UDP READBIOTEMPLATES Message OK"))
+                    Else
+                        RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "UDP READBIOTEMPLATES Message FAIL"))
+                    End If
+                End If
+            Else
+                If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "NO Global.GblThisEcr"))
+            End If
+
+            If bMsgsOK = False Then 'Try the TCP version
+                Dim objSQLResult As cSendMessage.SENDMESSAGE_RESULT
+
+                objSQLResult = New cSendMessage().SendMessage(cSendMessage.eApplication.Sysazo, "READBIOTEMPLATES")
+                If objSQLResult.bCommOK Then
+                    If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "READBIOTEMPLATES Message Sent OK With Result: " & objSQLResult.iResult))
+                    If objSQLResult.iResult > 0 Then
+                        bMsgsOK = True
+                    End If
+                Else
+                    If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "READBIOTEMPLATES Message Did Not Send"))
+                End If
+            End If
+            ' Reset after one attempt whatever the outcome.
+            m_bReadBioTemplates = False
+
+        End If
+
+        ' READ SIGNPAD BACKGROUND IMAGES
+        If m_bReadBackgroundImages = True Then
+            bMsgsOK = False
+
+            ' *** Audit trail and local message 
+            If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "Sending READBACKGROUNDIMAGES Message To Pos"))
+
+            If Not cGlobal.gblThisEcr Is Nothing Then
+                Dim obj As New cUDPSender(m_szAppPath, cUDPSender.eIRCJobTypes.eReadBackgroundImages, String.Empty, cGlobal.gblThisEcr, False, 11000, 12000)
+                bMsgsOK = obj.RunJob(cGlobal.gblThisEcr)
+                obj.CloseSocket()
+
+                If m_bWantStatusEvents Then
+                    If bMsgsOK Then
+                        RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "UDP READBACKGROUNDIMAGES Message OK"))
+                    Else
+                        RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "UDP READBACKGROUNDIMAGES Message FAIL"))
+                    End If
+                End If
+            Else
+                If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "NO Global.GblThisEcr"))
+            End If
+
+            If bMsgsOK = False Then 'Try the TCP version
+                Dim objSQLResult As cSendMessage.SENDMESSAGE_RESULT
+
+                objSQLResult = New cSendMessage().SendMessage(cSendMessage.eApplication.Sysazo, "READBACKGROUNDIMAGES")
+                If objSQLResult.bCommOK Then
+                    If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "READBACKGROUNDIMAGES Message Sent OK With Result: " & objSQLResult.iResult))
+                    If objSQLResult.iResult > 0 Then
+                        bMsgsOK = True
+                    End If
+                Else
+                    If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "READBACKGROUNDIMAGES Message Did Not Send"))
+                End If
+            End If
+            ' Reset after one attempt whatever the outcome.
+            m_bReadBackgroundImages = False
+
+        End If
+
+        If m_bWantStatusEvents Then
+            If bWasTimeOut Then
+                RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "Client Disconnected - TimeOut Occured " & m_eCurrentJob.ToString & " PktType: " & m_eCurrentPktType.ToString))
+            Else
+                RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "Client Disconnected - " & m_eCurrentJob.ToString & " PktType: " & m_eCurrentPktType.ToString))
+            End If
+        End If
+        ' Raised on every close, timeout or not, after all notices have been tried.
+        RaiseEvent OnDisconnect(Me, New cTCPServer2.TCPServerEventArgs(Me, m_lThreadID, bWasTimeOut, m_szClientIP, Me.SessionGUID))
+    End Sub
+
+    ''' <summary>
+    ''' Returns False only when Thread.Start throws; DoWork then never runs.
+    ''' </summary>
+    Public Function Start(bFileComms As Boolean) As Boolean
+        m_bFileComms = bFileComms
+        m_objDoWorkThread = New Thread(AddressOf DoWork)
+        m_objDoWorkThread.Name = "TCPSession Start"
+        Try
+            m_objDoWorkThread.Start()
+        Catch ex As Exception
+            m_objDoWorkThread = Nothing
+        End Try
+
+        If m_objDoWorkThread Is Nothing Then
+            Return False
+        Else
+            Return True
+        End If
+
+    End Function
+
+    ''' <summary>
+    ''' Gives 0 when there is no client or the socket throws, so a dead socket looks like "no data".
+    ''' The wait loop therefore checks Connected on its own.
+    ''' </summary>
+    Private ReadOnly Property BytesAvailable() As Integer
+        Get
+            Dim bytes As Integer = 0
+            If m_Client IsNot Nothing Then
+                If m_Client.Client IsNot Nothing Then
+                    Try
+                        bytes = m_Client.Client.Available
+                    Catch ex As Exception
+                        bytes = 0
+                    End Try
+                End If
+            End If
+
+            Return bytes
+        End Get
+    End Property
+
+    Private Sub OnTrackUpdate(iEcrNo As Integer, szFileName As String, eJob As cTCPServer2.IRCJobTypes)
+
+    End Sub
+
+    Private Sub OnKioskOrderUpdate(iEcrNo As Integer, szKioskOrderRef As String, szKioskID As String, iStatus As Integer)
+
+    End Sub
+
+    Private Sub GetClientPacket(ByRef objBuffer As cTCPDataBuffer2, ByRef iPacketNo As Integer, Optional iTimeOutSecs As Integer = 0)
+        ' Sleeps 100 between byte checks
+        Dim iSleepMS As Integer = 100
+        Dim bConnected As Boolean
+        If m_Client Is Nothing Then
+            If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "Client Disconnected Client NULL"))
+            objBuffer.Status = cTCPDataBuffer2.enumStatusTypes.NOTCONNECTED
+            Return
+        End If
+
+        ' The flag is latched. Once a wait times out, every later call returns TIMEOUT at once
+        ' without touching the socket, until the flag is cleared.
+        If m_bCommsErrorTimeout Then
+            If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "GetClientPacket Comms Error Timeout"))
+            objBuffer.Status = cTCPDataBuffer2.enumStatusTypes.TIMEOUT
+            Return
+        End If
+
+        Dim bytesRead As Int32
+
+        Dim iTotalBytesRead As Long = 0
+        Dim bytesToRead As Integer = 0
+        Try
+            bytesToRead = m_Client.ReceiveBufferSize
+        Catch ex As Exception
+            bytesToRead = 0
+        End Try
+
+        If bytesToRead < 1 Then
+            If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "Client Disconnected BufferLen = 0"))
+            objBuffer.Status = cTCPDataBuffer2.enumStatusTypes.NOTCONNECTED
+            Return
+        End If
+
+        ' In VB this declares an upper bound, so the buffer holds ReceiveBufferSize + 1 bytes, and
+        ' Receive may fill all of them.
+        Dim bytes(bytesToRead) As Byte
+        Dim oTmr As New cTimer(0)
+
+        Dim bGettingBytes As Boolean = True
+
+        ' Status starts as PACKETOK; each early return overwrites it with the reason for failing.
+        objBuffer.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK
+
+        If iTimeOutSecs < 5 Then
+            If iPacketNo = 1 Then
+                iTimeOutSecs = FIRST_PACKET_TIMEOUT_SECONDS
+            Else
+                ' Any requested timeout under 5 seconds, including the default 0, is replaced: 20
+                ' seconds for packet 1 and 90 for later packets. Passing 3 on packet 1 gives 20;
+                ' passing 3 on packet 7 gives 90.
+                iTimeOutSecs = TIMEOUT_SECONDS
+            End If
+        End If
+        Do
+
+            ' *** Test For Disconnect ***
+            Try
+                bConnected = m_Client.Client.Connected
+            Catch ex As Exception
+                bConnected = False
+            End Try
+
+            If bConnected Then
+                Try
+                    ' The value is discarded. Reading Available throws once the socket is closed
+                    ' or disposed, so it works as a second disconnect check beside Connected.
+                    Dim iAvailable As Integer = m_Client.Client.Available
+                Catch ex As Exception
+                    bConnected = False
+                End Try
+            End If
+
+            If bConnected = False Then
+                objBuffer.Status = cTCPDataBuffer2.enumStatusTypes.NOTCONNECTED
+                If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "Client Disconnected In GetClientPacket (1)"))
+                Return
+            End If
+
+            ' The limit is applied again before each wait for further bytes, not once per packet.
+            oTmr.TimeOutSeconds = iTimeOutSecs
+
+            Do While BytesAvailable < 1 AndAlso oTmr.TimerNowDue = False
+
+                ' *** Test For Disconnect ***
+                If BytesAvailable > 0 Then
+                    Exit Do
+                Else
+
+                    Try
+                        bConnected = m_Client.Client.Connected
+                    Catch ex As Exception
+                        bConnected = False
+                    End Try
+
+                    If bConnected = False Then
+                        If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "Client Disconnected In GetClientPacket (2)"))
+                        objBuffer.Status = cTCPDataBuffer2.enumStatusTypes.NOTCONNECTED
+                        Return
+                    End If
+                End If
+
+                Thread.Sleep(iSleepMS)
+                ' m_bEndSessions is Shared, so setting it ends the waits of every session. It is
+                ' checked after each 100 ms sleep, which bounds how long a session takes to
+                ' notice.
+                If m_bEndSessions Then
+                    objBuffer.Status = cTCPDataBuffer2.enumStatusTypes.SESSIONTERMINATED
+                    If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "Failed To Get Any Bytes - End Sessions"))
+                    Return
+                End If
+
+            Loop
+            bytesRead = -1
+            If BytesAvailable < 1 Then
+
+                ' The beep is skipped while no job has been set, such as before the first packet
+                ' identifies one.
+                If m_eCurrentJob <> cTCPServer2.IRCJobTypes.None Then
+                    ErrorBeep()
+                End If
+                If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "Failed To Get Bytes - TimeOut In GetClientPacket Total Bytes Read = " & iTotalBytesRead))
+                objBuffer.Status = cTCPDataBuffer2.enumStatusTypes.TIMEOUT
+
+                ' After this, later calls fail at once with TIMEOUT rather than waiting again.
+                m_bCommsErrorTimeout = True ' Set it so supervisor has to close session
+
+                Return
+
+            Else
+                bytes.Initialize()
+
+                Try
+                    bytesRead = m_Client.Client.Receive(bytes, 0, bytes.Length, SocketFlags.None)
+                Catch ex As Exception
+                    bytesRead = -1
+                    If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "Failed To Get Any Bytes - Read Exception In GetClientPacket " & ex.Message))
+                    ' A read exception returns EXCEPTION but does not latch m_bCommsErrorTimeout,
+                    ' unlike a timeout.
+                    objBuffer.Status = cTCPDataBuffer2.enumStatusTypes.EXCEPTION
+
+                    Return
+                End Try
+
+                If bytesRead <> -1 Then
+                    iTotalBytesRead = iTotalBytesRead + bytesRead
+                    objBuffer.AddData(bytes, bytesRead)
+                    ' Reading stops only when the buffer reports a whole packet; partial data
+                    ' loops back to wait for more.
+                    If objBuffer.PacketComplete Then
+                        Exit Do
+                    End If
+                End If
+            End If
+        Loop
+
+
+        ' The count wraps to 0 before the increment so it cannot overflow. The packet after the
+        ' wrap is numbered 1 again, so its next read gets the 20 second first-packet timeout.
+        If iPacketNo = Integer.MaxValue Then
+            iPacketNo = 0
+        End If
+        iPacketNo = iPacketNo + 1
+
+        objBuffer.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK
+
+        If objBuffer.IsFileStream Then
+            Thread.Sleep(0)
+        End If
+
+    End Sub ' GetClientPacket
+
+#Region "EVENTS"
+#End Region
+
+End Class

@@ -1,0 +1,295 @@
+Option Strict Off
+Option Explicit On
+Imports System
+Imports System.Net.Sockets
+Imports EposDatabase
+
+Partial Public Class cTCPSession
+
+    'Attributes
+    Public Event StatusEvent As StatusEventHandler
+
+
+    ''' <summary>
+    ''' The first reply byte sets paper state and the second can override it with cover open; a
+    ''' missing or empty array leaves its part at eUnknown.
+    ''' </summary>
+    Private Function GetPaperStatus(ByVal arrRet() As Byte, ByVal arrOffLine() As Byte) As eNumPrinterPaperStatus
+
+        GetPaperStatus = eNumPrinterPaperStatus.eUnknown
+
+        Dim Bit1 As Boolean
+        Dim Bit2 As Boolean
+        Dim Bit3 As Boolean
+        Dim Bit4 As Boolean
+        Dim Bit5 As Boolean
+        Dim Bit6 As Boolean
+        Dim Bit7 As Boolean
+        Dim Bit8 As Boolean
+        Dim Bit9 As Boolean
+        Dim Bit10 As Boolean
+        Dim Bit11 As Boolean
+        Dim Bit12 As Boolean
+        Dim Bit13 As Boolean
+        Dim Bit14 As Boolean
+        Dim Bit15 As Boolean
+        Dim Bit16 As Boolean
+        If Not arrRet Is Nothing Then
+            If arrRet.Length >= 1 Then
+                Dim objByte As ULong = arrRet(0)
+
+                ' Bits 9 to 16 are cleared before each call because only one byte is read from
+                ' each reply.
+                Bit9 = False
+                Bit10 = False
+                Bit11 = False
+                Bit12 = False
+                Bit13 = False
+                Bit14 = False
+                Bit15 = False
+                Bit16 = False
+
+                cRecordset.ConvertDecimalToFlag(objByte, Bit1, Bit2, Bit3, Bit4, Bit5, Bit6, Bit7, Bit8, _
+                                                                Bit9, Bit10, Bit11, Bit12, Bit13, Bit14, Bit15, Bit16)
+                ' When Bit1 of the status byte is set, the result stays eUnknown.
+                If Bit1 = False Then
+                    GetPaperStatus = eNumPrinterPaperStatus.eOK
+                    If Bit4 = True Then
+                        GetPaperStatus = eNumPrinterPaperStatus.ePaperLow
+                    End If
+                    ' This is checked after Bit4, so paper out wins when both bits are set.
+                    If Bit7 = True Then
+                        GetPaperStatus = eNumPrinterPaperStatus.ePaperOut
+                    End If
+                End If
+            End If
+        End If
+        ' This is assigned last, so cover open overrides any paper status from the first reply.
+        If Not arrOffLine Is Nothing Then
+            If arrOffLine.Length >= 1 Then
+                Dim objByte As ULong = arrOffLine(0)
+                Bit16 = False
+                Bit15 = False
+                Bit14 = False
+                Bit13 = False
+                Bit12 = False
+                Bit11 = False
+                Bit10 = False
+                Bit9 = False
+                ' Bits 9 to 16 are passed in reverse order here, which has no effect because all
+                ' of them are False.
+                cRecordset.ConvertDecimalToFlag(objByte, Bit1, Bit2, Bit3, Bit4, Bit5, Bit6, Bit7, Bit8, _
+                                                              Bit16, Bit15, Bit14, Bit13, Bit12, Bit11, Bit10, Bit9)
+                If Bit3 = True Then
+                    'Cover Open
+                    GetPaperStatus = eNumPrinterPaperStatus.eCoverOpen
+                End If
+            End If
+        End If
+    End Function
+
+    ''' <summary>
+    ''' A new array is returned on each call, so a caller that changes it cannot alter the next
+    ''' command.
+    ''' </summary>
+    Public Function PrinterOffLineBytes() As Array
+        PrinterOffLineBytes = New Byte() {16, 4, 2}
+    End Function
+    Public Function PrinterStatusBytes() As Array
+        PrinterStatusBytes = New Byte() {16, 4, 4}
+    End Function
+
+    ''' <summary>
+    ''' Returns Nothing when the port is missing or closed, or when no byte arrives within three
+    ''' seconds.
+    ''' </summary>
+    Private Function ReadPortBytes(ByRef objPort As System.IO.Ports.SerialPort, ByVal iExpected As Integer) As Byte()
+        Dim arrReadBuffer(0) As Byte
+        Dim arrMain() As Byte = Nothing
+
+        Dim dtFinish As Date
+        Dim lTotRead As Integer
+        Dim lLastRead As Integer
+
+        ReadPortBytes = Nothing
+
+        If objPort Is Nothing Then
+            Exit Function
+        End If
+
+        If objPort.IsOpen = False Then
+            Exit Function
+        End If
+
+        dtFinish = Date.Now.AddSeconds(3)
+        lLastRead = 0
+        lTotRead = 0
+
+        ' The deadline moves forward with every byte, so three seconds is an idle gap, not a total
+        ' limit.
+        Do While Date.Now < dtFinish
+
+            Try
+
+                ' The buffer holds one byte, so an iExpected of 3 stops after exactly three bytes.
+                lLastRead = objPort.Read(arrReadBuffer, 0, arrReadBuffer.Length)
+                If lLastRead > 0 Then
+                    lTotRead = lTotRead + lLastRead
+                    AddToArray(arrReadBuffer, arrMain)
+                    dtFinish = Date.Now.AddSeconds(3)
+                End If
+
+            Catch ex As Exception
+
+
+            End Try
+            ' An iExpected of zero or less reads until the printer stays silent for three seconds.
+            If iExpected > 0 AndAlso lTotRead >= iExpected Then
+                Exit Do
+            End If
+        Loop
+
+        ReadPortBytes = arrMain
+
+    End Function
+    Private Function ReadPortBytes(ByRef objPort As EposDatabase.cLPT, ByVal iExpected As Integer) As Byte()
+
+        Dim arrReadBuffer(0) As Byte
+        Dim arrMain() As Byte = Nothing
+
+        Dim dtFinish As Date
+        Dim lTotRead As Integer
+        Dim lLastRead As Integer
+
+        ReadPortBytes = Nothing
+
+        If objPort Is Nothing Then
+            Exit Function
+        End If
+
+        If objPort.IsOpen = False Then
+            Exit Function
+        End If
+
+        dtFinish = Date.Now.AddSeconds(3)
+        lLastRead = 0
+        lTotRead = 0
+
+        Do While Date.Now < dtFinish
+
+            Try
+                lLastRead = objPort.Read(arrReadBuffer, 0, arrReadBuffer.Length)
+                If lLastRead > 0 Then
+                    lTotRead = lTotRead + lLastRead
+                    AddToArray(arrReadBuffer, arrMain)
+                    dtFinish = Date.Now.AddSeconds(3)
+                End If
+
+            Catch ex As Exception
+
+
+            End Try
+            If iExpected > 0 AndAlso lTotRead >= iExpected Then
+                Exit Do
+            End If
+        Loop
+
+        ReadPortBytes = arrMain
+
+    End Function
+
+    Private Sub AddToArray(ByVal arrToAdd() As Byte, ByRef arrMain() As Byte)
+
+        ' This stays 0 when arrMain starts as Nothing, so the first copy goes to index 0.
+        Dim lCount As Int64
+
+        If arrToAdd Is Nothing = False Then
+
+            If arrMain Is Nothing = False Then
+                lCount = arrMain.Length
+                ' A 3-byte array plus 1 byte is resized to upper bound 3 (length 4), and the new
+                ' byte is copied to offset 3.
+                ReDim Preserve arrMain(lCount + arrToAdd.Length - 1)
+            Else
+                ReDim arrMain(arrToAdd.Length - 1)
+            End If
+
+            Array.Copy(arrToAdd, 0, arrMain, lCount, arrToAdd.Length)
+
+        End If
+
+    End Sub
+
+    Private Function ReadPortBytes(ByRef objPort As EposDatabase.cUSB, ByVal iExpected As Integer) As Byte()
+
+        Dim arrReadBuffer(0) As Byte
+        Dim arrMain() As Byte = Nothing
+
+        Dim dtFinish As Date
+        Dim lTotRead As Integer
+        Dim lLastRead As Integer
+
+        ReadPortBytes = Nothing
+
+        If objPort Is Nothing Then
+            Exit Function
+        End If
+
+        If objPort.IsOpen = False Then
+            Exit Function
+        End If
+
+        dtFinish = Date.Now.AddSeconds(3)
+        lLastRead = 0
+        lTotRead = 0
+
+        Do While Date.Now < dtFinish
+
+            Try
+                lLastRead = objPort.Read(arrReadBuffer, 0, arrReadBuffer.Length)
+                If lLastRead > 0 Then
+                    lTotRead = lTotRead + lLastRead
+                    AddToArray(arrReadBuffer, arrMain)
+                    dtFinish = Date.Now.AddSeconds(3)
+                End If
+
+            Catch ex As Exception
+
+            End Try
+            If iExpected > 0 AndAlso lTotRead >= iExpected Then
+                Exit Do
+            End If
+        Loop
+
+        ReadPortBytes = arrMain
+
+    End Function
+
+    Public Sub HandleEFTRefComplete(ByVal szEFTRef As String, ByVal dFinalValue As Decimal)
+        Dim bRet As Boolean
+
+        ' A Nothing or empty reference writes nothing and raises no events.
+        If Not szEFTRef Is Nothing Then
+            If szEFTRef.Length > 0 Then
+
+                If m_bWantStatusEvents = True Then
+                    RaiseEvent StatusEvent(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, 0, cTCPServer2.IRCJobTypes.NoJobSpecified, m_szClientIP, "HandleEFTRefComplete" & " Ref: " & szEFTRef & " Val: " & dFinalValue))
+                End If
+
+
+                Dim objComp As New cEFTTransactionsComplete()
+
+                ' The result is reported only through the status event, and the caller gets
+                ' nothing back.
+                bRet = objComp.AddFinal(szEFTRef, dFinalValue)
+                CType(objComp, cRecordset).Close()
+                If m_bWantStatusEvents = True Then
+                    RaiseEvent StatusEvent(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, 0, cTCPServer2.IRCJobTypes.NoJobSpecified, m_szClientIP, "Out HandleEFTRefComplete" & " Ref: " & szEFTRef & " Val: " & dFinalValue & " Result: " & bRet))
+                End If
+
+            End If
+        End If
+
+    End Sub
+
+End Class

@@ -1,0 +1,762 @@
+Option Strict On
+Imports EposDatabase
+Imports System.Net.Sockets
+Imports System.Reflection
+Imports System.Threading
+Imports System.Text
+Imports System.IO
+Imports System.Data.SqlClient
+
+
+Imports System.IO.Ports
+
+
+Partial Public Class cTCPSession
+#Region "Configuration Section"
+
+  Dim m_szAppPath As String = String.Empty
+  Dim m_szClientIP As String = String.Empty
+
+  Dim m_iEcrNo As Integer = -1
+  Dim m_szEcrName As String = String.Empty
+  Dim m_lVlan As Long = 0
+  Dim m_iJobPacketNo As Integer = 0
+
+  Dim m_iThisEcrNo As Integer = 0
+  Dim m_bHandheld As Boolean = False
+
+  Dim m_szGUID As String = String.Empty
+  ' In case the handheld wants to see if we are holding the communications line for total time unless we detect an error.
+  Dim m_bCommsErrorTimeout As Boolean = False
+  Dim m_szFileNameSent As String = String.Empty
+
+  Dim m_bReadBioTemplates As Boolean = False
+
+  Dim m_bReadBackgroundImages As Boolean = False
+  Dim m_arrEposKVPackets As ArrayList = New ArrayList
+
+#End Region
+
+#Region "Private Methods"
+  ''' <summary>
+  ''' Moves the source file to the destination file
+  ''' </summary>
+  ''' <param name="SourceFileName"></param>
+  ''' <param name="DestFileName"></param>
+  ''' <returns></returns>
+  ''' <remarks></remarks>
+  Private Function MoveFileEx(ByVal SourceFileName As String, ByVal DestFileName As String) As Boolean
+    Dim lAttempts As Integer
+    Dim bFailed As Boolean = False
+    Dim szError As String = String.Empty
+    If Not System.IO.File.Exists(SourceFileName) Then
+      bFailed = True
+      szError = "File: " & SourceFileName & " Does Not Exist For MoveFileEx"
+      If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, szError))
+    Else
+
+      ' Up to 5 attempts, 300 ms apart. The destination is deleted first because File.Move will
+      ' not overwrite.
+      For lAttempts = 1 To 5
+        bFailed = False
+        ' If the delete fails, szError stays empty, so no status event is raised for it, but False
+        ' is still returned.
+        If Not cUtilities.DeleteFile(DestFileName) Then
+          bFailed = True
+        End If
+        If Not bFailed Then
+          Try
+            File.Move(SourceFileName, DestFileName)
+          Catch ex As Exception
+            bFailed = True
+            szError = ex.Message
+          End Try
+        End If
+
+        If bFailed = False Then
+          Exit For
+        Else
+          Threading.Thread.Sleep(300)
+        End If
+
+      Next
+
+    End If
+    ' A missing source file is reported above and not again here, because its status event was
+    ' already raised.
+    If bFailed = True AndAlso szError.Length > 0 Then
+      If m_bWantStatusEvents Then
+        RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "Exception: " & szError))
+      End If
+    End If
+    Return Not bFailed
+  End Function
+
+  ''' <summary>
+  ''' If the line state cannot be read, this reports True, so the handshake waits treat the port as
+  ''' ready and do not block on it.
+  ''' </summary>
+  Private Function DSRHolding(ByRef objPort As System.IO.Ports.SerialPort) As Boolean
+    Dim bReturnValue As Boolean = True
+    Try
+      bReturnValue = objPort.DsrHolding
+    Catch ex As Exception
+      bReturnValue = True
+    End Try
+
+    Return bReturnValue
+  End Function
+
+
+  Private Function CTSHolding(ByRef objPort As System.IO.Ports.SerialPort) As Boolean
+    Dim bReturnValue As Boolean = True
+    Try
+      bReturnValue = objPort.CtsHolding
+    Catch ex As Exception
+      bReturnValue = True
+    End Try
+
+    Return bReturnValue
+  End Function
+
+  ''' <summary>
+  ''' If the pending count cannot be read, this reports no bytes pending, so the drain wait after a
+  ''' write ends at once.
+  ''' </summary>
+  Private Function BytesToWrite(ByRef objPort As System.IO.Ports.SerialPort) As Boolean
+    Dim bReturnValue As Boolean
+    Dim lBytes As Integer
+    Try
+      lBytes = objPort.BytesToWrite
+    Catch ex As Exception
+      lBytes = 0
+    End Try
+    If lBytes > 0 Then
+      bReturnValue = True
+    Else
+      bReturnValue = False
+    End If
+    Return bReturnValue
+  End Function
+  Private Function WritePortBytes(ByRef objPort As System.IO.Ports.SerialPort, ByVal arrBytes() As Byte, ByVal lSent As Integer, ByVal lBuff As Integer, ByVal iPrinterDelay As Integer, ByVal eHandshake As EposDatabase.cPrinters.eHandShake, ByVal bSendWholePacket As Boolean) As Boolean
+    Dim bReturnValue As Boolean = True
+    Dim lCount As Integer = 0
+    Dim bOpen As Boolean = False
+
+
+    If objPort Is Nothing Then Return False
+
+    Try
+      bOpen = objPort.IsOpen
+    Catch ex As Exception
+      bOpen = False
+    End Try
+    If bOpen = False Then Return False
+
+    If arrBytes Is Nothing Then Return True
+
+
+    ' This is the last index to send. With lSent = 100 and lBuff = 50, bytes 100 to 149 go out;
+    ' with lBuff = 0 nothing is written and the call still succeeds.
+    Dim lMax As Integer = (lSent + lBuff - 1)
+    Dim X As Integer
+    ' Whole-packet mode checks the handshake once and writes the block in one call. Byte mode
+    ' checks the handshake again before every single byte.
+    If bSendWholePacket = True Then
+      If eHandshake = cPrinters.eHandShake.DSR Then
+        If DSRHolding(objPort) = False Then
+          lCount = 0
+          Do While DSRHolding(objPort) = False
+            Threading.Thread.Sleep(1)
+            lCount = lCount + 1
+            ' Each wait gives up after 10000 polls of at least 1 ms, so at least 10 seconds. A
+            ' timeout returns False at once and skips the printer delay.
+            If lCount > 10000 Then
+              Return False
+            End If
+          Loop
+        End If
+      End If
+
+      If eHandshake = cPrinters.eHandShake.CTS Then
+        If CTSHolding(objPort) = False Then
+          lCount = 0
+          Do While CTSHolding(objPort) = False
+            Threading.Thread.Sleep(1)
+            lCount = lCount + 1
+            If lCount > 10000 Then
+              Return False
+            End If
+          Loop
+        End If
+      End If
+
+      Dim lAttempt As Integer
+      ' Each write is tried twice before the packet is treated as failed.
+      For lAttempt = 1 To 2
+        Try
+          objPort.Write(arrBytes, lSent, lBuff)
+          bReturnValue = True
+        Catch ex As Exception
+          bReturnValue = False
+        End Try
+        If bReturnValue = True Then Exit For
+      Next lAttempt
+
+      If bReturnValue = True Then
+        lCount = 0
+        ' The packet only counts as sent once the output buffer has drained, so the printer delay
+        ' is measured from when the bytes have left the port.
+        Do While BytesToWrite(objPort) = True
+          Threading.Thread.Sleep(1)
+          lCount = lCount + 1
+          If lCount > 10000 Then
+            Return False
+          End If
+        Loop
+      End If
+    Else
+
+      For X = lSent To lMax
+        If eHandshake = cPrinters.eHandShake.DSR Then
+          If DSRHolding(objPort) = False Then
+            lCount = 0
+            Do While DSRHolding(objPort) = False
+              Threading.Thread.Sleep(1)
+              lCount = lCount + 1
+              If lCount > 10000 Then
+                Return False
+              End If
+            Loop
+          End If
+        End If
+        If eHandshake = cPrinters.eHandShake.CTS Then
+          If CTSHolding(objPort) = False Then
+            lCount = 0
+            Do While CTSHolding(objPort) = False
+              Threading.Thread.Sleep(1)
+              lCount = lCount + 1
+              If lCount > 10000 Then
+                Return False
+              End If
+            Loop
+          End If
+        End If
+        Dim lAttempt As Integer
+        For lAttempt = 1 To 2
+          Try
+            objPort.Write(arrBytes, X, 1)
+            bReturnValue = True
+          Catch ex As Exception
+            bReturnValue = False
+          End Try
+          If bReturnValue = True Then Exit For
+        Next lAttempt
+
+
+        If bReturnValue = False Then
+          Exit For
+        End If
+      Next
+    End If
+    If bReturnValue = True Then
+      ' The printer delay runs only after a successful write, to give the printer time before the
+      ' next packet.
+      System.Threading.Thread.Sleep(iPrinterDelay)
+    End If
+    Return bReturnValue
+  End Function
+
+  Private Function WritePortBytes(ByRef objPort As cUSB, ByVal arrBytes() As Byte, ByVal lSent As Integer, ByVal lBuff As Integer, ByVal iPrinterDelay As Integer, ByVal eHandshake As EposDatabase.cPrinters.eHandShake) As Boolean
+    Dim bReturnValue As Boolean = True
+    Dim lCount As Integer = 0
+
+    If objPort Is Nothing Then
+      Return False
+    End If
+    If objPort.IsOpen = False Then
+      Return False
+    End If
+    If arrBytes Is Nothing Then Return True
+
+
+    Dim lMax As Integer = (lSent + lBuff - 1)
+    Dim X As Integer
+    ' Unlike the parallel overload, the USB path checks the handshake only once before the whole
+    ' block and then writes byte by byte. Write reports failure through its return value as well
+    ' as by throwing.
+    If eHandshake = cPrinters.eHandShake.DSR Then
+      If objPort.DsrHolding = False Then
+        lCount = 0
+        Do While objPort.DsrHolding = False
+          Threading.Thread.Sleep(1)
+          lCount = lCount + 1
+          If lCount > 10000 Then
+            Return False
+          End If
+        Loop
+      End If
+    End If
+
+    If eHandshake = cPrinters.eHandShake.CTS Then
+      If objPort.CTSHolding = False Then
+        lCount = 0
+        Do While objPort.CTSHolding = False
+          Threading.Thread.Sleep(1)
+          lCount = lCount + 1
+          If lCount > 10000 Then
+            Return False
+          End If
+        Loop
+      End If
+    End If
+
+    For X = lSent To lMax
+      Try
+        bReturnValue = objPort.Write(arrBytes, X, 1)
+      Catch ex As Exception
+        bReturnValue = False
+      End Try
+      If bReturnValue = False Then
+        Exit For
+      End If
+    Next
+    If bReturnValue = True Then
+      System.Threading.Thread.Sleep(iPrinterDelay)
+    End If
+    Return bReturnValue
+  End Function
+
+  Private Function WritePortBytes(ByRef objPort As cLPT, ByVal arrBytes() As Byte, ByVal lSent As Integer, ByVal lBuff As Integer, ByVal iPrinterDelay As Integer, ByVal eHandshake As EposDatabase.cPrinters.eHandShake) As Boolean
+    Dim bReturnValue As Boolean = True
+    Dim lCount As Integer = 0
+
+    If objPort Is Nothing Then
+      Return False
+    End If
+    If objPort.IsOpen = False Then
+      Return False
+    End If
+    If arrBytes Is Nothing Then Return True
+
+
+    Dim lMax As Integer = (lSent + lBuff - 1)
+    Dim X As Integer
+
+    ' On the parallel port the handshake is checked again before every byte.
+    For X = lSent To lMax
+      If eHandshake = cPrinters.eHandShake.DSR Then
+        If objPort.DsrHolding = False Then
+          lCount = 0
+          Do While objPort.DsrHolding = False
+            Threading.Thread.Sleep(1)
+            lCount = lCount + 1
+            If lCount > 10000 Then
+              Return False
+            End If
+          Loop
+        End If
+      End If
+
+      If eHandshake = cPrinters.eHandShake.CTS Then
+        If objPort.CTSHolding = False Then
+          lCount = 0
+          Do While objPort.CTSHolding = False
+            Threading.Thread.Sleep(1)
+            lCount = lCount + 1
+            If lCount > 10000 Then
+              Return False
+            End If
+          Loop
+        End If
+      End If
+
+
+      Try
+        objPort.Write(arrBytes, X, 1)
+        bReturnValue = True
+      Catch ex As Exception
+        bReturnValue = False
+      End Try
+      If bReturnValue = False Then
+        Exit For
+      End If
+    Next
+    If bReturnValue = True Then
+      System.Threading.Thread.Sleep(iPrinterDelay)
+    End If
+    Return bReturnValue
+  End Function
+
+#End Region
+
+#Region "Public Methods"
+
+  ''' <summary>
+  ''' Sends a reply back to the TCPServer as a string
+  ''' </summary>
+  ''' <param name="szData"></param>
+  ''' <returns></returns>
+  ''' <remarks></remarks>
+  Public Function SendReply(ByVal szData As String) As Boolean
+    Dim bReturnValue As Boolean
+    Dim iBytesWritten As Integer = 0
+    Dim arrDataBuff() As Byte = Nothing
+    Dim arrSendBuff() As Byte = Nothing
+
+    arrDataBuff = cTCPServer2.ConvertStringToByteArray(szData)
+
+    arrSendBuff = CreateSendBuff(arrDataBuff, cTCPServer2.PacketTypes.NORMAL)
+
+    Try
+      iBytesWritten = m_Client.Client.Send(arrSendBuff, 0, arrSendBuff.Length, SocketFlags.None)
+    Catch ex As Exception
+      ' -1 marks a send that threw, including when there is no client, so it never equals the
+      ' frame length.
+      iBytesWritten = -1
+    End Try
+
+    ' A reply only counts as sent when Send reports every byte of the frame.
+    If iBytesWritten = arrSendBuff.Length Then
+      bReturnValue = True
+    Else
+      If m_bWantStatusEvents Then
+        RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "FAILED TO SEND " & CStr(arrSendBuff.Length) & " Bytes"))
+      End If
+      bReturnValue = False
+    End If
+    Return bReturnValue
+  End Function
+  'Used to send a file we have found and read in.
+  ''' <summary>
+  ''' Sends a reply back to the TCPServer as a file reply
+  ''' </summary>
+  ''' <param name="bDeleteFileAfterSend"></param>
+  ''' <returns></returns>
+  ''' <remarks></remarks>
+  Public Function SendFileReply(ByVal bDeleteFileAfterSend As Boolean) As Boolean
+    Dim bReturnValue As Boolean = True
+    Dim lTotalLength As Long = 0
+    Dim lBytesToRead As Long = 60000
+    Dim arBuff(0 To CInt(lBytesToRead)) As Byte
+    Dim lRead As Long
+    Dim lThisRead As Long = 0
+    Dim szFileName As String = String.Empty
+
+    Try
+      szFileName = m_fs.Name
+      lTotalLength = m_fs.Length
+    Catch ex As Exception
+      If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "SendFileReply Exception: " & ex.Message))
+    End Try
+
+    If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "Sending File: " & szFileName & " Length = " & CStr(lTotalLength)))
+
+    If Not m_fs Is Nothing Then
+      ' An empty file is answered with a framed "0" reply instead of file data.
+      If lTotalLength < 1 Then
+        bReturnValue = SendReply("0")
+        If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "Sent Zero File Size Reply With Result: " & CStr(bReturnValue)))
+
+      Else
+        Do
+          ' The buffer is reallocated on each pass because the ReDim Preserve below shrinks it to
+          ' the bytes just read.
+          ReDim arBuff(0 To CInt(lBytesToRead))
+          Try
+            lRead = m_fs.Read(arBuff, 0, CInt(lBytesToRead))
+          Catch ex As Exception
+            lRead = -1
+          End Try
+          If lRead <= 0 Then
+            Exit Do
+          End If
+
+          ' Trim to the bytes actually read so Send transmits only file data. File bytes go out
+          ' raw, without the CreateSendBuff framing.
+          ReDim Preserve arBuff(0 To CInt(lRead - 1))
+          Dim lThisWrite As Integer = 0
+          Try
+            lThisWrite = m_Client.Client.Send(arBuff, 0, arBuff.Length, SocketFlags.None)
+          Catch exSend As Exception
+            lThisWrite = -1
+          End Try
+
+          If lThisWrite <> arBuff.Length Then
+            'File not written
+            If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "Sending File Exception: Failed To Send All Bytes Sent = " & CStr(lThisWrite)))
+            Exit Do
+          Else
+            lThisRead += (lRead)
+            If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "Sent " & CStr(lThisRead) & " Of " & CStr(lTotalLength)))
+          End If
+
+        Loop
+
+        ' Success means at least the length measured at the start was sent. A short send or a read
+        ' error leaves the total short.
+        If lThisRead < lTotalLength Then
+          bReturnValue = False
+        Else
+          bReturnValue = True
+        End If
+
+        If bReturnValue = True Then
+          If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "Sent File: " & szFileName & " Length: " & CStr(lThisRead) & " OK"))
+        Else
+          If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "Sent File: " & szFileName & " Length: " & CStr(lThisRead) & " FAILED"))
+        End If
+      End If
+
+
+    Else
+      If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "FILE STREAM IS NOTHING"))
+    End If
+
+    ' The stream is closed on every path. If deletion was requested, the file is deleted even when
+    ' the send failed.
+    cUtilities.CloseFileStream(m_fs)
+
+    'Delete the file as soon as it is sent.
+    If bDeleteFileAfterSend = True Then
+      cUtilities.DeleteFile(szFileName)
+    End If
+
+    ' Records which file went out on this session, whatever the result.
+    m_szFileNameSent = szFileName
+
+    Return bReturnValue
+
+  End Function
+  Public Function SendReply(ByVal arrDataBuff() As Byte) As Boolean
+    Dim bReturnValue As Boolean
+    Dim arrSendBuff() As Byte = Nothing
+    Dim iBytesWritten As Integer = 0
+
+    arrSendBuff = CreateSendBuff(arrDataBuff, cTCPServer2.PacketTypes.NORMAL)
+
+    Try
+      iBytesWritten = m_Client.Client.Send(arrSendBuff, 0, arrSendBuff.Length, SocketFlags.None)
+    Catch ex As Exception
+      iBytesWritten = -1
+    End Try
+
+    If iBytesWritten = arrSendBuff.Length Then
+      bReturnValue = True
+    Else
+      bReturnValue = False
+    End If
+    Return bReturnValue
+  End Function
+
+  Public Shared Function CreateSendBuff(ByVal arrDataBuff() As Byte, ByVal ePktType As cTCPServer2.PacketTypes) As Byte()
+
+    Dim lDataBuffLength As Long = arrDataBuff.Length
+    Dim lHdrLength As Long = 8
+    Dim lSendBuffLength As Long = 1 + lHdrLength + lDataBuffLength + 1
+
+    Dim arrHdr(0 To CInt(lHdrLength - 1)) As Byte
+    Dim arrSendBuff(0 To CInt(lSendBuffLength - 1)) As Byte
+
+    ' The frame is one packet-type byte, then the 8-byte total frame length as an Int64 in machine
+    ' byte order, then the data, then a closing 255. For 5 data bytes the frame is 1 + 8 + 5 + 1 =
+    ' 15 bytes, and bytes 1 to 8 hold 15, counting the type, header and trailer bytes too.
+    arrHdr = BitConverter.GetBytes(lSendBuffLength)
+    arrSendBuff(0) = CByte(ePktType)
+    System.Array.Copy(arrHdr, 0, arrSendBuff, 1, arrHdr.Length)
+    ' The data starts at offset 9, straight after the length header. A Nothing data array throws
+    ' here; an empty one gives a 10-byte frame.
+    System.Array.Copy(arrDataBuff, 0L, arrSendBuff, 1 + lHdrLength, lDataBuffLength)
+    arrSendBuff(CInt(lSendBuffLength - 1)) = 255
+
+    Return arrSendBuff
+
+
+  End Function
+
+
+#End Region
+
+
+  Public Sub New(ByVal szAppPath As String, _
+                 ByRef objclient As TcpClient, _
+                 ByVal bEnableOnPacketEvent As Boolean, _
+                 ByVal bWantStatusEvents As Boolean, _
+                 ByRef objThisEcr As cECRRec)
+
+    MyBase.New()
+    m_Client = objclient
+    m_szAppPath = szAppPath
+    m_bWantStatusEvents = bWantStatusEvents
+    m_bEnableOnPacketEvent = bEnableOnPacketEvent
+    m_bFileComms = False
+
+    m_objThisEcr = objThisEcr
+    ' Each session gets its own GUID.
+    m_szGUID = Guid.NewGuid.ToString
+
+    If Not m_objThisEcr Is Nothing Then
+      ' With no till record, m_iThisEcrNo stays 0.
+      m_iThisEcrNo = m_objThisEcr.EcrNo
+    End If
+
+  End Sub
+
+  Public Shared Sub InitTypes()
+    ' The map is shared by all sessions and built only once. If the assembly or its types cannot
+    ' be loaded, the map stays Nothing and the next call tries again.
+    SyncLock cTCPSession.m_objTypesLock
+      If cTCPSession.m_arrTablesToRecordSets Is Nothing Then
+        Dim objAssy As Assembly
+        Dim objTypes() As Type
+        Dim objType As Type
+        Dim objRecordSet As EposDatabase.cRecordset
+
+        objAssy = Nothing
+        Try
+          objAssy = System.Reflection.Assembly.Load("EposDatabase")
+        Catch ex As Exception
+          objAssy = Nothing
+        End Try
+        If objAssy IsNot Nothing Then
+          objTypes = Nothing
+          Try
+            objTypes = objAssy.GetTypes
+          Catch ex As Exception
+            objTypes = Nothing
+          End Try
+          If objTypes IsNot Nothing Then
+            cTCPSession.m_arrTablesToRecordSets = New Dictionary(Of String, EposDatabase.cRecordset)
+            For Each objType In objTypes
+              ' Only classes that derive directly from cRecordset are registered; deeper
+              ' descendants are not.
+              If objType.IsClass = True AndAlso objType.BaseType Is GetType(EposDatabase.cRecordset) Then
+                objRecordSet = Nothing
+                Try
+                  ' One instance per type is created here and then shared through the map.
+                  objRecordSet = CType(Activator.CreateInstance(objType.UnderlyingSystemType), EposDatabase.cRecordset)
+                Catch ex As Exception
+                  objRecordSet = Nothing
+                End Try
+                If objRecordSet IsNot Nothing Then
+                  If objRecordSet.TableName.Length > 0 Then
+                    ' Table names are keyed in upper case. When two record types share a table,
+                    ' the first one found is kept.
+                    If cTCPSession.m_arrTablesToRecordSets.ContainsKey(objRecordSet.TableName.ToUpper) = False Then
+                      cTCPSession.m_arrTablesToRecordSets.Add(objRecordSet.TableName.ToUpper, objRecordSet)
+                    End If
+                  End If
+                End If
+              End If
+            Next
+          End If
+        End If
+      End If
+    End SyncLock
+  End Sub
+  Private Function CopyProgUpdate(ByVal szAppPath As String, ByRef szError As String, ByVal arrFiles() As String) As String
+    Dim bFailed As Boolean = False
+    Dim Prog_Update_File As String = String.Empty
+    Dim szNewLocation As String = String.Empty
+    Dim szFile As String
+    Dim szCopyFrom As String = szAppPath & "ProgUpdateFiles\"
+    Dim szCopyTo As String = String.Empty
+    For Each szFile In arrFiles
+      szCopyTo = System.IO.Path.GetFileName(szFile)
+      ' Only the first file named PROGUPDATE.EXE, in any case, is handled. If it is missing from
+      ' disk, the search stops.
+      If szCopyTo.ToUpper = "PROGUPDATE.EXE" Then
+        If Not File.Exists(szFile) Then Exit For
+
+        Dim objProg As Process
+        Dim szKiller As String = String.Empty
+        ' Any running process whose name contains "progupdate" is killed so that its executable
+        ' can be replaced.
+        For Each objProg In Process.GetProcesses
+          If objProg.ProcessName.ToLower.Contains("progupdate") Then
+            Try
+              objProg.Kill()
+            Catch ex As Exception
+              If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "CopyProgUpdate Exception: " & ex.Message))
+            End Try
+          End If
+          objProg.Dispose()
+        Next
+
+        ' szAppPath is joined directly to the file name, so it must end with a path separator.
+        If Not MoveFileEx(szFile, szAppPath & szCopyTo) Then
+          szError = "(1) Failed To Move File: " & szFile
+          bFailed = True
+        Else
+          bFailed = False
+          szNewLocation = szAppPath & szCopyTo
+        End If
+
+        If bFailed = False Then Exit For
+
+        Dim lTry As Integer
+        ' If the normal name cannot be replaced, the file is moved to a numbered name instead,
+        ' from name-1.exe up to name-10.exe, and that path is returned.
+        For lTry = 1 To 10
+          Dim szFileOnly As String = System.IO.Path.GetFileNameWithoutExtension(szFile)
+          szNewLocation = szAppPath & szFileOnly & "-" & lTry & ".exe"
+          If Not MoveFileEx(szFile, szNewLocation) Then
+            szError = "(" & lTry & ") Failed To Move File: " & szFile
+            bFailed = True
+          Else
+            szError = String.Empty
+            bFailed = False
+            Exit For
+          End If
+        Next
+
+        Exit For
+      End If
+    Next
+
+    If bFailed = False Then
+      If szNewLocation.Length > 0 Then
+        Prog_Update_File = szNewLocation
+      Else
+        ' If no update file was in the list, any Progupdate.exe already in the application folder
+        ' is used.
+        Prog_Update_File = szAppPath & "Progupdate.exe"
+      End If
+      If File.Exists(Prog_Update_File) Then
+        Return Prog_Update_File
+      End If
+    End If
+
+    ' An empty string means no updater is available to run.
+    Return String.Empty
+
+  End Function
+
+
+
+  Private Sub SetClerkLock(ByVal iCurrentLocation As Integer, ByVal lClerkID As Long)
+    ' The clerk status table is shared across sessions, so reads and writes go through one shared
+    ' lock.
+    SyncLock m_ClerkStatusLock
+      Dim objClerk As cTCPServer2.cClerkStatus
+      ' There is one status entry per till number, created the first time a clerk is locked on it.
+      If cTCPServer2.gblClerkStatus.ContainsKey(m_iEcrNo) Then
+        objClerk = CType(cTCPServer2.gblClerkStatus(m_iEcrNo), cTCPServer2.cClerkStatus)
+      Else
+        objClerk = New cTCPServer2.cClerkStatus(m_iEcrNo)
+        cTCPServer2.gblClerkStatus.Add(m_iEcrNo, objClerk)
+      End If
+      ' The location is updated even when the same clerk is already locked.
+      objClerk.Location = iCurrentLocation
+
+      If objClerk.Clerk <> lClerkID Then
+        If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "Locking Clerk: " & lClerkID & " - Was " & objClerk.Clerk))
+        objClerk.Clerk = lClerkID
+      Else
+        If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "Locking Clerk: " & lClerkID & " - Already Locked"))
+        objClerk.Clerk = lClerkID
+      End If
+    End SyncLock
+  End Sub
+
+End Class
