@@ -3,10 +3,6 @@ Imports EposDatabase
 
 
 Partial Public Class cTCPClient2
-    ''' <summary>
-    ''' The default reply wait for every job here, in seconds, passed to InitJob.
-    ''' </summary>
-    Private Const RECIEVE_TIMEOUT_SECONDS As Integer = 30
 
 #Region "Client Server Comms"
 
@@ -65,7 +61,7 @@ Partial Public Class cTCPClient2
         ' The result starts with no error. Only a comms failure sets m_bError.
         objWastageRec.m_szError = String.Empty
         objInfoBuffer = InitJob(cTCPServer2.IRCJobTypes.ResetWastage, szIDS, RECIEVE_TIMEOUT_SECONDS)
-        If objInfoBuffer.Status = cTCPDataBuffer2.eCommsStatus.OK Then
+        If objInfoBuffer.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
             If objInfoBuffer.DataString = "1" Then
                 'OK
             End If
@@ -89,7 +85,7 @@ Partial Public Class cTCPClient2
 
         Dim objInfoBuffer As cTCPDataBuffer2
         objInfoBuffer = InitJob(cTCPServer2.IRCJobTypes.GetWastageBook, String.Empty, RECIEVE_TIMEOUT_SECONDS)
-        If objInfoBuffer.Status = cTCPDataBuffer2.eCommsStatus.OK Then
+        If objInfoBuffer.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
             If Not objInfoBuffer.DataArray Is Nothing Then
                 For i = 0 To objInfoBuffer.DataArray.Length - 1
                     If objInfoBuffer(i) <> String.Empty Then
@@ -123,7 +119,7 @@ Partial Public Class cTCPClient2
         Dim objInfoBuffer As cTCPDataBuffer2
         ' The kiosk order goes as its TrackInfoReply string.
         objInfoBuffer = InitJob(cTCPServer2.IRCJobTypes.UpdateKioskOrder, objKioskOrderRec.TrackInfoReply, RECIEVE_TIMEOUT_SECONDS)
-        If objInfoBuffer.Status = cTCPDataBuffer2.eCommsStatus.OK Then
+        If objInfoBuffer.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
             If Not objInfoBuffer.DataArray Is Nothing Then
                 Dim lResult As Long = objInfoBuffer.GetDataArrayValue(0)
             End If
@@ -139,7 +135,7 @@ Partial Public Class cTCPClient2
         End If
         Dim objInfoBuffer As cTCPDataBuffer2
         objInfoBuffer = InitJob(cTCPServer2.IRCJobTypes.UpdateWaitingList, objWaitListRec.TrackInfoReply, RECIEVE_TIMEOUT_SECONDS)
-        If objInfoBuffer.Status = cTCPDataBuffer2.eCommsStatus.OK Then
+        If objInfoBuffer.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
             If Not objInfoBuffer.DataArray Is Nothing Then
                 Dim lResult As Long = objInfoBuffer.GetDataArrayValue(0)
                 ' Only a reply of 1 sets m_bDeleted. Any other value leaves it as it was, so a
@@ -161,7 +157,7 @@ Partial Public Class cTCPClient2
         Dim objInfoBuffer As cTCPDataBuffer2
         ' The GUID and the numeric status go as two MSG_FLD_DELIM fields.
         objInfoBuffer = InitJob(cTCPServer2.IRCJobTypes.UpdateSMSStatus, szGUID & MSG_FLD_DELIM & eStatus, RECIEVE_TIMEOUT_SECONDS)
-        If objInfoBuffer.Status = cTCPDataBuffer2.eCommsStatus.OK Then
+        If objInfoBuffer.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
             If Not objInfoBuffer.DataArray Is Nothing Then
                 Dim lResult As Long = objInfoBuffer.GetDataArrayValue(0)
                 If lResult = 1 Then
@@ -181,7 +177,7 @@ Partial Public Class cTCPClient2
         Dim objInfoBuffer As cTCPDataBuffer2
         ' The request is the GUID alone.
         objInfoBuffer = InitJob(cTCPServer2.IRCJobTypes.RemoveWaitingList, szGuid, RECIEVE_TIMEOUT_SECONDS)
-        If objInfoBuffer.Status = cTCPDataBuffer2.eCommsStatus.OK Then
+        If objInfoBuffer.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
             If Not objInfoBuffer.DataArray Is Nothing Then
                 Dim lResult As Long = objInfoBuffer.GetDataArrayValue(0)
                 If lResult = 1 Then
@@ -203,7 +199,7 @@ Partial Public Class cTCPClient2
         Dim szRecievedString As String = iCodesToGet & MSG_FLD_DELIM & iMin & MSG_FLD_DELIM & iMax & MSG_FLD_DELIM & szType & MSG_FLD_DELIM
         Dim objInfoBuffer As cTCPDataBuffer2
         objInfoBuffer = InitJob(cTCPServer2.IRCJobTypes.GetRandomCodes, szRecievedString, RECIEVE_TIMEOUT_SECONDS)
-        If objInfoBuffer.Status = cTCPDataBuffer2.eCommsStatus.OK Then
+        If objInfoBuffer.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
             If Not objInfoBuffer.DataArray Is Nothing Then
                 For iRecordCount As Integer = 0 To objInfoBuffer.DataArray.Length - 1
                     If objInfoBuffer(iRecordCount) <> String.Empty Then
@@ -246,7 +242,7 @@ Partial Public Class cTCPClient2
         Dim szRecievedString As String = szType & MSG_FLD_DELIM
         Dim objInfoBuffer As cTCPDataBuffer2
         objInfoBuffer = InitJob(cTCPServer2.IRCJobTypes.ResetRandomCodes, szRecievedString, RECIEVE_TIMEOUT_SECONDS)
-        If objInfoBuffer.Status = cTCPDataBuffer2.eCommsStatus.OK Then
+        If objInfoBuffer.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
             ' "0" in the first element means failure. The second element is taken as the message
             ' on both branches, so the reply is expected to carry one either way.
             If objInfoBuffer(0) = "0" Then
@@ -271,7 +267,7 @@ Partial Public Class cTCPClient2
         ' The fields are offset, line type, status code and order number, joined by MSG_FLD_DELIM.
         ' The enums go as their numbers.
         objInfoBuffer = InitJob(cTCPServer2.IRCJobTypes.GetSteltronicOrders, lOffset.ToString & MSG_FLD_DELIM & eLineType & MSG_FLD_DELIM & eStatusCode & MSG_FLD_DELIM & szOrderNo, RECIEVE_TIMEOUT_SECONDS)
-        If objInfoBuffer.Status = cTCPDataBuffer2.eCommsStatus.OK Then
+        If objInfoBuffer.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
             If Not objInfoBuffer.DataArray Is Nothing Then
                 For i = 0 To objInfoBuffer.DataArray.Length - 1
                     If objInfoBuffer(i) <> String.Empty Then
@@ -304,7 +300,7 @@ Partial Public Class cTCPClient2
         Dim objInfoBuffer As cTCPDataBuffer2
         ' Only this area's waiting list is asked for.
         objInfoBuffer = InitJob(cTCPServer2.IRCJobTypes.GetWaitingList, iAreaNo.ToString, RECIEVE_TIMEOUT_SECONDS)
-        If objInfoBuffer.Status = cTCPDataBuffer2.eCommsStatus.OK Then
+        If objInfoBuffer.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
             If Not objInfoBuffer.DataArray Is Nothing Then
                 For i = 0 To objInfoBuffer.DataArray.Length - 1
                     If objInfoBuffer(i) <> String.Empty Then
@@ -334,7 +330,7 @@ Partial Public Class cTCPClient2
         Dim objInfoBuffer As cTCPDataBuffer2
 
         objInfoBuffer = InitJob(cTCPServer2.IRCJobTypes.UpdatePlayLinkRecord, objRec.SendString, RECIEVE_TIMEOUT_SECONDS)
-        If objInfoBuffer.Status = cTCPDataBuffer2.eCommsStatus.OK Then
+        If objInfoBuffer.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
             If Not objInfoBuffer.DataArray Is Nothing Then
                 ' Only "0" in the first element marks an error. Any other value leaves objret as
                 ' the caller passed it.
@@ -363,7 +359,7 @@ Partial Public Class cTCPClient2
         ' The caller's m_eStatus filters the check-ins. When objRec is Nothing, a new record's
         ' default status is sent.
         objInfoBuffer = InitJob(cTCPServer2.IRCJobTypes.GetPlayLinkCheckins, CStr(objRec.m_eStatus), RECIEVE_TIMEOUT_SECONDS)
-        If objInfoBuffer.Status = cTCPDataBuffer2.eCommsStatus.OK Then
+        If objInfoBuffer.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
             If Not objInfoBuffer.DataArray Is Nothing Then
                 For i = 0 To objInfoBuffer.DataArray.Length - 1
                     If objInfoBuffer(i) <> String.Empty Then
@@ -395,7 +391,7 @@ Partial Public Class cTCPClient2
 
         Dim objInfoBuffer As cTCPDataBuffer2
         objInfoBuffer = InitJob(cTCPServer2.IRCJobTypes.GetKioskOrders, String.Empty, RECIEVE_TIMEOUT_SECONDS)
-        If objInfoBuffer.Status = cTCPDataBuffer2.eCommsStatus.OK Then
+        If objInfoBuffer.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
             If Not objInfoBuffer.DataArray Is Nothing Then
                 For i = 0 To objInfoBuffer.DataArray.Length - 1
                     If objInfoBuffer(i) <> String.Empty Then
@@ -518,7 +514,7 @@ Partial Public Class cTCPClient2
         Dim objInfoBuffer As cTCPDataBuffer2
         objInfoBuffer = InitJob(cTCPServer2.IRCJobTypes.TAList, "", RECIEVE_TIMEOUT_SECONDS)
         ' A failed job returns an empty collection, the same as a master with no records.
-        If objInfoBuffer.Status = cTCPDataBuffer2.eCommsStatus.OK Then
+        If objInfoBuffer.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
             If Not objInfoBuffer.DataArray Is Nothing Then
                 For i = 0 To objInfoBuffer.DataArray.Length - 1
                     If objInfoBuffer(i) <> String.Empty Then
@@ -543,7 +539,7 @@ Partial Public Class cTCPClient2
         ' therefore cannot contain it.
         objInfoBuffer = InitJob(cTCPServer2.IRCJobTypes.ListFiles, szFolderFromRoot & ChrW(2) & szMask, RECIEVE_TIMEOUT_SECONDS)
 
-        If objInfoBuffer.Status = cTCPDataBuffer2.eCommsStatus.OK Then
+        If objInfoBuffer.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
             ' The reply is read from DataString rather than DataArray. Empty entries, such as
             ' those from a trailing separator, are skipped.
             If Not objInfoBuffer.DataString Is Nothing Then
@@ -567,7 +563,7 @@ Partial Public Class cTCPClient2
         ' Receipt searches get 90 seconds instead of the usual 30.
         objInfoBuffer = InitJob(cTCPServer2.IRCJobTypes.GetReceiptsList, szDateFrom & "," & szDateTo & "," & szTimeFrom & "," & szTimeTo & "," & lTerminalNo & "," & lClerkNo & "," & lTrackType & "," & lTrackOffset & "," & lMediaNo & "," & bAdjustedOnly, 90)
 
-        If objInfoBuffer.Status = cTCPDataBuffer2.eCommsStatus.OK Then
+        If objInfoBuffer.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
             If Not objInfoBuffer.DataArray Is Nothing Then
                 For i = 0 To objInfoBuffer.DataArray.Length - 1
                     If objInfoBuffer(i) <> String.Empty Then

@@ -14,7 +14,7 @@ Partial Public Class cTCPClient2
         Dim objBufferFirstReply As cTcpDataBuffer2
         Dim objBufferFinalReply As cTCPDataBuffer2 = Nothing
         Dim objChangeResult As New cChangeTransactionGUIDResult
-        Dim szTempTrackFile As String = m_szAppPath & "TrackMaster\" & objNewTrack.TransactionGUID & ".Bin"
+        Dim szTempTrackFile As String = m_szAppPath & "TrackMaster" & IO.Path.DirectorySeparatorChar & objNewTrack.TransactionGUID & ".Bin"
         objChangeResult.m_szError = String.Empty
         objChangeResult.m_bError = True
 
@@ -28,17 +28,17 @@ Partial Public Class cTCPClient2
                 ' track type and the offset, split by SEPERATOR_STRING. The byte count tells the
                 ' other till how much data follows the go-ahead.
                 objBufferFirstReply = InitJob(cTCPServer2.IRCJobTypes.ChangeTransactionGUID, szFromGUID & cTCPServer2.SEPERATOR_STRING & ms.Length & cTCPServer2.SEPERATOR_STRING & objNewTrack.TransactionGUID & cTCPServer2.SEPERATOR_STRING & objNewTrack.TrackType & cTCPServer2.SEPERATOR_STRING & objNewTrack.Offset, RECIEVE_TIMEOUT_SECONDS)
-                If objBufferFirstReply.Status = cTCPDataBuffer2.MTTypes.MT_None Then
-                    If objBufferFirstReply.Item(0) = "1" Then   'First Reply - OK To Send File
+                If objBufferFirstReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
+                    If objBufferFirstReply(0) = "1" Then   'First Reply - OK To Send File
                         If SendMemoryStream(ms, Nothing) Then   'Ok, We Have Sent The File, Now Get The Final Reply
                             objBufferFinalReply = GetReply(RECIEVE_TIMEOUT_SECONDS)
-                            If objBufferFinalReply.Status = cTCPDataBuffer2.MTTypes.MT_None Then    'OK, We Got The Final Reply, Lets Check For Any Error
+                            If objBufferFinalReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then    'OK, We Got The Final Reply, Lets Check For Any Error
                                 If objBufferFinalReply.DataString = "1" Then
                                     objChangeResult.m_bError = False
                                     objChangeResult.m_szError = String.Empty    'Ok, Nothing Went Wrong, There Was No Error
                                 Else
                                     objChangeResult.m_bError = True
-                                    objChangeResult.m_szError = objBufferFirstReply.Item(1)
+                                    objChangeResult.m_szError = objBufferFirstReply(1)
                                 End If
                             Else
                                 objChangeResult.m_bError = True
@@ -51,7 +51,7 @@ Partial Public Class cTCPClient2
 
                     Else
                         objChangeResult.m_bError = True
-                        objChangeResult.m_szError = objBufferFirstReply.Item(1)
+                        objChangeResult.m_szError = objBufferFirstReply(1)
                     End If
                 Else
                     objChangeResult.m_bError = True
@@ -79,15 +79,15 @@ Partial Public Class cTCPClient2
 
         Dim objResCol As New Collection
         Dim objBufferFirstReply As cTcpDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.GetReservations, lTableNo & "," & eStatus, RECIEVE_TIMEOUT_SECONDS)
-        If objBufferFirstReply.Status = cTCPDataBuffer2.MTTypes.MT_None Then
+        If objBufferFirstReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
             If objBufferFirstReply.DataArray IsNot Nothing Then
                 Dim objResRec As cReservationRec
                 For i As Integer = 0 To objBufferFirstReply.DataArray.Length - 1
                     ' Empty items are skipped, so a trailing separator does not produce a blank
                     ' booking record.
-                    If objBufferFirstReply.Item(i) <> String.Empty Then
+                    If objBufferFirstReply(i) <> String.Empty Then
                         objResRec = New cReservationRec
-                        objResRec.DecodeString(objBufferFirstReply.Item(i))
+                        objResRec.DecodeString(objBufferFirstReply(i))
                         objResCol.Add(objResRec)
 
                     End If
@@ -111,7 +111,7 @@ Partial Public Class cTCPClient2
             szStringToSend &= objClerkMsg.m_lClerkNo & "," & objClerkMsg.m_szFileName & cTCPServer2.SEPERATOR_STRING
         Next
         Dim objBufferFirstReply As cTcpDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.DeleteClerkMessages, szStringToSend, RECIEVE_TIMEOUT_SECONDS)
-        If objBufferFirstReply.Status = cTCPDataBuffer2.MTTypes.MT_None Then
+        If objBufferFirstReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
             If objBufferFirstReply.DataString = "1" Then
                 bSent = True
             End If
@@ -132,7 +132,7 @@ Partial Public Class cTCPClient2
             objBufferFirstReply = InitJob(cTCPServer2.IRCJobTypes.UpdateReservationByID, objReservationRec.ReplyString, RECIEVE_TIMEOUT_SECONDS)
         End If
 
-        If objBufferFirstReply.Status = cTCPDataBuffer2.MTTypes.MT_None Then
+        If objBufferFirstReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
             If objBufferFirstReply.DataString = "1" Then
                 bUpdated = True
             End If
@@ -149,7 +149,7 @@ Partial Public Class cTCPClient2
 
         Dim lCount As Long = -1
         Dim objBufferFirstReply As cTcpDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.TrackCount, bLocal & "," & bBackup, RECIEVE_TIMEOUT_SECONDS)
-        If objBufferFirstReply.Status = cTCPDataBuffer2.MTTypes.MT_None Then
+        If objBufferFirstReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
             Try
                 ' Val reads the leading number and gives 0 when there is none, so a garbled reply
                 ' reads as 0, not -1. The catch covers a value too large for a Long.
@@ -166,7 +166,7 @@ Partial Public Class cTCPClient2
 
         Dim bRem As Boolean = False
         Dim objBufferFirstReply As cTcpDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.RemoveReservationType, lTableNo & cTCPServer2.SEPERATOR_STRING & eType, RECIEVE_TIMEOUT_SECONDS)
-        If objBufferFirstReply.Status = cTCPDataBuffer2.MTTypes.MT_None Then
+        If objBufferFirstReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
             If objBufferFirstReply.DataString = "1" Then
                 bRem = True
             End If
@@ -183,7 +183,7 @@ Partial Public Class cTCPClient2
 
         Dim lNextNo As Long = 0
         Dim objBufferFirstReply As cTcpDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.NextOrderNo, eBillType & "," & lMaxNo, RECIEVE_TIMEOUT_SECONDS)
-        If objBufferFirstReply.Status = cTCPDataBuffer2.MTTypes.MT_None Then
+        If objBufferFirstReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
             Try
                 lNextNo = CLng(objBufferFirstReply.DataString)
             Catch ex As Exception
@@ -198,7 +198,7 @@ Partial Public Class cTCPClient2
 
         Dim lNextNo As Long = 0
         Dim objBufferFirstReply As cTcpDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.NextTabTableSequence, eTrackType, RECIEVE_TIMEOUT_SECONDS)
-        If objBufferFirstReply.Status = cTCPDataBuffer2.MTTypes.MT_None Then
+        If objBufferFirstReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
             ' Val gives 0 for a reply with no leading number, the same value returned when no
             ' reply arrives.
             lNextNo = Val(objBufferFirstReply.DataString)
@@ -212,7 +212,7 @@ Partial Public Class cTCPClient2
         Dim bReset As Boolean
         Dim objBufferFirstReply As cTcpDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.ResetBillNumbers, "", RECIEVE_TIMEOUT_SECONDS)
         ' Success here means only that a reply arrived. The reply content is not checked.
-        If objBufferFirstReply.Status = cTCPDataBuffer2.MTTypes.MT_None Then
+        If objBufferFirstReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
             bReset = True
         End If
 
@@ -223,7 +223,7 @@ Partial Public Class cTCPClient2
 
         Dim bReset As Boolean
         Dim objBufferFirstReply As cTcpDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.ResetTicketNumbers, "", RECIEVE_TIMEOUT_SECONDS)
-        If objBufferFirstReply.Status = cTCPDataBuffer2.MTTypes.MT_None Then
+        If objBufferFirstReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
             bReset = True
         End If
 
@@ -240,20 +240,20 @@ Partial Public Class cTCPClient2
         Dim objResult As New cGetTrackForBillPrintResult
         Dim objBufferFirstReply As cTCPDataBuffer2 = Nothing
 
-        Dim szTempFile As String = m_szAppPath & "Temp\" & szFileName & ".Bin"
+        Dim szTempFile As String = m_szAppPath & "Temp" & IO.Path.DirectorySeparatorChar & szFileName & ".Bin"
         objResult.m_szError = String.Empty
         fs = cUtilities.CreateFileStream(szTempFile)
         If fs IsNot Nothing Then
             ' The lock flag is sent as a number, not as True/False text.
             objBufferFirstReply = InitJob(cTCPServer2.IRCJobTypes.GetTrackFileForBillPrint, szFileName & cTCPServer2.SEPERATOR_STRING & cUtilities.BoolToNumber(bLock), RECIEVE_TIMEOUT_SECONDS)
-            If objBufferFirstReply.Status = cTCPDataBuffer2.MTTypes.MT_None Then
-                If objBufferFirstReply.Item(0) = "1" Then   'Ok To Proceed
+            If objBufferFirstReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
+                If objBufferFirstReply(0) = "1" Then   'Ok To Proceed
                     ' Item 2 of the first reply is the byte count that the till will stream.
                     objResult.m_lBytesExpected = objBufferFirstReply.GetDataArrayValue(2)
                     ' An empty send is the go-ahead. The till starts streaming only after it.
                     If SendData(String.Empty) Then  'OK, We Have Sent The Data, Now Get The File
                         ' Exactly m_lBytesExpected bytes are written into fs.
-                        If GetReply(fs, objResult.m_lBytesExpected, RECIEVE_TIMEOUT_SECONDS).Status = cTCPDataBuffer2.MTTypes.MT_None Then
+                        If GetReply(fs, objResult.m_lBytesExpected, RECIEVE_TIMEOUT_SECONDS).Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
                             objResult.m_bError = False
                             objResult.m_szError = String.Empty
                         Else
@@ -265,7 +265,7 @@ Partial Public Class cTCPClient2
                         objResult.m_szError = "Failed To Send Data To Terminal"
                     End If
                 Else
-                    objResult.m_szError = objBufferFirstReply.Item(1)
+                    objResult.m_szError = objBufferFirstReply(1)
                     objResult.m_bError = True
                 End If
             Else
@@ -302,12 +302,12 @@ Partial Public Class cTCPClient2
         fs = cUtilities.CreateFileStream(szFileName)
         If fs IsNot Nothing Then
             objResult = InitJob(cTCPServer2.IRCJobTypes.GetPluStock, "", RECIEVE_TIMEOUT_SECONDS)
-            If objResult.Status = cTCPDataBuffer2.MTTypes.MT_None Then
-                Select Case objResult.Item(0)
+            If objResult.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
+                Select Case objResult(0)
                     Case "1"
                         lBytesExpected = objResult.GetDataArrayValue(2)
                         If SendData(String.Empty) Then
-                            If GetReply(fs, lBytesExpected, RECIEVE_TIMEOUT_SECONDS).Status = cTCPDataBuffer2.MTTypes.MT_None Then
+                            If GetReply(fs, lBytesExpected, RECIEVE_TIMEOUT_SECONDS).Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
                                 bOk = True
                             Else
                                 bOk = False
@@ -353,16 +353,16 @@ Partial Public Class cTCPClient2
         Dim lBytesExpected As Long = 0
         Dim objTrack As cTransaction = Nothing
 
-        Dim szTempFile As String = m_szAppPath & "Temp\" & szFileName & ".Bin"
+        Dim szTempFile As String = m_szAppPath & "Temp" & IO.Path.DirectorySeparatorChar & szFileName & ".Bin"
         fs = cUtilities.CreateFileStream(szTempFile)
         If fs IsNot Nothing Then
             objResult = InitJob(cTCPServer2.IRCJobTypes.GetTrackFile, szFileName, RECIEVE_TIMEOUT_SECONDS)
-            If objResult.Status = cTCPDataBuffer2.MTTypes.MT_None Then
-                Select Case objResult.Item(0)
+            If objResult.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
+                Select Case objResult(0)
                     Case "1"
                         lBytesExpected = objResult.GetDataArrayValue(2)
                         If SendData(String.Empty) Then
-                            If GetReply(fs, lBytesExpected, RECIEVE_TIMEOUT_SECONDS).Status = cTCPDataBuffer2.MTTypes.MT_None Then
+                            If GetReply(fs, lBytesExpected, RECIEVE_TIMEOUT_SECONDS).Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
                                 bOk = True
                             Else
                                 bOk = False
@@ -414,16 +414,16 @@ Partial Public Class cTCPClient2
         Dim objResult As cTCPDataBuffer2
         Dim lBytesExpected As Long = 0
 
-        Dim szTempFile As String = m_szAppPath & "Temp\" & szFileName & ".Bin"
+        Dim szTempFile As String = m_szAppPath & "Temp" & IO.Path.DirectorySeparatorChar & szFileName & ".Bin"
         fs = cUtilities.CreateFileStream(szTempFile)
         If fs IsNot Nothing Then
             objResult = InitJob(cTCPServer2.IRCJobTypes.GetKioskTrackFile, szFileName, RECIEVE_TIMEOUT_SECONDS)
-            If objResult.Status = cTCPDataBuffer2.MTTypes.MT_None Then
-                Select Case objResult.Item(0)
+            If objResult.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
+                Select Case objResult(0)
                     Case "1"
                         lBytesExpected = objResult.GetDataArrayValue(2)
                         If SendData(String.Empty) Then
-                            If GetReply(fs, lBytesExpected, RECIEVE_TIMEOUT_SECONDS).Status = cTCPDataBuffer2.MTTypes.MT_None Then
+                            If GetReply(fs, lBytesExpected, RECIEVE_TIMEOUT_SECONDS).Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
                                 objKioskResult.m_bError = False
                             Else
                                 objKioskResult.m_bError = True
@@ -436,7 +436,7 @@ Partial Public Class cTCPClient2
                         'Ok, We Are Ready To Get The File
                     Case Else
                         objKioskResult.m_bError = True
-                        objKioskResult.m_szError = objResult.Item(1)
+                        objKioskResult.m_szError = objResult(1)
                 End Select
             Else
                 objKioskResult.m_bError = True
@@ -467,7 +467,7 @@ Partial Public Class cTCPClient2
         'Ask The Terminal If It Is The Master Terminal
         Dim bMaster As Boolean
         Dim objBufferFirstResult As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.IsMasterTerminal, Nothing, RECIEVE_TIMEOUT_SECONDS)
-        If objBufferFirstResult.Status = cTCPDataBuffer2.MTTypes.MT_None Then
+        If objBufferFirstResult.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
             If objBufferFirstResult.DataString = "1" Then
                 bMaster = True
             Else
@@ -482,10 +482,10 @@ Partial Public Class cTCPClient2
 
         Dim objInitResult As New cInitTerminalResult
         Dim objBufferFirstResult As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.InitThisTerminal, Nothing, RECIEVE_TIMEOUT_SECONDS)
-        If objBufferFirstResult.Status = cTCPDataBuffer2.MTTypes.MT_None Then
-            If CStr(objBufferFirstResult.DataString(0)) <> "1" Then
+        If objBufferFirstResult.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
+            If objBufferFirstResult(0) <> "1" Then
                 objInitResult.m_bError = True
-                objInitResult.m_szError = CStr(objBufferFirstResult.DataString(1))
+                objInitResult.m_szError = objBufferFirstResult(1)
             End If
         Else
             objInitResult.m_bError = True
@@ -504,7 +504,7 @@ Partial Public Class cTCPClient2
 
         Dim bOk As Boolean
         Dim objBufferFirstResult As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.EditClerkLock, szFileName & "," & lClerkToLock, 10)
-        If objBufferFirstResult.Status = cTCPDataBuffer2.MTTypes.MT_None Then
+        If objBufferFirstResult.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
             If objBufferFirstResult.DataString = "1" Then
                 bOk = True
             Else
@@ -523,7 +523,7 @@ Partial Public Class cTCPClient2
         ' The value comes before the field name in this message. Clerk 0 is sent when there is no
         ' current clerk.
         Dim objBufferFirstResult As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.EditTrackingRecord, szFileName & cTCPServer2.SEPERATOR_STRING & szValue & cTCPServer2.SEPERATOR_STRING & szField & cTCPServer2.SEPERATOR_STRING & lLockingClerkNo, 10)
-        If objBufferFirstResult.Status = cTCPDataBuffer2.MTTypes.MT_None Then
+        If objBufferFirstResult.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
             If objBufferFirstResult.DataString = "1" Then
                 bOk = True
             Else
@@ -539,7 +539,7 @@ Partial Public Class cTCPClient2
         Dim bOk As Boolean
         ' Any reply counts as success. The reply content is not checked.
         Dim objBufferFirstResult As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.SetClerkStatus, lLocation & "," & lClerk & "," & bLoggedon, RECIEVE_TIMEOUT_SECONDS)
-        If objBufferFirstResult.Status = cTCPDataBuffer2.MTTypes.MT_None Then
+        If objBufferFirstResult.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
             bOk = True
         End If
 
@@ -592,14 +592,14 @@ Partial Public Class cTCPClient2
             ' This till is skipped, so it never runs the job on itself and is never taken off line
             ' here.
             If Not er.EcrMatch(m_objThisEcr) Then
-                If Me.Connect(er, cIRCFile.IRC_SENDREC_TIMEOUT_MS) Then
+                If Me.Connect(er) Then
                     Select Case m_eDoRunJob_JobCode
                         Case cTCPServer2.IRCJobTypes.SetDateAndTime
                             SendDateAndTime()
                         Case cTCPServer2.IRCJobTypes.SetTableEnabledDisabled
                             ' For this job the reply is read but has no effect.
                             objBufferFirstResult = InitJob(cTCPServer2.IRCJobTypes.SetTableEnabledDisabled, m_eDoRunJob_szData, cTCPClient2.RECIEVE_TIMEOUT_SECONDS)
-                            If objBufferFirstResult.Status = cTCPDataBuffer2.MTTypes.MT_None Then
+                            If objBufferFirstResult.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
                                 If objBufferFirstResult.DataString = "1" Then
                                 End If
                             End If
@@ -637,7 +637,7 @@ Partial Public Class cTCPClient2
         ' example, 14:05:09 starts "14,5,9,".
         Dim szDateTime As String = dtSend.Hour & "," & dtSend.Minute & "," & dtSend.Second & "," & dtSend.Day & "," & dtSend.Month & "," & dtSend.Year
         Dim objBufferFirstResult As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.SetDateAndTime, szDateTime, RECIEVE_TIMEOUT_SECONDS)
-        If objBufferFirstResult.Status = cTCPDataBuffer2.MTTypes.MT_None Then
+        If objBufferFirstResult.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
             If objBufferFirstResult.DataString = "1" Then
                 bSent = True
             End If
@@ -657,11 +657,11 @@ Partial Public Class cTCPClient2
         Dim szFileName As String = Path.GetFileName(fs.Name)
 
         Dim objBufferFirstReply As cTcpDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.SendProgram, szFileName & "," & fs.Length, RECIEVE_TIMEOUT_SECONDS)
-        If objBufferFirstReply.Status = cTCPDataBuffer2.MTTypes.MT_None Then
+        If objBufferFirstReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
             If objBufferFirstReply.DataString = "1" Then
                 If Me.SendFileStream(fs, objProgBar) Then
                     Dim objBufferFinalReply As cTCPDataBuffer2 = GetReply(RECIEVE_TIMEOUT_SECONDS)
-                    If objBufferFinalReply.Status = cTCPDataBuffer2.MTTypes.MT_None Then
+                    If objBufferFinalReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
                         If objBufferFinalReply.DataString = "1" Then
                             bSent = True
                         End If
@@ -681,7 +681,7 @@ Partial Public Class cTCPClient2
         Dim bDone As Boolean = False
 
         Dim objBufferFirstReply As cTcpDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.DoPosUpgrade, String.Empty, RECIEVE_TIMEOUT_SECONDS)
-        If objBufferFirstReply.Status = cTCPDataBuffer2.MTTypes.MT_None Then
+        If objBufferFirstReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
             If objBufferFirstReply.DataString = "1" Then
                 bDone = True
             End If
@@ -721,12 +721,12 @@ Partial Public Class cTCPClient2
                 ' The fields are comma-joined, so a comma in the file name or subfolder would
                 ' shift every later field.
                 objBufferFirstReply = InitJob(cTCPServer2.IRCJobTypes.SendClerkMsgFile, szFile & "," & fs.Length & "," & szDestSubFolder & "," & bOnlyCopyIfFileDoesNotExist & "," & lClerkID & "," & bHasRead & "," & bFromStockNet, RECIEVE_TIMEOUT_SECONDS)
-                If objBufferFirstReply.Status = cTCPDataBuffer2.MTTypes.MT_None Then
+                If objBufferFirstReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
                     Select Case objBufferFirstReply.DataString
                         Case "1"    'Do Send, The File Transfer
                             If Me.SendFileStream(fs, objProgBar) Then
                                 objBufferFinalReply = GetReply(RECIEVE_TIMEOUT_SECONDS)
-                                If objBufferFinalReply.Status = cTCPDataBuffer2.MTTypes.MT_None Then
+                                If objBufferFinalReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
                                     If objBufferFinalReply.DataString = "1" Then
                                         bSent = True
                                     End If
@@ -778,12 +778,12 @@ Partial Public Class cTCPClient2
                 ' The fields are comma-joined, so a comma in the file name or subfolder would
                 ' shift every later field.
                 objBufferFirstReply = InitJob(cTCPServer2.IRCJobTypes.SendFile, szFile & "," & fs.Length & "," & szDestSubFolder & "," & bOnlyCopyIfFileDoesNotExist, RECIEVE_TIMEOUT_SECONDS)
-                If objBufferFirstReply.Status = cTCPDataBuffer2.MTTypes.MT_None Then
+                If objBufferFirstReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
                     Select Case objBufferFirstReply.DataString
                         Case "1"    'Do Send, The File Transfer
                             If Me.SendFileStream(fs, objProgBar) Then
                                 objBufferFinalReply = GetReply(RECIEVE_TIMEOUT_SECONDS)
-                                If objBufferFinalReply.Status = cTCPDataBuffer2.MTTypes.MT_None Then
+                                If objBufferFinalReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
                                     If objBufferFinalReply.DataString = "1" Then
                                         bSent = True
                                         UpdateControlText(lblMessage, szFile & " Sent OK")
@@ -795,7 +795,7 @@ Partial Public Class cTCPClient2
                         Case "0"    'Cant Send File
                             ' Only a "0" reply fills szError. Any other failure shows the failure
                             ' message with a blank reason.
-                            szError = objBufferFirstReply.Item(1)
+                            szError = objBufferFirstReply(1)
                     End Select
                 End If
                 If Not bSent Then UpdateControlText(lblMessage, "Failed To Send " & szFile & ControlChars.CrLf & szError & ControlChars.CrLf & "To: " & objToEcr.FormattedDescription)

@@ -37,7 +37,7 @@ Partial Public Class cTCPClient2
         Dim szFileName As String = IO.Path.GetFileName(fs.Name)
         objRec = InitJob(cTCPServer2.IRCJobTypes.SendFile, szFileName & "," & fs.Length & "," & szDestSubFolder & "," _
                          & bOnlyCopyIfFileDoesNotExist, RECIEVE_TIMEOUT_SECONDS)
-        If objRec.Status <> cTCPDataBuffer2.eStatus.Success Then Return False
+        If objRec.Status <> cTCPDataBuffer2.enumStatusTypes.PACKETOK Then Return False
         Select Case objRec.DataString
             ' "2" means the terminal already has the file and was told to copy only if missing, so
             ' it counts as success without sending. "0" falls through and returns False.
@@ -48,7 +48,7 @@ Partial Public Class cTCPClient2
                 If Not SendFileStream(fs, objProgBar) Then Exit Function
                 'send the file
                 objAck = GetReply(RECIEVE_TIMEOUT_SECONDS)
-                If objAck.Status = cTCPDataBuffer2.eStatus.Success AndAlso objAck.DataString = "1"c Then
+                If objAck.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK AndAlso objAck.DataString = "1"c Then
                     bGoodSend = True
                 End If
             Case "0"
@@ -65,7 +65,7 @@ Partial Public Class cTCPClient2
         objRec = InitJob(cTCPServer2.IRCJobTypes.DeleteFile, szFileName & "," & szDestSubFolder, RECIEVE_TIMEOUT_SECONDS)
         ' Only a reply of exactly "1" with a Success status counts as deleted; any other reply
         ' returns False.
-        If objRec.Status = cTCPDataBuffer2.eStatus.Success AndAlso objRec.DataString = "1"c Then
+        If objRec.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK AndAlso objRec.DataString = "1"c Then
             bGoodSend = True
         End If
 
@@ -82,7 +82,7 @@ Partial Public Class cTCPClient2
 
         If fs IsNot Nothing Then
             objRec = InitJob(cTCPServer2.IRCJobTypes.GetProgramData, szData, iTimeOutSeconds)
-            If objRec.Status = cTCPDataBuffer2.eStatus.Success Then
+            If objRec.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
                 ' Reply field 0 is the "1" success flag, field 2 carries the byte length to
                 ' receive, and field 1 holds error text on refusal.
                 If objRec(0) = "1" Then ' On Success
@@ -91,7 +91,7 @@ Partial Public Class cTCPClient2
                     ' which GetReply writes into fs.
                     If SendData("") Then
                         objRec = Me.GetReply(fs, lFileLength, RECIEVE_TIMEOUT_SECONDS)
-                        If objRec.Status <> cTCPDataBuffer2.eStatus.Success Then
+                        If objRec.Status <> cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
                             szFileName = ""
                         End If
                     Else
@@ -126,7 +126,7 @@ Partial Public Class cTCPClient2
 
         objTest = Me.InitJob(cTCPServer2.IRCJobTypes.DeleteALLImages, EnumImageType, RECIEVE_TIMEOUT_SECONDS)
         ' Only a reply of exactly "1" counts; any other reply or status returns False.
-        If objTest.Status = cTCPDataBuffer2.eStatus.Success AndAlso objTest.DataString = "1"c Then
+        If objTest.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK AndAlso objTest.DataString = "1"c Then
             bGoodDelete = True
         End If
 
@@ -163,7 +163,7 @@ Partial Public Class cTCPClient2
             szFileName = IO.Path.GetFileName(szFile)
 
             objInitRet = Me.InitJob(cTCPServer2.IRCJobTypes.SendImage, iImageType & "," & szFileName & "," & iFileLength, RECIEVE_TIMEOUT_SECONDS)
-            If objInitRet.Status = cTCPDataBuffer2.eStatus.Success Then
+            If objInitRet.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
                 ' Field 0 is "1" when the terminal accepts the image. Any other value carries its
                 ' reason in field 1.
                 Select Case objInitRet(0)
@@ -171,7 +171,7 @@ Partial Public Class cTCPClient2
                         If SendFileStream(fs, Nothing) Then
                             'send the file
                             objResultRet = Me.GetReply(RECIEVE_TIMEOUT_SECONDS)
-                            If objResultRet.Status = cTCPDataBuffer2.eStatus.Success Then
+                            If objResultRet.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
                                 Select Case objResultRet(0)
                                     Case "1"c
                                         bGoodSend = True
@@ -227,13 +227,13 @@ Partial Public Class cTCPClient2
             iFileLength = fs.Length
             objInitRet = Me.InitJob(cTCPServer2.IRCJobTypes.SendImage, iImageType & "," & szFileName & "," & iFileLength, RECIEVE_TIMEOUT_SECONDS)
 
-            If objInitRet.Status = cTCPDataBuffer2.eStatus.Success Then
+            If objInitRet.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
                 Select Case objInitRet(0)
                     Case "1"
                         If SendFileStream(fs, Nothing) Then
                             'send the file
                             objResultRet = Me.GetReply(RECIEVE_TIMEOUT_SECONDS)
-                            If objResultRet.Status = cTCPDataBuffer2.eStatus.Success Then
+                            If objResultRet.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
                                 Select Case objResultRet(0)
                                     Case "1"c
                                         bGoodSend = True
@@ -285,13 +285,13 @@ Partial Public Class cTCPClient2
             iFileLength = fs.Length
             objInitRet = Me.InitJob(cTCPServer2.IRCJobTypes.SendTheme, szFileName & "," & iFileLength, RECIEVE_TIMEOUT_SECONDS)
 
-            If objInitRet.Status = cTCPDataBuffer2.eStatus.Success Then
+            If objInitRet.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
                 Select Case objInitRet(0)
                     Case "1"
                         If SendFileStream(fs, Nothing) Then
                             'send the file
                             objResultRet = Me.GetReply(RECIEVE_TIMEOUT_SECONDS)
-                            If objResultRet.Status = cTCPDataBuffer2.eStatus.Success Then
+                            If objResultRet.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
                                 Select Case objResultRet(0)
                                     Case "1"c
                                         bGoodSend = True
@@ -353,25 +353,25 @@ Partial Public Class cTCPClient2
                 ' scrnsave files instead of every file there.
                 szExt = "scrnsave*.*"
             Case cImages.eImageType.KioskImage
-                szFolder = m_szAppPath & "Images\Kiosk\"
+                szFolder = m_szAppPath & "Images" & IO.Path.DirectorySeparatorChar & "Kiosk" & IO.Path.DirectorySeparatorChar
             Case cImages.eImageType.KioskScreenSaver
-                szFolder = m_szAppPath & "Images\KioskScreenSaver\"
+                szFolder = m_szAppPath & "Images" & IO.Path.DirectorySeparatorChar & "KioskScreenSaver" & IO.Path.DirectorySeparatorChar
             Case cImages.eImageType.KeyboardImage
-                szFolder = m_szAppPath & "Images\Keyboard\"
+                szFolder = m_szAppPath & "Images" & IO.Path.DirectorySeparatorChar & "Keyboard" & IO.Path.DirectorySeparatorChar
             Case cImages.eImageType.Notes
-                szFolder = m_szAppPath & "Images\PluNotes\"
+                szFolder = m_szAppPath & "Images" & IO.Path.DirectorySeparatorChar & "PluNotes" & IO.Path.DirectorySeparatorChar
             Case cImages.eImageType.BiometricTemplates
-                szFolder = m_szAppPath & "BioTemplates\"
+                szFolder = m_szAppPath & "BioTemplates" & IO.Path.DirectorySeparatorChar
             Case cImages.eImageType.TablePlan
-                szFolder = m_szAppPath & "Images\TablePlan\"
+                szFolder = m_szAppPath & "Images" & IO.Path.DirectorySeparatorChar & "TablePlan" & IO.Path.DirectorySeparatorChar
             Case cImages.eImageType.ScreenSaver
-                szFolder = m_szAppPath & "Images\ScreenSaver\"
+                szFolder = m_szAppPath & "Images" & IO.Path.DirectorySeparatorChar & "ScreenSaver" & IO.Path.DirectorySeparatorChar
             Case cImages.eImageType.RearDisplay
-                szFolder = m_szAppPath & "Images\RearDisplay\"
+                szFolder = m_szAppPath & "Images" & IO.Path.DirectorySeparatorChar & "RearDisplay" & IO.Path.DirectorySeparatorChar
             Case cImages.eImageType.Logo
-                szFolder = m_szAppPath & "Images\PrinterLogo\"
+                szFolder = m_szAppPath & "Images" & IO.Path.DirectorySeparatorChar & "PrinterLogo" & IO.Path.DirectorySeparatorChar
             Case cImages.eImageType.ReceiptImages
-                szFolder = m_szAppPath & "Images\ReceiptImages\"
+                szFolder = m_szAppPath & "Images" & IO.Path.DirectorySeparatorChar & "ReceiptImages" & IO.Path.DirectorySeparatorChar
         End Select
 
         szFile = ""
@@ -426,13 +426,13 @@ Partial Public Class cTCPClient2
                     UpdateControlText(lblMessage, szActualMessage)
                     objInitRet = Me.InitJob(cTCPServer2.IRCJobTypes.SendImage, iImageType & "," & szFileName & "," & iFileLength, RECIEVE_TIMEOUT_SECONDS)
 
-                    If objInitRet.Status = cTCPDataBuffer2.eStatus.Success Then
+                    If objInitRet.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
                         Select Case objInitRet(0)
                             Case "1"
                                 If SendFileStream(fs, Nothing) Then
                                     'send the file
                                     objResultRet = Me.GetReply(RECIEVE_TIMEOUT_SECONDS)
-                                    If objResultRet.Status = cTCPDataBuffer2.eStatus.Success Then
+                                    If objResultRet.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
                                         Select Case objResultRet(0)
                                             Case "1"c
                                                 bGoodSend = True
@@ -482,7 +482,7 @@ Partial Public Class cTCPClient2
         Dim objInitRet As cTCPDataBuffer2
         Dim objResultRet As cTCPDataBuffer2 = Nothing
         Dim iImageType As Int64 = cImages.eImageType.BiometricTemplates
-        Dim szFolder As String = m_szAppPath & "BioTemplates\"
+        Dim szFolder As String = m_szAppPath & "BioTemplates" & IO.Path.DirectorySeparatorChar
         Dim szExt As String = "*.*"
         Dim szFiles() As String
         Dim szFile As String = ""
@@ -537,13 +537,13 @@ Partial Public Class cTCPClient2
                     ' first field tells the terminal what they are.
                     objInitRet = Me.InitJob(cTCPServer2.IRCJobTypes.SendImage, iImageType & "," & szFileName & "," & iFileLength, RECIEVE_TIMEOUT_SECONDS)
 
-                    If objInitRet.Status = cTCPDataBuffer2.eStatus.Success Then
+                    If objInitRet.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
                         Select Case objInitRet(0)
                             Case "1"
                                 If SendFileStream(fs, Nothing) Then
                                     'send the file
                                     objResultRet = Me.GetReply(RECIEVE_TIMEOUT_SECONDS)
-                                    If objResultRet.Status = cTCPDataBuffer2.eStatus.Success Then
+                                    If objResultRet.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
                                         Select Case objResultRet(0)
                                             Case "1"c
                                                 bGoodSend = True
@@ -595,7 +595,7 @@ Partial Public Class cTCPClient2
         objRec = Me.InitJob(cTCPServer2.IRCJobTypes.PendingSalesFilesCount, iLoopTimes, RECIEVE_TIMEOUT_SECONDS)
 
 
-        If objRec.Status = cTCPDataBuffer2.eStatus.Success Then
+        If objRec.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
             ' CLng throws on a non-numeric reply rather than returning 0. A failed status gives 0,
             ' which looks the same as no pending files.
             iCount = CLng(objRec.DataString)
@@ -653,14 +653,6 @@ Partial Public Class cTCPClient2
 
     End Sub
 
-    ''' <summary>
-    ''' True when szName has no character from GetInvalidFileNameChars (which includes \ / and :)
-    ''' and is not "." or "..". szName must not be Nothing.
-    ''' </summary>
-    Private Function IsPlainFileName(ByVal szName As String) As Boolean
-        If szName.IndexOfAny(IO.Path.GetInvalidFileNameChars()) >= 0 Then Return False
-        Return szName <> "." AndAlso szName <> ".."
-    End Function
 
     ''' <summary>
     ''' Mirrors one image folder from the terminal. It lists the local files, asks the terminal for
@@ -682,25 +674,25 @@ Partial Public Class cTCPClient2
         Dim iExisting As Integer
         Select Case ImageType
             Case cImages.eImageType.KeyboardImage
-                szFolder = m_szAppPath & "Images\Keyboard\"
+                szFolder = m_szAppPath & "Images" & IO.Path.DirectorySeparatorChar & "Keyboard" & IO.Path.DirectorySeparatorChar
             Case cImages.eImageType.Notes
-                szFolder = m_szAppPath & "Images\PluNotes\"
+                szFolder = m_szAppPath & "Images" & IO.Path.DirectorySeparatorChar & "PluNotes" & IO.Path.DirectorySeparatorChar
             Case cImages.eImageType.BiometricTemplates
-                szFolder = m_szAppPath & "BioTemplates\"
+                szFolder = m_szAppPath & "BioTemplates" & IO.Path.DirectorySeparatorChar
             Case cImages.eImageType.TablePlan
-                szFolder = m_szAppPath & "Images\TablePlan\"
+                szFolder = m_szAppPath & "Images" & IO.Path.DirectorySeparatorChar & "TablePlan" & IO.Path.DirectorySeparatorChar
             Case cImages.eImageType.ScreenSaver
-                szFolder = m_szAppPath & "Images\ScreenSaver\"
+                szFolder = m_szAppPath & "Images" & IO.Path.DirectorySeparatorChar & "ScreenSaver" & IO.Path.DirectorySeparatorChar
             Case cImages.eImageType.RearDisplay
-                szFolder = m_szAppPath & "Images\RearDisplay\"
+                szFolder = m_szAppPath & "Images" & IO.Path.DirectorySeparatorChar & "RearDisplay" & IO.Path.DirectorySeparatorChar
             Case cImages.eImageType.Logo
-                szFolder = m_szAppPath & "Images\PrinterLogo\"
+                szFolder = m_szAppPath & "Images" & IO.Path.DirectorySeparatorChar & "PrinterLogo" & IO.Path.DirectorySeparatorChar
             Case cImages.eImageType.ReceiptImages
-                szFolder = m_szAppPath & "Images\ReceiptImages\"
+                szFolder = m_szAppPath & "Images" & IO.Path.DirectorySeparatorChar & "ReceiptImages" & IO.Path.DirectorySeparatorChar
             Case cImages.eImageType.KioskImage
-                szFolder = m_szAppPath & "Images\Kiosk\"
+                szFolder = m_szAppPath & "Images" & IO.Path.DirectorySeparatorChar & "Kiosk" & IO.Path.DirectorySeparatorChar
             Case cImages.eImageType.KioskScreenSaver
-                szFolder = m_szAppPath & "Images\KioskScreenSaver\"
+                szFolder = m_szAppPath & "Images" & IO.Path.DirectorySeparatorChar & "KioskScreenSaver" & IO.Path.DirectorySeparatorChar
             Case cImages.eImageType.BootImage
                 szFolder = m_szAppPath
                 szFileExt = "scrnsave*.*"
@@ -712,7 +704,7 @@ Partial Public Class cTCPClient2
         szFiles = EposDatabase.cUtilities.GetFilesEx(szFolder, szFileExt)
         If szFiles IsNot Nothing Then
             objRec = InitJob(cTCPServer2.IRCJobTypes.GetImagesList, iImageType, RECIEVE_TIMEOUT_SECONDS)
-            If objRec.Status = cTCPDataBuffer2.eStatus.Success Then
+            If objRec.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
                 If objRec.DataArray IsNot Nothing Then
                     ' The For Each expression is evaluated once when the loop starts, so
                     ' reassigning objRec inside the loop does not change which names are iterated.
@@ -739,7 +731,7 @@ Partial Public Class cTCPClient2
                                 szErrMsg = ""
                                 UpdateControlText(lblMessage, "Getting Image: " & szItem)
                                 objRec = InitJob(cTCPServer2.IRCJobTypes.GetImage, iImageType & "," & szItem, RECIEVE_TIMEOUT_SECONDS)
-                                If objRec.Status = cTCPDataBuffer2.eStatus.Success Then
+                                If objRec.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
                                     If objRec.DataArray IsNot Nothing Then
                                         If objRec(0) = "1" Then
 
@@ -749,7 +741,7 @@ Partial Public Class cTCPClient2
                                             If fs IsNot Nothing Then
                                                 If SendData("") Then
                                                     objRec = Me.GetReply(fs, lFileLength, RECIEVE_TIMEOUT_SECONDS)
-                                                    If objRec.Status = cTCPDataBuffer2.eStatus.Success Then
+                                                    If objRec.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
                                                         bSuccess = True
                                                     Else
                                                         bSuccess = False
@@ -836,7 +828,7 @@ Partial Public Class cTCPClient2
         ' File and folder are separated by Chr(2), not a comma, so the terminal must split on
         ' Chr(2) to read them.
         objRec = InitJob(cTCPServer2.IRCJobTypes.GetFile, szGetFileName & Chr(2) & szFolderFromEposRoot, RECIEVE_TIMEOUT_SECONDS)
-        If objRec.Status = cTCPDataBuffer2.eStatus.Success Then
+        If objRec.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
             If objRec(0) = "1" Then
 
                 ' Open The File
@@ -845,7 +837,7 @@ Partial Public Class cTCPClient2
                 If fs IsNot Nothing Then
                     If SendData("") Then
                         objRec = Me.GetReply(fs, lFileLength, RECIEVE_TIMEOUT_SECONDS)
-                        If objRec.Status = cTCPDataBuffer2.eStatus.Success Then
+                        If objRec.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
                             bSuccess = True
                         Else
                             bSuccess = False
@@ -874,7 +866,7 @@ Partial Public Class cTCPClient2
         Dim lFileLength As Int64 = 0
 
         objRec = InitJob(cTCPServer2.IRCJobTypes.GetMasterTrackFile, szGetFileName, RECIEVE_TIMEOUT_SECONDS)
-        If objRec.Status = cTCPDataBuffer2.eStatus.Success Then
+        If objRec.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
             If objRec(0) = "1" Then
 
                 ' Open The File
@@ -883,7 +875,7 @@ Partial Public Class cTCPClient2
                 If fs IsNot Nothing Then
                     If SendData("") Then
                         objRec = Me.GetReply(fs, lFileLength, RECIEVE_TIMEOUT_SECONDS)
-                        If objRec.Status = cTCPDataBuffer2.eStatus.Success Then
+                        If objRec.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
                             bSuccess = True
                         Else
                             bSuccess = False

@@ -36,12 +36,12 @@ Partial Public Class cTCPClient2
             ' as 0 or 1, not as True or False. For example, COM1 at 9600 with the defaults gives
             ' "COM1,9600,False,1024,...".
             objReply = InitJob(cTCPServer2.IRCJobTypes.OpenComPort, szPortName & "," & iBaudRate & "," & False & "," & iSendBufferLength & "," & eHandShake & "," & iPrinterDelay & "," & iBGPS & "," & iBSWP, RECIEVE_TIMEOUT_SECONDS)
-            If (objReply.Status = eTCPCodeProgress.eOK) Then
+            If (objReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK) Then
                 Try
                     ' Val turns a non-numeric first field into 0, which is treated as not
                     ' available. The Catch covers a reply with no fields, which becomes -1 and
                     ' lands in Case Else.
-                    iResult = Val(objReply.Data(0))
+                    iResult = Val(objReply(0))
                 Catch ex As Exception
                     iResult = -1
                 End Try
@@ -49,7 +49,7 @@ Partial Public Class cTCPClient2
                 ' leaves it empty.
                 If (iResult <> 1) Then
                     Try
-                        objResult.m_szError = objReply.Data(1)
+                        objResult.m_szError = objReply(1)
                     Catch ex As Exception
                         objResult.m_szError = String.Empty
                     End Try
@@ -57,7 +57,7 @@ Partial Public Class cTCPClient2
                 Try
                     ' Paper status is read on every eOK reply, including success. A missing third
                     ' field gives eUnknown, and an empty one gives 0 through Val.
-                    objResult.m_ePaperStatus = Val(objReply.Data(2))
+                    objResult.m_ePaperStatus = Val(objReply(2))
                 Catch ex As Exception
                     objResult.m_ePaperStatus = cTCPSession.eNumPrinterPaperStatus.eUnknown
                 End Try
@@ -108,21 +108,21 @@ Partial Public Class cTCPClient2
             ' The USB payload sends the port number first and a literal "0" in the baud-rate slot.
             ' The remaining fields follow OpenComPort's order.
             objReply = InitJob(cTCPServer2.IRCJobTypes.OpenUSBPort, iPortNo & ",0," & False & "," & iSendBufferLength & "," & eHandShake & "," & iPrinterDelay & "," & iBGPS & "," & iBSWP, RECIEVE_TIMEOUT_SECONDS)
-            If (objReply.Status = eTCPCodeProgress.eOK) Then
+            If (objReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK) Then
                 Try
-                    iResult = Val(objReply.Data(0))
+                    iResult = Val(objReply(0))
                 Catch ex As Exception
                     iResult = -1
                 End Try
                 If (iResult <> 1) Then
                     Try
-                        objResult.m_szError = objReply.Data(1)
+                        objResult.m_szError = objReply(1)
                     Catch ex As Exception
                         objResult.m_szError = String.Empty
                     End Try
                 End If
                 Try
-                    objResult.m_ePaperStatus = Val(objReply.Data(2))
+                    objResult.m_ePaperStatus = Val(objReply(2))
                 Catch ex As Exception
                     objResult.m_ePaperStatus = cTCPSession.eNumPrinterPaperStatus.eUnknown
                 End Try
@@ -172,21 +172,21 @@ Partial Public Class cTCPClient2
             ' The parallel payload sends a literal "0" in the baud-rate slot. The remaining fields
             ' follow OpenComPort's order.
             objReply = InitJob(cTCPServer2.IRCJobTypes.OpenLPTPort, szPortName & ",0," & False & "," & iSendBufferLength & "," & eHandShake & "," & iPrinterDelay & "," & iBGPS & "," & iBSWP, RECIEVE_TIMEOUT_SECONDS)
-            If (objReply.Status = eTCPCodeProgress.eOK) Then
+            If (objReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK) Then
                 Try
-                    iResult = Val(objReply.Data(0))
+                    iResult = Val(objReply(0))
                 Catch ex As Exception
                     iResult = -1
                 End Try
                 If (iResult <> 1) Then
                     Try
-                        objResult.m_szError = objReply.Data(1)
+                        objResult.m_szError = objReply(1)
                     Catch ex As Exception
                         objResult.m_szError = String.Empty
                     End Try
                 End If
                 Try
-                    objResult.m_ePaperStatus = Val(objReply.Data(2))
+                    objResult.m_ePaperStatus = Val(objReply(2))
                 Catch ex As Exception
                     objResult.m_ePaperStatus = cTCPSession.eNumPrinterPaperStatus.eUnknown
                 End Try
@@ -237,21 +237,21 @@ Partial Public Class cTCPClient2
             ' the printer delay. The paper-status and whole-packet flags move two places further
             ' on.
             objReply = InitJob(cTCPServer2.IRCJobTypes.OpenOPOSPort, szPortName & ",0," & False & "," & iSendBufferLength & "," & eHandShake & "," & iPrinterDelay & "," & bSendLogo & "," & iCodePage & "," & iBGPS & "," & iBSWP, RECIEVE_TIMEOUT_SECONDS)
-            If (objReply.Status = eTCPCodeProgress.eOK) Then
+            If (objReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK) Then
                 Try
-                    iResult = Val(objReply.Data(0))
+                    iResult = Val(objReply(0))
                 Catch ex As Exception
                     iResult = -1
                 End Try
                 If (iResult <> 1) Then
                     Try
-                        objResult.m_szError = objReply.Data(1)
+                        objResult.m_szError = objReply(1)
                     Catch ex As Exception
                         objResult.m_szError = String.Empty
                     End Try
                 End If
                 Try
-                    objResult.m_ePaperStatus = Val(objReply.Data(2))
+                    objResult.m_ePaperStatus = Val(objReply(2))
                 Catch ex As Exception
                     objResult.m_ePaperStatus = cTCPSession.eNumPrinterPaperStatus.eUnknown
                 End Try
@@ -301,24 +301,24 @@ Partial Public Class cTCPClient2
             ' lPrinterNo goes between the paper-status flag and the whole-packet flag. Those last
             ' two fields therefore sit in a different position from the OPOS payload.
             objReply = InitJob(cTCPServer2.IRCJobTypes.OpenWindowsPort, szPortName & ",0," & False & "," & iSendBufferLength & "," & eHandShake & "," & iPrinterDelay & "," & bSendLogo & "," & iCodePage & "," & iBGPS & "," & lPrinterNo & "," & iBSWP, RECIEVE_TIMEOUT_SECONDS)
-            If (objReply.Status = eTCPCodeProgress.eOK) Then
+            If (objReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK) Then
                 Try
                     ' Unlike the other open methods, this uses implicit conversion instead of Val.
                     ' A non-numeric reply throws and becomes -1 rather than 0, and a value like
                     ' "1x" is not read as 1.
-                    iResult = objReply.Data(0)
+                    iResult = objReply(0)
                 Catch ex As Exception
                     iResult = -1
                 End Try
                 If (iResult <> 1) Then
                     Try
-                        objResult.m_szError = objReply.Data(1)
+                        objResult.m_szError = objReply(1)
                     Catch ex As Exception
                         objResult.m_szError = String.Empty
                     End Try
                 End If
                 Try
-                    objResult.m_ePaperStatus = Val(objReply.Data(2))
+                    objResult.m_ePaperStatus = Val(objReply(2))
                 Catch ex As Exception
                     objResult.m_ePaperStatus = cTCPSession.eNumPrinterPaperStatus.eUnknown
                 End Try
@@ -349,10 +349,10 @@ Partial Public Class cTCPClient2
         Dim bOK As Boolean
 
         objReply = InitJob(cTCPServer2.IRCJobTypes.CloseUSBPort, String.Empty, RECIEVE_TIMEOUT_SECONDS)
-        If (objReply.Status = eTCPCodeProgress.eOK) Then
+        If (objReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK) Then
             ' Only an eOK reply whose first field is exactly "1" counts as closed. Any other text,
             ' such as "1 ", gives False.
-            If (objReply.Data(0) = "1") Then
+            If (objReply(0) = "1") Then
                 bOK = True
             Else
                 bOK = False
@@ -368,8 +368,8 @@ Partial Public Class cTCPClient2
         Dim bOK As Boolean
 
         objReply = InitJob(cTCPServer2.IRCJobTypes.CloseLPTPort, String.Empty, RECIEVE_TIMEOUT_SECONDS)
-        If (objReply.Status = eTCPCodeProgress.eOK) Then
-            If (objReply.Data(0) = "1") Then
+        If (objReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK) Then
+            If (objReply(0) = "1") Then
                 bOK = True
             Else
                 bOK = False
@@ -385,8 +385,8 @@ Partial Public Class cTCPClient2
         Dim bOK As Boolean
 
         objReply = InitJob(cTCPServer2.IRCJobTypes.CloseOPOSPort, String.Empty, RECIEVE_TIMEOUT_SECONDS)
-        If (objReply.Status = eTCPCodeProgress.eOK) Then
-            If (objReply.Data(0) = "1") Then
+        If (objReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK) Then
+            If (objReply(0) = "1") Then
                 bOK = True
             Else
                 bOK = False
@@ -401,8 +401,8 @@ Partial Public Class cTCPClient2
         Dim bOK As Boolean
 
         objReply = InitJob(cTCPServer2.IRCJobTypes.CloseWindowsPort, String.Empty, RECIEVE_TIMEOUT_SECONDS)
-        If (objReply.Status = eTCPCodeProgress.eOK) Then
-            If (objReply.Data(0) = "1") Then
+        If (objReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK) Then
+            If (objReply(0) = "1") Then
                 bOK = True
             Else
                 bOK = False
@@ -418,8 +418,8 @@ Partial Public Class cTCPClient2
         Dim bOK As Boolean
 
         objReply = InitJob(cTCPServer2.IRCJobTypes.CloseComPort, String.Empty, RECIEVE_TIMEOUT_SECONDS)
-        If (objReply.Status = eTCPCodeProgress.eOK) Then
-            If (objReply.Data(0) = "1") Then
+        If (objReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK) Then
+            If (objReply(0) = "1") Then
                 bOK = True
             Else
                 bOK = False
@@ -437,7 +437,7 @@ Partial Public Class cTCPClient2
         Dim lOffset As Integer = 0
         ' m_szAppPath is joined with no separator, so it must end with one. The file read is
         ' BACKUPTOSEND\<name>.Bin beneath it.
-        Dim szBackupFileName As String = m_szAppPath & "BACKUPTOSEND" & "\" & szFileName & ".Bin"
+        Dim szBackupFileName As String = m_szAppPath & "BackupToSend" & IO.Path.DirectorySeparatorChar & szFileName & ".Bin"
         Dim fsBackup As IO.FileStream
 
         If (IO.File.Exists(szBackupFileName)) Then
@@ -448,13 +448,13 @@ Partial Public Class cTCPClient2
                     ' lOffset is always 0 here, so the master is told to take the whole file from
                     ' the start.
                     objReply = InitJob(cTCPServer2.IRCJobTypes.SendTrackToBackup, szFileName & "," & fsBackup.Length & "," & lOffset, RECIEVE_TIMEOUT_SECONDS)
-                    If (objReply.Status = eTCPCodeProgress.eOK) Then
+                    If (objReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK) Then
                         ' The file is streamed only after the master answers "1" to the header. A
                         ' second "1" after the data is needed for True.
                         If (objReply.DataString = "1") Then
                             If (SendFileStream(fsBackup, Nothing)) Then
                                 objTrackReply = GetReply(RECIEVE_TIMEOUT_SECONDS)
-                                If (objTrackReply.Status = eTCPCodeProgress.eOK) Then
+                                If (objTrackReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK) Then
                                     If (objTrackReply.DataString = "1") Then
                                         bOK = True
                                     End If
@@ -499,14 +499,14 @@ Partial Public Class cTCPClient2
             ' from the transaction, and only after "1" is the stream sent and a second
             ' acknowledgement awaited.
             objReply = InitJob(cTCPServer2.IRCJobTypes.SendTrackToMaster, objNewTrackInfo.SendString, RECIEVE_TIMEOUT_SECONDS)
-            If (objReply.Status = eTCPCodeProgress.eOK) Then
+            If (objReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK) Then
                 Select Case (objReply.DataString)
                     Case "1" 'Send Now
                         If (SendMemoryStream(s, Nothing)) Then
                             ' This acknowledgement waits 10 seconds, not RECIEVE_TIMEOUT_SECONDS
                             ' as the other replies do.
                             objTrackReply = GetReply(10)
-                            If (objTrackReply.Status = eTCPCodeProgress.eOK) Then
+                            If (objTrackReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK) Then
                                 If (objTrackReply.DataString = "1") Then
                                     objStoreTrackResult.m_eErrorCode = cStoreTrackResult.eNumErrorCodes.eOK
                                     objStoreTrackResult.m_szError = String.Empty
@@ -574,7 +574,7 @@ Partial Public Class cTCPClient2
             objNewTrackInfo.SetTrackType(eNewType)
             objNewTrackInfo.LocalTrack = bWasLocalMode
             objReply = InitJob(cTCPServer2.IRCJobTypes.MakeTrackNextTableOrTab, objNewTrackInfo.SendString, RECIEVE_TIMEOUT_SECONDS)
-            If (objReply.Status = eTCPCodeProgress.eOK) Then
+            If (objReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK) Then
                 ' The first reply field is compared as a number here, while StoreTrack compares
                 ' the whole reply text with "1".
                 Select Case (objReply.GetDataArrayValue(0))
@@ -584,7 +584,7 @@ Partial Public Class cTCPClient2
                         objStoreTrackResult.m_lLongData = objReply.GetDataArrayValue(1)
                         If (SendMemoryStream(s, Nothing)) Then
                             objTrackReply = GetReply(RECIEVE_TIMEOUT_SECONDS)
-                            If (objTrackReply.Status = eTCPCodeProgress.eOK) Then
+                            If (objTrackReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK) Then
                                 If (objTrackReply.DataString = "1") Then
                                     objStoreTrackResult.m_eErrorCode = cStoreTrackResult.eNumErrorCodes.eOK
                                     objStoreTrackResult.m_szError = String.Empty
@@ -642,11 +642,11 @@ Partial Public Class cTCPClient2
                 ' year numbers with no leading zeros, for example day 9 of month 3 as "9" and "3".
                 ' The back-office flag goes as "True" or "False".
                 objReply = InitJob(cTCPServer2.IRCJobTypes.HandheldWriteSales, szNewFileName & Chr(2) & fsNew.Length & Chr(2) & dtBusDate.Day & Chr(2) & dtBusDate.Month & Chr(2) & dtBusDate.Year & Chr(2) & bSendToBackOffice, RECIEVE_TIMEOUT_SECONDS)
-                If (objReply.Status = eTCPCodeProgress.eOK) Then
+                If (objReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK) Then
                     If (objReply.DataString = "1") Then
                         If (SendFileStream(fsNew, Nothing)) Then
                             objTrackReply = GetReply(RECIEVE_TIMEOUT_SECONDS)
-                            If (objTrackReply.Status = eTCPCodeProgress.eOK) Then
+                            If (objTrackReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK) Then
                                 If (objTrackReply.DataString = "1") Then
                                     bOK = True
                                 End If

@@ -55,7 +55,7 @@ Partial Public Class cTCPClient2
             ' This is a two-stage exchange. The first reply says whether the server will accept
             ' the file, the file is streamed, and a second reply gives the final result. The first
             ' reply's field 1 carries the server's error text.
-            If sReply.Status = cTCPDataBuffer2.eResult.eOk Then
+            If sReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
 
                 'Send Was Successful But Did The Server Do What We Wanted ?
                 If sReply(0) = "1" Then
@@ -65,7 +65,7 @@ Partial Public Class cTCPClient2
 
                         'Got Response ?
                         sBuffer = Me.GetReply(RECIEVE_TIMEOUT_SECONDS)
-                        If sBuffer.Status = cTCPDataBuffer2.eResult.eOk Then
+                        If sBuffer.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
                             If sBuffer(0) = "1" Then
                                 objRet.m_bSent = True
                             Else
@@ -130,7 +130,7 @@ Partial Public Class cTCPClient2
             objTrackSendData.FirstClerkSoldItem = objTransaction.FirstClerkSoldItem
 
             sReply = Me.InitJob(cTCPServer2.IRCJobTypes.StoreTrackAfterUpdate, objTrackSendData.SendString, RECIEVE_TIMEOUT_SECONDS)
-            If sReply.Status = cTCPDataBuffer2.eResult.eOk Then
+            If sReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
 
                 'Send Was Successful But Did The Server Do What We Wanted ?
                 If sReply.DataString = "1" Then
@@ -140,7 +140,7 @@ Partial Public Class cTCPClient2
 
                         'Got Response ?
                         sBuffer = Me.GetReply(RECIEVE_TIMEOUT_SECONDS)
-                        If sBuffer.Status = cTCPDataBuffer2.eResult.eOk Then
+                        If sBuffer.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
                             If sBuffer.DataString = "1" Then
                                 bReturn = True
                             End If
@@ -196,7 +196,7 @@ Partial Public Class cTCPClient2
         objTrackSendData.ReleaseTrackLock = bReleaseTrackLock   'v2.15.90 ''v2.14.67
 
         sReply = Me.InitJob(cTCPServer2.IRCJobTypes.UpdateTrackInfo, objTrackSendData.SendString, RECIEVE_TIMEOUT_SECONDS)
-        If sReply.Status = cTCPDataBuffer2.eResult.eOk Then
+        If sReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
 
             'Send Was Successful But Did The Server Do What We Wanted ?
             If sReply.DataString = "1" Then
@@ -206,7 +206,7 @@ Partial Public Class cTCPClient2
 
                     'Got Response ?
                     sBuffer = Me.GetReply(RECIEVE_TIMEOUT_SECONDS)
-                    If sBuffer.Status = cTCPDataBuffer2.eResult.eOk Then
+                    If sBuffer.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
                         If sBuffer.DataString = "1" Then
                             bReturn = True
                         End If
@@ -231,7 +231,7 @@ Partial Public Class cTCPClient2
         sReply = Me.InitJob(cTCPServer2.IRCJobTypes.AnySuspendedSales, lLocation & "," & lClerkID & "," & _
                             szCurrentTrackGUID & "," & bTraining & "," & bFloatInLocationOnly, RECIEVE_TIMEOUT_SECONDS)
         ' The reply also has to be a complete packet before its text is trusted.
-        If sReply.Status = cTCPDataBuffer2.eResult.eOk AndAlso sReply.PacketComplete Then
+        If sReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK AndAlso sReply.PacketComplete Then
 
             If sReply.DataString = "1" Then
                 bReturn = True
@@ -263,7 +263,7 @@ Partial Public Class cTCPClient2
         sReply = Me.InitJob(cTCPServer2.IRCJobTypes.SubTrackFinalized, szTransID & "," & bWasLocal & "," & _
                             dTransTotal & "," & szEFTTransRef & "," & eTrackType & "," & _
                             lTrackOffset & "," & bFinalize & "," & iTransPOS, 10)
-        If sReply.Status = cTCPDataBuffer2.eResult.eOk Then
+        If sReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
 
             szResult = sReply.DataString
 
@@ -301,7 +301,7 @@ Partial Public Class cTCPClient2
         sReply = Me.InitJob(cTCPServer2.IRCJobTypes.RemoveTrack, bLogoffClerk & "," & szTransID & "," & bWasLocal & "," & _
                             dTransTotal & "," & szEFTTransRef & "," & eTrackType & "," & _
                             lTrackOffset & "," & bFinalize, 10)
-        If sReply.Status = cTCPDataBuffer2.eResult.eOk Then
+        If sReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
 
             szResult = sReply.DataString
 
@@ -335,7 +335,7 @@ Partial Public Class cTCPClient2
         Dim szResult As String
 
         sReply = Me.InitJob(cTCPServer2.IRCJobTypes.DeleteTrack, szTransID, RECIEVE_TIMEOUT_SECONDS)
-        If sReply.Status = cTCPDataBuffer2.eResult.eOk Then
+        If sReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
 
             'Got Response ?
             szResult = sReply.DataString
@@ -375,7 +375,7 @@ Partial Public Class cTCPClient2
 
         'v2.14.67
         sReply = Me.InitJob(cTCPServer2.IRCJobTypes.RemoveTrack, bClerkAlsoRemoved & "," & szTrackName, RECIEVE_TIMEOUT_SECONDS)
-        If (sReply.Status = cTCPDataBuffer2.eResult.eOk) AndAlso _
+        If (sReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK) AndAlso _
              (sReply.DataString = "1") Then
             Return True
         Else
@@ -390,7 +390,7 @@ Partial Public Class cTCPClient2
 
         'v2.14.67
         sReply = Me.InitJob(cTCPServer2.IRCJobTypes.RemoveBackupTrack, szFileName, RECIEVE_TIMEOUT_SECONDS)
-        If (sReply.Status = cTCPDataBuffer2.eResult.eOk) AndAlso _
+        If (sReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK) AndAlso _
              (sReply.DataString = "1") Then
             Return True
         Else
@@ -557,7 +557,7 @@ Partial Public Class cTCPClient2
                     dtNowDate.Minute & "," & _
                     dtNowDate.Second, RECIEVE_TIMEOUT_SECONDS)
 
-        If sReply.Status = cTCPDataBuffer2.eResult.eOk Then
+        If sReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
 
             'Got Response ?
             objReturn.DecodeReplyString(sReply.DataString)
@@ -578,7 +578,7 @@ Partial Public Class cTCPClient2
         Dim objReturn As New EposDatabase.cTimeAttendanceRec
 
         sReply = Me.InitJob(cTCPServer2.IRCJobTypes.TAStatus, iClerkID & "," & dHoursTolerance, RECIEVE_TIMEOUT_SECONDS)
-        If sReply.Status = cTCPDataBuffer2.eResult.eOk Then
+        If sReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
 
             'Got Response ?
             objReturn.DecodeReplyString(sReply.DataString)
@@ -604,7 +604,7 @@ Partial Public Class cTCPClient2
 
         ' The field order here is ID, then day, month, year, hour, minute.
         sReply = Me.InitJob(cTCPServer2.IRCJobTypes.TaLogoffByID, lDatabaseID & "," & iDay & "," & iMonth & "," & iYear & "," & iHour & "," & iMin, RECIEVE_TIMEOUT_SECONDS)
-        If sReply.Status = cTCPDataBuffer2.eResult.eOk Then
+        If sReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
 
             'Got Response ?
             objReturn.DecodeReplyString(sReply.DataString)
@@ -641,7 +641,7 @@ Partial Public Class cTCPClient2
 
         ' A clerk ID of 0 is sent when no current clerk is given.
         sReply = Me.InitJob(cTCPServer2.IRCJobTypes.MoveTrack, szSourceTrackGUID & ch & lToOffset & ch & lClerkID, RECIEVE_TIMEOUT_SECONDS)
-        If sReply.Status = cTCPDataBuffer2.eResult.eOk Then
+        If sReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
 
             'Got Response ?
             Try
@@ -661,7 +661,7 @@ Partial Public Class cTCPClient2
                     objTransResult.szSentToKVs = sReply(4)
                     objTransResult.szFileName = sReply(5)
                     objTransResult.lFileSize = sReply.GetDataArrayValue(6)
-                    If Not IsPlainFileName(objTransResult.szFileName) Then
+                    If Not IsPlainFileName(objTransResult.szFileName, False) Then
                         objTransResult.eReturn = cTCPClient2.eNumTrackResultReturnCodes.CommsError
                         objTransResult.szError = "Invalid File Name"
                     End If
@@ -731,7 +731,7 @@ Partial Public Class cTCPClient2
                         ' This GetReply overload writes lFileSize incoming bytes into fs.
                         ' SendData(String.Empty) above is the signal for the server to start
                         ' sending.
-                        If Me.GetReply(fs, objTransResult.lFileSize, RECIEVE_TIMEOUT_SECONDS).Status = cTCPDataBuffer2.eResult.eOk Then
+                        If Me.GetReply(fs, objTransResult.lFileSize, RECIEVE_TIMEOUT_SECONDS).Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
                             bOK = True
                         Else
                             bOK = False
@@ -793,21 +793,5 @@ Partial Public Class cTCPClient2
 
     End Function
 
-    ''' <summary>
-    ''' Returns True only for a non-empty name with no directory part and no invalid file-name
-    ''' characters. For example, "..\x" fails because GetFileName returns "x". An exception from
-    ''' Path is treated as not plain.
-    ''' </summary>
-    Private Shared Function IsPlainFileName(szName As String) As Boolean
-
-        If String.IsNullOrEmpty(szName) Then Return False
-        Try
-            Return Path.GetFileName(szName) = szName AndAlso _
-                   szName.IndexOfAny(Path.GetInvalidFileNameChars()) < 0
-        Catch ex As Exception
-            Return False
-        End Try
-
-    End Function
 
 End Class

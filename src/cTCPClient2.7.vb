@@ -177,7 +177,7 @@ Partial Public Class cTCPClient2
                             ChrW(31) & szPrevTransGUID &
                             ChrW(31) & lMaxBillNo, 10)
 
-        If objSlave.Status = cTCPDataBuffer2.enumStatusTypes.None Then
+        If objSlave.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
             Dim iResult As Integer
             Try
                 ' Val gives 0 for a non-numeric first field, and an empty DataArray throws, giving
@@ -255,7 +255,7 @@ Partial Public Class cTCPClient2
                     ' With lExpectedSize above 0 the received bytes go into fs. Each wait for
                     ' bytes is limited to 4 seconds.
                     objRecieve = GetReply(fs, lExpectedSize, 4)
-                    If objRecieve.Status <> cTCPDataBuffer2.enumStatusTypes.None Then
+                    If objRecieve.Status <> cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
                         cLog.Log(m_szAppPath, cLog.eLogType.Comms, "OpenTrack GetReplyForFile Status: " & objRecieve.Status)
                         objResult.eReturn = eNumTrackResultReturnCodes.CommsError
                         objResult.szError = "Failed To Get Data From " & m_objClientSocket.ConnectedIP & vbNewLine & objRecieve.ErrorMessage
@@ -269,7 +269,7 @@ Partial Public Class cTCPClient2
                 cUtilities.CloseFileStream(fs)
 
                 If objRecieve IsNot Nothing Then
-                    If objRecieve.Status = cTCPDataBuffer2.enumStatusTypes.None Then
+                    If objRecieve.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
                         Dim szErr As String = String.Empty
                         Dim szSerial As String = String.Empty
                         ' The master gets "1" only when the file deserialized, otherwise "0". The
@@ -686,7 +686,7 @@ Partial Public Class cTCPClient2
             'timeout?
             If m_objClientSocket.Available < 1 Then
                 'timeout....
-                If Result.Status <> cTCPDataBuffer2.enumStatusTypes.None Then
+                If Result.Status <> cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
                     Exit While
                 End If
                 Result.Status = cTCPDataBuffer2.enumStatusTypes.TIMEOUT
@@ -754,7 +754,7 @@ Partial Public Class cTCPClient2
             If DataTransmit(sb.ToString, cTCPServer2.PacketTypes.INITJOB) Then
                 'get reply for job
                 RecievedData = GetReply(lTimeOut)
-                If RecievedData.Status <> cTCPDataBuffer2.enumStatusTypes.None Then
+                If RecievedData.Status <> cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
                     cLog.Log(m_szAppPath, cLog.eLogType.Comms, "InitJob RecievedData.Status = " & RecievedData.Status & " Job: " & eJob)
                 End If
             Else
@@ -810,7 +810,7 @@ Partial Public Class cTCPClient2
             If DataTransmit(sb.ToString, cTCPServer2.PacketTypes.INITJOB) Then
                 'get reply for job
                 RecievedData = GetReply(lTimeOut)
-                If RecievedData.Status <> cTCPDataBuffer2.enumStatusTypes.None Then
+                If RecievedData.Status <> cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
                     cLog.Log(m_szAppPath, cLog.eLogType.Comms, "InitJob RecievedData.Status = " & RecievedData.Status & " Job: " & eJob)
                 End If
             Else

@@ -26,9 +26,6 @@ Partial Public Class cTCPClient2
         NotMasterTerminal
     End Enum
 
-    Private Delegate Sub DelegateUpdateControlText(ByVal objControl As System.Windows.Forms.Control, ByVal szText As String)
-
-    Private Delegate Sub DelegateUpdateProgressBar(ByVal objControl As System.Windows.Forms.ProgressBar, ByVal iVal As Integer)
 
     '============================ UDT s ======================================================
 

@@ -289,7 +289,7 @@ Partial Public Class cTCPClient2
                     ' Item 0 is "1" only when the master has opened the report file. Item 2
                     ' then holds its size in bytes, which GetReply uses to know when the
                     ' transfer is complete.
-                    If objSendData.Item(0) = "1" Then
+                    If objSendData(0) = "1" Then
                         lFilesize = objSendData.GetDataArrayValue(2)
                         If Me.SendData(String.Empty) Then
                             oRecievedata = GetReply(objFileStream, lFilesize, RECIEVE_TIMEOUT_SECONDS)
@@ -389,7 +389,7 @@ Partial Public Class cTCPClient2
         ' The name is day, month, session and ECR number, each padded to at least two digits,
         ' followed by the report string as the extension. For example, day 7, month 3, session
         ' 1, ECR 4 and report "R12" give "07030104.R12".
-        szFileName = szReportFolder & "\" & dtSLBusDate.Day.ToString.PadLeft(2, "0") & dtSLBusDate.Month.ToString.PadLeft(2, "0") & lSessionNo.ToString.PadLeft(2, "0") & objEcr.EcrNo.ToString.PadLeft(2, "0") & "." & szReport
+        szFileName = szReportFolder & IO.Path.DirectorySeparatorChar & dtSLBusDate.Day.ToString.PadLeft(2, "0") & dtSLBusDate.Month.ToString.PadLeft(2, "0") & lSessionNo.ToString.PadLeft(2, "0") & objEcr.EcrNo.ToString.PadLeft(2, "0") & "." & szReport
 
         objFileStream = cUtilities.CreateFileStream(szFileName)
         Dim eReportNo As cReportTotals.eNumReports = Nothing
@@ -400,7 +400,7 @@ Partial Public Class cTCPClient2
 
             objSendData = Me.InitJob(cTCPServer2.IRCJobTypes.BackOfficeGetSalesData, CInt(eReportNo) & "," & dtSLBusDate.Day & "," & dtSLBusDate.Month & "," & dtSLBusDate.Year, RECIEVE_TIMEOUT_SECONDS)
             If objSendData.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
-                If objSendData.Item(0) = "1" Then
+                If objSendData(0) = "1" Then
                     lFileSize = objSendData.GetDataArrayValue(2)
                     If Me.SendData(String.Empty) Then
                         oRecievedata = Me.GetReply(objFileStream, lFileSize, RECIEVE_TIMEOUT_SECONDS)
@@ -560,7 +560,7 @@ Partial Public Class cTCPClient2
         objSendData = Me.InitJob(cTCPServer2.IRCJobTypes.GetTrackForUpdate, objCurrentClerk.ClerkID & ASCII.US & szTransGUID & ASCII.US, 10)
         If objSendData.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
             Try
-                lReturnNo = Val(objSendData.Item(0))
+                lReturnNo = Val(objSendData(0))
             Catch ex As Exception
                 lReturnNo = -1
             End Try
@@ -578,18 +578,18 @@ Partial Public Class cTCPClient2
 
                     objReturn.LockedOnEcr = CInt(objSendData.GetDataArrayValue(1))
                     objReturn.LockedToClerk = objSendData.GetDataArrayValue(2)
-                    objReturn.szError = objSendData.Item(3)
+                    objReturn.szError = objSendData(3)
                     If objSendData.DataArray.Length > 4 Then objReturn.TrackLockedToClerk = objSendData.GetDataArrayValue(4)
                     If objSendData.DataArray.Length > 5 Then objReturn.EFTLockedOnECR = objSendData.GetDataArrayValue(5)
                     If objSendData.DataArray.Length <= 6 Then Exit Select
 
-                    objReturn.szFileName = objSendData.Item(6)
+                    objReturn.szFileName = objSendData(6)
                 Case 2
                     objReturn.eReturn = eNumTrackResultReturnCodes.TrackOK
-                    objReturn.szFileName = objSendData.Item(1)
+                    objReturn.szFileName = objSendData(1)
                     objReturn.lFileSize = objSendData.GetDataArrayValue(2)
-                    objReturn.bHasASuspendedSale = objSendData.Item(3)
-                    objReturn.bNewTransCreated = objSendData.Item(4)
+                    objReturn.bHasASuspendedSale = objSendData(3)
+                    objReturn.bNewTransCreated = objSendData(4)
                     objReturn.lItemsOnTrack = objSendData.GetDataArrayValue(5)
                 Case 3
                     objReturn.eReturn = eNumTrackResultReturnCodes.MultiEntrys
@@ -668,13 +668,18 @@ Partial Public Class cTCPClient2
     ''' <summary>
     ''' Rejects any name holding characters that Path.GetInvalidFileNameChars lists, which on
     ''' Windows includes both slash characters. It also rejects any name that Path.GetFileName
-    ''' would shorten. For example "a\b" is refused and "Track01" is accepted. Empty or Nothing
-    ''' returns True.
+    ''' would shorten, and "." and "..". For example "a\b" is refused and "Track01" is accepted.
+    ''' Empty or Nothing returns bAllowEmpty; an exception from Path is treated as not plain.
     ''' </summary>
-    Private Shared Function IsPlainFileName(ByVal szName As String) As Boolean
-        If String.IsNullOrEmpty(szName) Then Return True
-        If szName.IndexOfAny(System.IO.Path.GetInvalidFileNameChars()) >= 0 Then Return False
-        Return System.IO.Path.GetFileName(szName) = szName
+    Private Shared Function IsPlainFileName(ByVal szName As String, Optional ByVal bAllowEmpty As Boolean = True) As Boolean
+        If String.IsNullOrEmpty(szName) Then Return bAllowEmpty
+        Try
+            If szName.IndexOfAny(System.IO.Path.GetInvalidFileNameChars()) >= 0 Then Return False
+            If szName = "." OrElse szName = ".." Then Return False
+            Return System.IO.Path.GetFileName(szName) = szName
+        Catch ex As Exception
+            Return False
+        End Try
     End Function
 
     Public Function SetTrackOwner(ByVal objTrackRec As cTrackMasterRec, ByVal iNewOwner As Integer) As cSetTrackOwnerResult

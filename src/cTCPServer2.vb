@@ -242,6 +242,7 @@ Public Class cTCPServer2
 
     Public Const ENDMARKER As Integer = &HFF
     Public Const SEPERATOR As Integer = &HA
+    Public Const SEPERATOR_STRING As String = vbLf
 
     Private m_Listener As Net.Sockets.TcpListener = Nothing
     Private m_ListenThread As System.Threading.Thread

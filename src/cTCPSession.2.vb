@@ -396,12 +396,132 @@ Partial Public Class cTCPSession
     End Property
 
     Private Sub OnTrackUpdate(iEcrNo As Integer, szFileName As String, eJob As cTCPServer2.IRCJobTypes)
-
+        RaiseEvent OnTrackUpdated(Me, New cTCPServer2.TrackUpdatedEventArgs(iEcrNo, szFileName, eJob))
     End Sub
 
     Private Sub OnKioskOrderUpdate(iEcrNo As Integer, szKioskOrderRef As String, szKioskID As String, iStatus As Integer)
-
+        RaiseEvent OnKioskOrderUpdated(Me, New cTCPServer2.KioskOrderUpdatedEventArgs(iEcrNo, szKioskOrderRef, szKioskID, iStatus))
     End Sub
+
+    ''' <summary>
+    ''' The session's worker. Reads packets until the client disconnects: a PINGBACK is answered, an
+    ''' INITJOB or INKVJOB packet sets who is asking and runs its job. A job the session does not
+    ''' handle, a timeout or a lost client ends the session. Always ends in CloseConnection.
+    ''' </summary>
+    Private Sub DoWork()
+        Dim bWasTimeOut As Boolean = False
+        m_lThreadID = Thread.CurrentThread.ManagedThreadId
+        m_szClientIP = ClientIP
+        Try
+            Do
+                Dim objBuffer As New cTCPDataBuffer2(Nothing, -1)
+                GetClientPacket(objBuffer, m_iJobPacketNo)
+                If objBuffer.Status <> cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
+                    bWasTimeOut = (objBuffer.Status = cTCPDataBuffer2.enumStatusTypes.TIMEOUT)
+                    Exit Do
+                End If
+                m_eCurrentPktType = objBuffer.PacketType
+                If m_eCurrentPktType = cTCPDataBuffer2.ePacketType.eDisconnect Then Exit Do
+                If m_eCurrentPktType = cTCPDataBuffer2.ePacketType.ePingBack Then
+                    SendReply(String.Empty)
+                ElseIf m_eCurrentPktType = cTCPDataBuffer2.ePacketType.eInitPacket Then
+                    m_iEcrNo = objBuffer.FromEcr
+                    m_szEcrName = objBuffer.EcrName
+                    m_lVlan = objBuffer.VLan
+                    Dim bHandled As Boolean
+                    If objBuffer.isKVInitPacket Then
+                        m_eCurrentJob = cTCPServer2.IRCJobTypes.PosLinkKV
+                        bHandled = DoKVJob(objBuffer)
+                    Else
+                        m_eCurrentJob = objBuffer.JobCode
+                        If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "Job: " & m_eCurrentJob.ToString & " From: " & m_szEcrName))
+                        bHandled = DoJob(objBuffer)
+                    End If
+                    If Not bHandled Then
+                        If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "Job Not Handled: " & objBuffer.JobCode))
+                        Exit Do
+                    End If
+                Else
+                    If Not DoDataPacket(objBuffer) Then Exit Do
+                End If
+            Loop
+        Catch ex As Exception
+            If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "DoWork Exception: " & ex.Message))
+        End Try
+        CloseConnection(bWasTimeOut)
+    End Sub
+
+    ''' <summary>
+    ''' Runs the job that an INITJOB packet names. False when this session does not handle it.
+    ''' </summary>
+    Private Function DoJob(ByVal objBuffer As cTCPDataBuffer2) As Boolean
+        Select Case m_eCurrentJob
+            ' Terminal, clock and jobs on all tills
+            Case cTCPServer2.IRCJobTypes.IsMasterTerminal
+                SendReply(If(m_objThisEcr IsNot Nothing AndAlso m_objThisEcr.IsMaster, "1", "0"))
+            Case cTCPServer2.IRCJobTypes.InitThisTerminal
+                Dim szErr As String = String.Empty
+                If cGlobal.InitThisEcr(m_szAppPath, szErr) Then
+                    SendReply("1")
+                Else
+                    SendReply("0" & vbLf & If(szErr = String.Empty, "Cannot Find Terminal Configuration", szErr))
+                End If
+            Case cTCPServer2.IRCJobTypes.GetDateAndTime
+                Dim dtNow As Date = Date.Now
+                SendReply(dtNow.Day & "," & dtNow.Month & "," & dtNow.Year & "," & dtNow.Hour & "," & dtNow.Minute & "," & dtNow.Second & "," & dtNow.Millisecond)
+            Case cTCPServer2.IRCJobTypes.SetDateAndTime
+                SendReply(If(SetDateAndTime(objBuffer.JobData), "1", "0"))
+            Case cTCPServer2.IRCJobTypes.SetTableEnabledDisabled
+                If m_bEnableOnPacketEvent Then
+                    RaiseEvent OnPacketsRecieved(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, String.Empty, Me, New ArrayList({objBuffer}), m_szClientIP, m_eCurrentJob, False, Me.SessionGUID, m_Client))
+                End If
+                SendReply("1")
+            ' Bills
+            ' Bills II
+            ' Backup bills and numbers
+            ' Clerks
+            ' Reports, receipts and sales data
+            ' Printer ports
+            ' Files, images and program data
+            ' Hospitality and kitchen video
+            Case Else
+                Return False
+        End Select
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Runs the kitchen-video job that an INKVJOB packet names. False when this session does not handle it.
+    ''' </summary>
+    Private Function DoKVJob(ByVal objBuffer As cTCPDataBuffer2) As Boolean
+        Select Case objBuffer.KVJobCode
+            Case Else
+                Return False
+        End Select
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' A data packet outside a job start: only a job that keeps the session open takes one. False
+    ''' ends the session.
+    ''' </summary>
+    Private Function DoDataPacket(ByVal objBuffer As cTCPDataBuffer2) As Boolean
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' Sets this till's clock from "hour,minute,second,day,month,year" through DeviceDateTime.
+    ''' </summary>
+    Private Function SetDateAndTime(ByVal szDateTime As String) As Boolean
+        Dim arrParts() As String = szDateTime.Split(","c)
+        If arrParts.Length <> 6 Then Return False
+        Try
+            Dim dtNew As New Date(CInt(arrParts(5)), CInt(arrParts(4)), CInt(arrParts(3)), CInt(arrParts(0)), CInt(arrParts(1)), CInt(arrParts(2)))
+            Return New DeviceDateTime().SetDeviceTime(m_szAppPath, dtNew, "cTCPSession.SetDateAndTime")
+        Catch ex As Exception
+            Return False
+        End Try
+    End Function
 
     Private Sub GetClientPacket(ByRef objBuffer As cTCPDataBuffer2, ByRef iPacketNo As Integer, Optional iTimeOutSecs As Integer = 0)
         ' Sleeps 100 between byte checks
@@ -521,7 +641,7 @@ Partial Public Class cTCPSession
 
                 ' The beep is skipped while no job has been set, such as before the first packet
                 ' identifies one.
-                If m_eCurrentJob <> cTCPServer2.IRCJobTypes.None Then
+                If m_eCurrentJob <> cTCPServer2.IRCJobTypes.NoJobSpecified Then
                     ErrorBeep()
                 End If
                 If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "Failed To Get Bytes - TimeOut In GetClientPacket Total Bytes Read = " & iTotalBytesRead))

@@ -6,8 +6,6 @@ Imports EposDatabase
 
 Partial Public Class cTCPSession
 
-    'Attributes
-    Public Event StatusEvent As StatusEventHandler
 
 
     ''' <summary>
@@ -273,7 +271,7 @@ Partial Public Class cTCPSession
             If szEFTRef.Length > 0 Then
 
                 If m_bWantStatusEvents = True Then
-                    RaiseEvent StatusEvent(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, 0, cTCPServer2.IRCJobTypes.NoJobSpecified, m_szClientIP, "HandleEFTRefComplete" & " Ref: " & szEFTRef & " Val: " & dFinalValue))
+                    RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, 0, cTCPServer2.IRCJobTypes.NoJobSpecified, m_szClientIP, "HandleEFTRefComplete" & " Ref: " & szEFTRef & " Val: " & dFinalValue))
                 End If
 
 
@@ -284,7 +282,7 @@ Partial Public Class cTCPSession
                 bRet = objComp.AddFinal(szEFTRef, dFinalValue)
                 CType(objComp, cRecordset).Close()
                 If m_bWantStatusEvents = True Then
-                    RaiseEvent StatusEvent(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, 0, cTCPServer2.IRCJobTypes.NoJobSpecified, m_szClientIP, "Out HandleEFTRefComplete" & " Ref: " & szEFTRef & " Val: " & dFinalValue & " Result: " & bRet))
+                    RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, 0, cTCPServer2.IRCJobTypes.NoJobSpecified, m_szClientIP, "Out HandleEFTRefComplete" & " Ref: " & szEFTRef & " Val: " & dFinalValue & " Result: " & bRet))
                 End If
 
             End If

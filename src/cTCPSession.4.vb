@@ -659,7 +659,7 @@ Partial Public Class cTCPSession
     Dim Prog_Update_File As String = String.Empty
     Dim szNewLocation As String = String.Empty
     Dim szFile As String
-    Dim szCopyFrom As String = szAppPath & "ProgUpdateFiles\"
+    Dim szCopyFrom As String = szAppPath & "ProgUpdateFiles" & IO.Path.DirectorySeparatorChar
     Dim szCopyTo As String = String.Empty
     For Each szFile In arrFiles
       szCopyTo = System.IO.Path.GetFileName(szFile)

@@ -386,7 +386,7 @@ Partial Public Class cTCPSession
                     ' m_szAppPath must end with a separator. The stored and replied file name is
                     ' the GUID alone, and the folder and ".Bin" are added again when the file is
                     ' opened, so both places must build the path the same way.
-                    Dim szNewTrackFile As String = m_szAppPath & "TRACKMASTER\" & cNewTrack.TransactionGUID & ".Bin"
+                    Dim szNewTrackFile As String = m_szAppPath & "TrackMaster" & IO.Path.DirectorySeparatorChar & cNewTrack.TransactionGUID & ".Bin"
 
                     ' Set Originating Ecr In New Track
                     If Not cGlobal.gblThisEcr Is Nothing Then
@@ -560,7 +560,7 @@ Partial Public Class cTCPSession
 
                     ' Create New Track
                     Dim cNewTrack As New EposDatabase.cTransaction(eTrackType, lCurrentOffset, lClerkNo, m_iEcrNo, bTraining, lThisEcr, False, 0)
-                    Dim szNewTrackFile As String = m_szAppPath & "TRACKMASTER\" & cNewTrack.TransactionGUID & ".Bin"
+                    Dim szNewTrackFile As String = m_szAppPath & "TrackMaster" & IO.Path.DirectorySeparatorChar & cNewTrack.TransactionGUID & ".Bin"
 
                     ' New Track Flag
                     bNewTrack = True
@@ -607,7 +607,7 @@ Partial Public Class cTCPSession
         ' On success the stream stays open in m_fs after this method returns. Its length is sent
         ' to the till as the file size.
         If szError.Length = 0 Then
-            Dim szFileName As String = m_szAppPath & "TRACKMASTER\" & szTrackFileName & ".Bin"
+            Dim szFileName As String = m_szAppPath & "TrackMaster" & IO.Path.DirectorySeparatorChar & szTrackFileName & ".Bin"
             m_fs = EposDatabase.cUtilities.OpenFileStream(szFileName)
             If Not m_fs Is Nothing Then
                 lSize = m_fs.Length

@@ -337,7 +337,7 @@ Public Class cUDPSender
                                     ' till number padded to three digits, so till 7 uses
                                     ' FailedTCP\007. m_szAppPath must end with a path separator
                                     ' because names are appended to it directly.
-                                    Dim arrFiles As ArrayList = cUtilities.GetFiles(m_szAppPath & "FailedTCP\" & objEcr.EcrNo.ToString.PadLeft(3, "0"), "*.txt", clsCompareFileInfo.eSortOrder.DateCreated)
+                                    Dim arrFiles As ArrayList = cUtilities.GetFiles(m_szAppPath & "FailedTCP" & IO.Path.DirectorySeparatorChar & objEcr.EcrNo.ToString.PadLeft(3, "0"), "*.txt", clsCompareFileInfo.eSortOrder.DateCreated)
                                     ' If earlier sends to this terminal are still queued on disk,
                                     ' the new job is queued behind them instead of being sent
                                     ' ahead of them.
@@ -400,7 +400,7 @@ Public Class cUDPSender
 
         cLog.Log(m_szAppPath, m_eLogType, "LogForResend For Ecr: " & iTillNo & " Data: " & m_szData)
 
-        Dim szFolder As String = m_szAppPath & "FailedTCP\" & iTillNo.ToString.PadLeft(3, "0")
+        Dim szFolder As String = m_szAppPath & "FailedTCP" & IO.Path.DirectorySeparatorChar & iTillNo.ToString.PadLeft(3, "0")
         ' The name starts with the job code as a number, which SendFailedFiles reads back from the
         ' text before the first dash. For example, eIRCSetPluStock gives 9-<guid>.txt.
         Dim szFile As String = m_eJobCode & "-" & Guid.NewGuid.ToString
@@ -408,11 +408,11 @@ Public Class cUDPSender
         ' The file is written under a .{d} name and renamed to .txt only once closed, so a scan
         ' for *.txt never picks up a half-written file. If the writer cannot be opened, nothing is
         ' saved.
-        Dim objSW As StreamWriter = cUtilities.OpenStreamWriter(szFolder & "\" & szFile & ".{d}", False, False)
+        Dim objSW As StreamWriter = cUtilities.OpenStreamWriter(szFolder & IO.Path.DirectorySeparatorChar & szFile & ".{d}", False, False)
         If objSW IsNot Nothing Then
             objSW.Write(m_szData)
             cUtilities.CloseStreamWriter(objSW)
-            cUtilities.MoveFileEx(szFolder & "\" & szFile & ".{d}", szFolder & "\" & szFile & ".txt")
+            cUtilities.MoveFileEx(szFolder & IO.Path.DirectorySeparatorChar & szFile & ".{d}", szFolder & IO.Path.DirectorySeparatorChar & szFile & ".txt")
         End If
 
     End Sub
@@ -758,7 +758,7 @@ Public Class cUDPSender
                 If lLongVal > 0 AndAlso SendData(m_eJobCode, m_szData, szIP) Then
                     m_objJobResponse = GetReply(2)
                     If m_objJobResponse IsNot Nothing Then
-                        If m_objJobResponse.Status = cUDPDataBuffer2.enumStatusTypes.OK Then
+                        If m_objJobResponse.Status = cUDPDataBuffer2.enumStatusTypes.PACKETOK Then
                             Dim objEcr As cECRRec = New cECRRec
                             objEcr.DecodePacket(m_objJobResponse.DataArray)
                             If objEcr.EcrNo = lLongVal Then
@@ -899,7 +899,7 @@ Public Class cUDPSender
                     m_objJobResponse = GetReply(30)
                     ' GetReply never returns Nothing; a timeout shows as TIMEOUT status. This
                     ' check therefore returns False when no reply arrives within 30 seconds.
-                    If m_objJobResponse.Status = cUDPDataBuffer2.enumStatusTypes.OK Then
+                    If m_objJobResponse.Status = cUDPDataBuffer2.enumStatusTypes.PACKETOK Then
                         Return True
                     End If
                 End If
@@ -938,7 +938,7 @@ Public Class cUDPSender
             Case eIRCJobTypes.eLocalRecache
                 If SendData(m_eJobCode, m_szData, szIP) Then
                     m_objJobResponse = GetReply(6)
-                    If m_objJobResponse.Status = cUDPDataBuffer2.enumStatusTypes.OK Then
+                    If m_objJobResponse.Status = cUDPDataBuffer2.enumStatusTypes.PACKETOK Then
                         Return True
                     End If
                 End If
@@ -947,7 +947,7 @@ Public Class cUDPSender
             Case eIRCJobTypes.eSetSessionNo
                 If SendData(m_eJobCode, m_szData, szIP) Then
                     m_objJobResponse = GetReply(6)
-                    If m_objJobResponse.Status = cUDPDataBuffer2.enumStatusTypes.OK Then
+                    If m_objJobResponse.Status = cUDPDataBuffer2.enumStatusTypes.PACKETOK Then
                         Return True
                     End If
                 End If
@@ -956,7 +956,7 @@ Public Class cUDPSender
             Case eIRCJobTypes.eSendMessage
                 If SendData(m_eJobCode, m_szData, szIP) Then
                     m_objJobResponse = GetReply(6)
-                    If m_objJobResponse.Status = cUDPDataBuffer2.enumStatusTypes.OK Then
+                    If m_objJobResponse.Status = cUDPDataBuffer2.enumStatusTypes.PACKETOK Then
                         Return True
                     End If
                 End If
@@ -965,7 +965,7 @@ Public Class cUDPSender
             Case eIRCJobTypes.eReadBioTemplates
                 If SendData(m_eJobCode, m_szData, szIP) Then
                     m_objJobResponse = GetReply(6)
-                    If m_objJobResponse.Status = cUDPDataBuffer2.enumStatusTypes.OK Then
+                    If m_objJobResponse.Status = cUDPDataBuffer2.enumStatusTypes.PACKETOK Then
                         Return True
                     End If
                 End If
@@ -974,7 +974,7 @@ Public Class cUDPSender
             Case eIRCJobTypes.eReadBackgroundImages
                 If SendData(m_eJobCode, m_szData, szIP) Then
                     m_objJobResponse = GetReply(6)
-                    If m_objJobResponse.Status = cUDPDataBuffer2.enumStatusTypes.OK Then
+                    If m_objJobResponse.Status = cUDPDataBuffer2.enumStatusTypes.PACKETOK Then
                         Return True
                     End If
                 End If
@@ -983,7 +983,7 @@ Public Class cUDPSender
             Case eIRCJobTypes.eRemoteLogoffClerk
                 If SendData(m_eJobCode, m_szData, szIP) Then
                     m_objJobResponse = GetReply(6)
-                    If m_objJobResponse.Status = cUDPDataBuffer2.enumStatusTypes.OK Then
+                    If m_objJobResponse.Status = cUDPDataBuffer2.enumStatusTypes.PACKETOK Then
                         Return True
                     End If
                 End If

@@ -89,12 +89,12 @@ Public Class cSendRemoveBackupTrack
     Private Sub SendbackupTrack()
         SyncLock (m_BackupSendLock)
             Try
-                If (System.IO.File.Exists(m_szAppPath & "TrackMaster\" & m_szFile & ".Bin")) Then
+                If (System.IO.File.Exists(m_szAppPath & "TrackMaster" & IO.Path.DirectorySeparatorChar & m_szFile & ".Bin")) Then
                     ' Peers are sent a copy in BackupToSend, not the live TrackMaster file. If
                     ' the copy fails, nothing is sent.
-                    If (cUtilities.CopyFile(m_szAppPath & "TrackMaster\" & m_szFile & ".Bin",
-                                         m_szAppPath & "BackupToSend\" & m_szFile & ".Bin")) Then
-                        Dim szBackupTrack = m_szAppPath & "BackupToSend\" & m_szFile & ".Bin"
+                    If (cUtilities.CopyFile(m_szAppPath & "TrackMaster" & IO.Path.DirectorySeparatorChar & m_szFile & ".Bin",
+                                         m_szAppPath & "BackupToSend" & IO.Path.DirectorySeparatorChar & m_szFile & ".Bin")) Then
+                        Dim szBackupTrack = m_szAppPath & "BackupToSend" & IO.Path.DirectorySeparatorChar & m_szFile & ".Bin"
 
                         Dim adoIRC As New cIRCFile
                         Dim IRCRec As New EposDatabase.cECRRec
@@ -195,9 +195,9 @@ Public Class cSendRemoveBackupTrack
                                     trackFile = adoTrackMaster.StringValue("TrackFileName")
                                     If (trackFile.Length > 0) Then
                                         ' copy file down to backup to Send Folder
-                                        tmp = m_szAppPath & "BackupToSend\" & trackFile & ".Bin"
-                                        If (System.IO.File.Exists((m_szAppPath + "TrackMaster\" + trackFile + ".Bin"))) Then
-                                            bOk = cUtilities.CopyFile(m_szAppPath + "TrackMaster\" + trackFile + ".Bin", tmp)
+                                        tmp = m_szAppPath & "BackupToSend" & IO.Path.DirectorySeparatorChar & trackFile & ".Bin"
+                                        If (System.IO.File.Exists((m_szAppPath + "TrackMaster" + IO.Path.DirectorySeparatorChar + trackFile + ".Bin"))) Then
+                                            bOk = cUtilities.CopyFile(m_szAppPath + "TrackMaster" + IO.Path.DirectorySeparatorChar + trackFile + ".Bin", tmp)
                                         Else
                                             bOk = False
                                         End If
@@ -232,9 +232,9 @@ Public Class cSendRemoveBackupTrack
                                                             ' Each peer must clear all of its backup tracks
                                                             ' before receiving the new set. If that job fails,
                                                             ' nothing is sent to that peer.
-                                                            If (tcpClient.InitJob(cTCPServer2.IRCJobTypes.RemoveAllBackupTracks, String.Empty, CLng(30)).Status = cSock2.eJOBStatus.SUCCESS) Then
+                                                            If (tcpClient.InitJob(cTCPServer2.IRCJobTypes.RemoveAllBackupTracks, String.Empty, CLng(30)).Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK) Then
                                                                 For Each tr As String In arrMasterTracks
-                                                                    tmp = m_szAppPath & "BackupToSend\" & tr & ".Bin"
+                                                                    tmp = m_szAppPath & "BackupToSend" & IO.Path.DirectorySeparatorChar & tr & ".Bin"
                                                                     If (System.IO.File.Exists((tmp))) Then
                                                                         tcpClient.SendBackupTrack(tr)
                                                                     End If
@@ -258,7 +258,7 @@ Public Class cSendRemoveBackupTrack
 
                                 ' Finished with the files - Delete them
                                 For Each tr As String In arrMasterTracks
-                                    tmp = m_szAppPath & "BackupToSend\" & tr & ".Bin"
+                                    tmp = m_szAppPath & "BackupToSend" & IO.Path.DirectorySeparatorChar & tr & ".Bin"
                                     Call cUtilities.DeleteFile(tmp)
                                 Next
 
@@ -290,7 +290,7 @@ Public Class cSendRemoveBackupTrack
 
                                                                     For Each trk As cTrackMasterRec In arrTracks
                                                                         If (Not (trk Is Nothing)) Then
-                                                                            Dim szTrackBackup As String = m_szAppPath & "TrackMasterBackup\" & trk.m_szFileName & ".Bin"
+                                                                            Dim szTrackBackup As String = m_szAppPath & "TrackMasterBackup" & IO.Path.DirectorySeparatorChar & trk.m_szFileName & ".Bin"
                                                                             ' A file name sent by the master could contain ".."
                                                                             ' or a rooted path. Only names that resolve inside
                                                                             ' TrackMasterBackup are downloaded, so a name like
