@@ -588,6 +588,7 @@ Partial Public Class cTCPClient2
 
         While fw.EOF = False
             Dim objBufferFirstResult As cTCPDataBuffer2
+            er = New EposDatabase.cECRRec
             er.InitFromIRCDatabase(fw)
             ' This till is skipped, so it never runs the job on itself and is never taken off line
             ' here.

@@ -412,6 +412,8 @@ Partial Public Class cTCPSession
         Dim bWasTimeOut As Boolean = False
         m_lThreadID = Thread.CurrentThread.ManagedThreadId
         m_szClientIP = ClientIP
+        ' The first packet is number 1: it gets the first-packet timeout.
+        m_iJobPacketNo = 1
         Try
             Do
                 Dim objBuffer As New cTCPDataBuffer2(Nothing, -1)
