@@ -247,11 +247,3 @@ Public Class cClerkMsgRec
     Public m_lClerkNo As Long
     Public m_szFileName As String = String.Empty
 End Class
-
-Public Class cTimeAttendanceRec
-    Public m_bCommsError As Boolean
-
-    Public Sub DecodeReplyString(ByVal szReply As String)
-        Throw New NotImplementedException("Clerks: cTimeAttendanceRec.DecodeReplyString")
-    End Sub
-End Class

@@ -608,6 +608,7 @@ Partial Public Class cTCPClient2
 
             'Got Response ?
             objReturn.DecodeReplyString(sReply.DataString)
+            szError = objReturn.m_szError
 
         Else
             objReturn.m_bCommsError = True

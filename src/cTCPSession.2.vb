@@ -480,6 +480,14 @@ Partial Public Class cTCPSession
             ' Bills II
             ' Backup bills and numbers
             ' Clerks
+            Case cTCPServer2.IRCJobTypes.SetClerkStatus
+                SetClerkStatus(objBuffer.JobData)
+            Case cTCPServer2.IRCJobTypes.TALogonLogoff, cTCPServer2.IRCJobTypes.TAStatus, cTCPServer2.IRCJobTypes.TaLogoffByID, cTCPServer2.IRCJobTypes.TAList
+                SendReply(TimeAttendanceReply(objBuffer.JobData))
+            Case cTCPServer2.IRCJobTypes.SendClerkMsgFile
+                ReceiveClerkMessageFile(objBuffer.JobData)
+            Case cTCPServer2.IRCJobTypes.DeleteClerkMessages
+                DeleteClerkMessages(objBuffer)
             ' Reports, receipts and sales data
             ' Printer ports
             ' Files, images and program data

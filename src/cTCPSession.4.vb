@@ -759,4 +759,111 @@ Partial Public Class cTCPSession
     End SyncLock
   End Sub
 
+  ''' <summary>
+  ''' SetClerkStatus "location,clerk,loggedOn": records where the clerk is logged on for the asking
+  ''' till; a logoff clears the till's entry. Any reply counts for the client.
+  ''' </summary>
+  Private Sub SetClerkStatus(ByVal szData As String)
+    Dim arrParams() As String = szData.Split(","c)
+    If CBool(arrParams(2)) Then
+      SetClerkLock(CInt(arrParams(0)), CLng(arrParams(1)))
+    Else
+      SetClerkLock(0, 0)
+    End If
+    SendReply("1")
+  End Sub
+
+  ''' <summary>
+  ''' The time and attendance jobs, one at a time under m_TAUpdateLock; each answers cTimeAttendance
+  ''' rows. TALogonLogoff "clerk,mode,hours,job,y,m,d,h,n,s" logs the clerk on or off at the till's
+  ''' time (Auto or UNKNOWN turns the state over); a logon older than the hours tolerance counts as
+  ''' logged off and stays open for TaLogoffByID "ID,d,m,y,h,n". TAStatus "clerk,hours" answers the
+  ''' clerk's latest row, TAList every row. A refused job answers the row with its error.
+  ''' </summary>
+  Private Function TimeAttendanceReply(ByVal szData As String) As String
+    Dim arrParams() As String = szData.Split(","c)
+    Dim objTA As New cTimeAttendance
+    Dim szError As String = String.Empty
+    SyncLock m_TAUpdateLock
+      Select Case m_eCurrentJob
+        Case cTCPServer2.IRCJobTypes.TAList
+          Return objTA.ListReply()
+        Case cTCPServer2.IRCJobTypes.TAStatus
+          objTA.FindLast(CLng(arrParams(0)))
+          Return objTA.ReplyString(objTA.IsLoggedOn(Date.Now, CDbl(arrParams(1))), CLng(arrParams(0)), szError)
+        Case cTCPServer2.IRCJobTypes.TaLogoffByID
+          If Not objTA.FindByID(CLng(arrParams(0))) OrElse objTA.Fields("LogoffTime") IsNot Nothing Then
+            szError = "Clerk Not Logged On"
+          ElseIf Not objTA.Logoff(New Date(CInt(arrParams(3)), CInt(arrParams(2)), CInt(arrParams(1)), CInt(arrParams(4)), CInt(arrParams(5)), 0)) Then
+            szError = objTA.GetLastError().Description
+          End If
+          Return objTA.ReplyString(False, 0, szError)
+        Case Else
+          Dim lClerkID As Long = CLng(arrParams(0))
+          Dim iMode As Integer = CInt(arrParams(1))
+          Dim dtNow As New Date(CInt(arrParams(4)), CInt(arrParams(5)), CInt(arrParams(6)), CInt(arrParams(7)), CInt(arrParams(8)), CInt(arrParams(9)))
+          Dim bLoggedOn As Boolean = objTA.FindLast(lClerkID) AndAlso objTA.IsLoggedOn(dtNow, CDbl(arrParams(2)))
+          If bLoggedOn AndAlso iMode = cTCPClient2.eTALogonType.LogOn Then
+            szError = "Clerk Already Logged On"
+          ElseIf Not bLoggedOn AndAlso iMode = cTCPClient2.eTALogonType.LogOff Then
+            szError = "Clerk Not Logged On"
+          ElseIf Not If(bLoggedOn, objTA.Logoff(dtNow), objTA.Logon(lClerkID, CLng(arrParams(3)), dtNow)) Then
+            szError = objTA.GetLastError().Description
+          Else
+            bLoggedOn = Not bLoggedOn
+          End If
+          Return objTA.ReplyString(bLoggedOn, lClerkID, szError)
+      End Select
+    End SyncLock
+  End Function
+
+  ''' <summary>
+  ''' SendClerkMsgFile "file,size,folder,onlyIfMissing,clerk,hasRead,fromStockNet": answers "2" when
+  ''' the file is there and only a missing one is wanted, else "1", takes the file's bytes into the
+  ''' folder under the app folder and answers "1" once the message is kept for the clerk ("0", and
+  ''' the file dropped, when not).
+  ''' </summary>
+  Private Sub ReceiveClerkMessageFile(ByVal szData As String)
+    Dim arrParams() As String = szData.Split(","c)
+    Dim lSize As Long = CLng(arrParams(1))
+    Dim szFile As String = Path.Combine(m_szAppPath, arrParams(2), arrParams(0))
+    If CBool(arrParams(3)) AndAlso File.Exists(szFile) Then
+      SendReply("2")
+      Return
+    End If
+    cUtilities.CreateFolder(Path.GetDirectoryName(szFile))
+    m_fs = cUtilities.CreateFileStream(szFile)
+    If m_fs Is Nothing Then
+      SendReply("0")
+      Return
+    End If
+    SendReply("1")
+    Dim objBuffer As New cTCPDataBuffer2(m_fs, lSize)
+    If lSize > 0 Then GetClientPacket(objBuffer, m_iJobPacketNo) Else objBuffer.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK
+    cUtilities.CloseFileStream(m_fs)
+    Dim objMsg As New cClerkMsgRec With {.m_lClerkNo = CLng(arrParams(4)), .m_szFileName = arrParams(0)}
+    If objBuffer.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK AndAlso New cClerkMessages().AddMessage(objMsg, arrParams(2), CBool(arrParams(5)), CBool(arrParams(6))) Then
+      SendReply("1")
+    Else
+      cUtilities.DeleteFile(szFile)
+      SendReply("0")
+    End If
+  End Sub
+
+  ''' <summary>
+  ''' DeleteClerkMessages: a "clerk,file" line for each message kept for a clerk. Answers "1" when
+  ''' every one is gone.
+  ''' </summary>
+  Private Sub DeleteClerkMessages(ByVal objBuffer As cTCPDataBuffer2)
+    Dim bOK As Boolean = True
+    Dim objMessages As New cClerkMessages
+    For i As Integer = 5 To objBuffer.DataArray.Length - 1
+      Dim arrParams() As String = objBuffer(i).Split(","c)
+      If arrParams.Length > 1 Then
+        bOK = objMessages.DeleteMessage(m_szAppPath, New cClerkMsgRec With {.m_lClerkNo = CLng(arrParams(0)), .m_szFileName = arrParams(1)}) AndAlso bOK
+      End If
+    Next
+    SendReply(If(bOK, "1", "0"))
+  End Sub
+
 End Class
