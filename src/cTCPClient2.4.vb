@@ -477,6 +477,7 @@ Partial Public Class cTCPClient2
             End If
         Next
         szFiles = Nothing
+        Return bGoodSend
     End Function
     Public Function SendBiometricTemplates(ByVal lblMessage As Control, ByVal objToEcr As cECRRec) As Boolean
         Dim objInitRet As cTCPDataBuffer2
@@ -582,6 +583,7 @@ Partial Public Class cTCPClient2
             End If
         Next
         szFiles = Nothing
+        Return bGoodSend
     End Function
     '*************************************************************************
     '*

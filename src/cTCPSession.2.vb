@@ -483,6 +483,10 @@ Partial Public Class cTCPSession
             ' Reports, receipts and sales data
             ' Printer ports
             ' Files, images and program data
+            Case cTCPServer2.IRCJobTypes.SendFile, cTCPServer2.IRCJobTypes.GetFile, cTCPServer2.IRCJobTypes.ListFiles, cTCPServer2.IRCJobTypes.DeleteFile,
+                 cTCPServer2.IRCJobTypes.SendProgram, cTCPServer2.IRCJobTypes.GetProgramData, cTCPServer2.IRCJobTypes.DoPosUpgrade, cTCPServer2.IRCJobTypes.SendImage,
+                 cTCPServer2.IRCJobTypes.GetImagesList, cTCPServer2.IRCJobTypes.GetImage, cTCPServer2.IRCJobTypes.DeleteALLImages, cTCPServer2.IRCJobTypes.SendTheme
+                DoFileJob(objBuffer.JobData)
             ' Hospitality and kitchen video
             Case Else
                 Return False

@@ -732,6 +732,159 @@ Partial Public Class cTCPSession
 
   End Function
 
+  ''' <summary>
+  ''' Files, program data, the POS upgrade, images, biometric templates and themes (jobs 16, 38,
+  ''' 45-47, 53, 54, 65, 69, 80, 100, 112), each read and answered as its cTCPClient2 method
+  ''' writes and decodes it. Names from the other till resolve under the app folder (see
+  ''' AppFolderPath); biometric templates and rear-display (background) images that arrive set the
+  ''' flags CloseConnection reads to tell the till program.
+  ''' </summary>
+  Private Sub DoFileJob(ByVal szData As String)
+    Dim bChr2 As Boolean = (m_eCurrentJob = cTCPServer2.IRCJobTypes.GetFile OrElse m_eCurrentJob = cTCPServer2.IRCJobTypes.ListFiles)
+    Dim arrParts() As String = szData.Split(If(bChr2, Chr(2), ","c))
+    ReDim Preserve arrParts(3)
+    Dim eType As cImages.eImageType = CType(cUtilities.StringToInt(arrParts(0)), cImages.eImageType)
+    Dim szMask As String = If(eType = cImages.eImageType.BootImage, "scrnsave*.*", "*")
+    Dim szFile As String
+    Select Case m_eCurrentJob
+      Case cTCPServer2.IRCJobTypes.SendFile
+        ' name, length, destination subfolder, only copy if the file does not exist
+        szFile = AppFolderPath(arrParts(2), arrParts(0))
+        If cUtilities.StringToBool(arrParts(3)) AndAlso File.Exists(szFile) Then
+          SendReply("2")
+        Else
+          ReceiveFile(szFile, cUtilities.StringToLong(arrParts(1)))
+        End If
+      Case cTCPServer2.IRCJobTypes.GetFile
+        SendFileDownload(AppFolderPath(arrParts(1), arrParts(0)))
+      Case cTCPServer2.IRCJobTypes.ListFiles
+        SendReply(String.Join(ChrW(2), FileNames(AppFolderPath(arrParts(0), String.Empty), arrParts(1))))
+      Case cTCPServer2.IRCJobTypes.DeleteFile
+        szFile = AppFolderPath(arrParts(1), arrParts(0))
+        SendReply(If(szFile.Length > 0 AndAlso cUtilities.DeleteFile(szFile), "1", "0"))
+      Case cTCPServer2.IRCJobTypes.SendProgram
+        ReceiveFile(AppFolderPath(String.Empty, arrParts(0)), cUtilities.StringToLong(arrParts(1)))
+      Case cTCPServer2.IRCJobTypes.GetProgramData
+        SendFileDownload(AppFolderPath(String.Empty, szData))
+      Case cTCPServer2.IRCJobTypes.SendTheme
+        ReceiveFile(AppFolderPath("Themes", arrParts(0)), cUtilities.StringToLong(arrParts(1)))
+      Case cTCPServer2.IRCJobTypes.DoPosUpgrade
+        ' The update waiting in ProgUpdateFiles is moved into place and the updater started.
+        Dim szError As String = String.Empty
+        Dim arrFiles() As String = cUtilities.GetFilesEx(Path.Combine(m_szAppPath, "ProgUpdateFiles"), "*")
+        szFile = CopyProgUpdate(m_szAppPath, szError, If(arrFiles, New String() {}))
+        Try
+          If szFile.Length > 0 Then Process.Start(New ProcessStartInfo(szFile) With {.UseShellExecute = False, .WorkingDirectory = m_szAppPath})
+        Catch ex As Exception
+          szError = ex.Message
+          szFile = String.Empty
+        End Try
+        SendReply(If(szFile.Length > 0, "1", "0" & vbLf & szError))
+      Case cTCPServer2.IRCJobTypes.SendImage
+        ' image type, name, length
+        If ReceiveFile(AppFolderPath(ImageFolder(eType), arrParts(1)), cUtilities.StringToLong(arrParts(2))) Then
+          If eType = cImages.eImageType.BiometricTemplates Then m_bReadBioTemplates = True
+          If eType = cImages.eImageType.RearDisplay Then m_bReadBackgroundImages = True
+        End If
+      Case cTCPServer2.IRCJobTypes.GetImagesList
+        SendReply(String.Join(vbLf, FileNames(AppFolderPath(ImageFolder(eType), String.Empty), szMask)))
+      Case cTCPServer2.IRCJobTypes.GetImage
+        SendFileDownload(AppFolderPath(ImageFolder(eType), arrParts(1)))
+      Case cTCPServer2.IRCJobTypes.DeleteALLImages
+        szFile = AppFolderPath(ImageFolder(eType), String.Empty)
+        SendReply(If(szFile.Length > 0 AndAlso cUtilities.DeleteFilesFromFolder(szFile, szMask, 0), "1", "0"))
+    End Select
+  End Sub
+
+  ''' <summary>
+  ''' The full path of szName in szFolder under the app folder, or "" when it would leave the app
+  ''' folder: the rule of cTCPClient2.IsPathInAppFolder. A "\" from a Windows till counts as the
+  ''' separator.
+  ''' </summary>
+  Private Function AppFolderPath(ByVal szFolder As String, ByVal szName As String) As String
+    Try
+      Dim szBase As String = Path.GetFullPath(m_szAppPath)
+      If Not szBase.EndsWith(Path.DirectorySeparatorChar.ToString()) Then szBase &= Path.DirectorySeparatorChar
+      Dim szPath As String = Path.GetFullPath(Path.Combine(m_szAppPath, Path.Combine(szFolder, szName).Replace("\"c, Path.DirectorySeparatorChar)))
+      If szPath.StartsWith(szBase, StringComparison.OrdinalIgnoreCase) Then Return szPath
+    Catch ex As Exception
+    End Try
+    Return String.Empty
+  End Function
+
+  ''' <summary>
+  ''' The folder of an image type under the app folder, the one cTCPClient2 keeps it in (boot
+  ''' images sit in the app folder itself); Nothing for an unknown type.
+  ''' </summary>
+  Private Shared Function ImageFolder(ByVal eType As cImages.eImageType) As String
+    Select Case eType
+      Case cImages.eImageType.BootImage : Return String.Empty
+      Case cImages.eImageType.BiometricTemplates : Return "BioTemplates"
+      Case cImages.eImageType.KeyboardImage : Return Path.Combine("Images", "Keyboard")
+      Case cImages.eImageType.Notes : Return Path.Combine("Images", "PluNotes")
+      Case cImages.eImageType.TablePlan : Return Path.Combine("Images", "TablePlan")
+      Case cImages.eImageType.ScreenSaver : Return Path.Combine("Images", "ScreenSaver")
+      Case cImages.eImageType.RearDisplay : Return Path.Combine("Images", "RearDisplay")
+      Case cImages.eImageType.Logo : Return Path.Combine("Images", "PrinterLogo")
+      Case cImages.eImageType.ReceiptImages : Return Path.Combine("Images", "ReceiptImages")
+      Case cImages.eImageType.KioskImage : Return Path.Combine("Images", "Kiosk")
+      Case cImages.eImageType.KioskScreenSaver : Return Path.Combine("Images", "KioskScreenSaver")
+    End Select
+    Return Nothing
+  End Function
+
+  ''' <summary>The names of the files in szFolder matching szMask; none when szFolder is "" or cannot be read.</summary>
+  Private Shared Function FileNames(ByVal szFolder As String, ByVal szMask As String) As String()
+    Dim arrFiles() As String = Nothing
+    If szFolder.Length > 0 Then arrFiles = cUtilities.GetFilesEx(szFolder, szMask)
+    If arrFiles Is Nothing Then Return New String() {}
+    Return Array.ConvertAll(arrFiles, Function(szPath) Path.GetFileName(szPath))
+  End Function
+
+  ''' <summary>
+  ''' Takes an upload as cTCPClient2 sends it: answers "1", reads the lSize raw bytes that
+  ''' SendFileStream writes into szFile and answers "1" again. "0" and the reason when szFile is ""
+  ''' or cannot be written, or the bytes do not all arrive (the part written is deleted).
+  ''' </summary>
+  Private Function ReceiveFile(ByVal szFile As String, ByVal lSize As Long) As Boolean
+    If szFile.Length > 0 AndAlso cUtilities.CreateFolder(Path.GetDirectoryName(szFile)) Then m_fs = cUtilities.CreateFileStream(szFile)
+    If m_fs Is Nothing Then
+      SendReply("0" & vbLf & "Cannot Create File: " & Path.GetFileName(szFile))
+      Return False
+    End If
+    Dim bOK As Boolean = SendReply("1")
+    If bOK AndAlso lSize > 0 Then
+      Dim objBuffer As New cTCPDataBuffer2(m_fs, lSize)
+      GetClientPacket(objBuffer, m_iJobPacketNo)
+      bOK = (objBuffer.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK)
+    End If
+    cUtilities.CloseFileStream(m_fs)
+    If bOK Then
+      SendReply("1")
+    Else
+      cUtilities.DeleteFile(szFile)
+      SendReply("0" & vbLf & "Failed To Get File: " & Path.GetFileName(szFile))
+    End If
+    Return bOK
+  End Function
+
+  ''' <summary>
+  ''' Serves a download as cTCPClient2 reads it: "1", the file name and its length, then, after the
+  ''' client's empty go-ahead packet, the raw bytes through SendFileReply. "0" and the reason when
+  ''' szFile is "" or cannot be opened.
+  ''' </summary>
+  Private Sub SendFileDownload(ByVal szFile As String)
+    If szFile.Length > 0 Then m_fs = cUtilities.OpenFileStream(szFile)
+    If m_fs Is Nothing Then
+      SendReply("0" & vbLf & "Cannot Open File: " & Path.GetFileName(szFile))
+    ElseIf SendReply("1" & vbLf & Path.GetFileName(szFile) & vbLf & m_fs.Length) Then
+      Dim objBuffer As New cTCPDataBuffer2(Nothing, -1)
+      GetClientPacket(objBuffer, m_iJobPacketNo)
+      If objBuffer.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then SendFileReply(False)
+    End If
+    cUtilities.CloseFileStream(m_fs)
+  End Sub
+
 
 
   Private Sub SetClerkLock(ByVal iCurrentLocation As Integer, ByVal lClerkID As Long)
