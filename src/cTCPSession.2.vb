@@ -484,6 +484,49 @@ Partial Public Class cTCPSession
             ' Printer ports
             ' Files, images and program data
             ' Hospitality and kitchen video
+            Case cTCPServer2.IRCJobTypes.ResetKVMonitor
+                ' CloseConnection hands the list on to the till program.
+                m_arrEposKVPackets.Add(objBuffer)
+                SendReply("1")
+            Case cTCPServer2.IRCJobTypes.RemoteSetWebOrderStatus
+                If m_bEnableOnPacketEvent Then
+                    RaiseEvent OnPacketsRecieved(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, String.Empty, Me, New ArrayList({objBuffer}), m_szClientIP, m_eCurrentJob, False, Me.SessionGUID, m_Client))
+                End If
+                SendReply("1")
+            Case cTCPServer2.IRCJobTypes.GetRoomInfo
+                SendReply(GetRoomInfo(objBuffer.JobData))
+            Case cTCPServer2.IRCJobTypes.PostRoomInfo
+                SendReply(PostToRoom(objBuffer.JobData))
+            Case cTCPServer2.IRCJobTypes.GetReservations
+                Dim arrFilter() As String = objBuffer.JobData.Split(","c)
+                SendReply(New cReservations().GetList(cUtilities.StringToLong(arrFilter(0)), cUtilities.StringToLong(arrFilter(1))))
+            Case cTCPServer2.IRCJobTypes.UpdateReservationByID
+                SendReply(If(New cReservations().SaveLine(objBuffer.JobData, False), "1", "0"))
+            Case cTCPServer2.IRCJobTypes.DeleteReservationByID
+                SendReply(If(New cReservations().Delete(cUtilities.StringToLong(objBuffer.JobData)), "1", "0"))
+            Case cTCPServer2.IRCJobTypes.RemoveReservationType
+                SendReply(If(New cReservations().RemoveType(cUtilities.StringToLong(objBuffer.JobData), cUtilities.StringToLong(objBuffer(6))), "1", "0"))
+            Case cTCPServer2.IRCJobTypes.GetWaitingList
+                SendReply(New cWaitingList().GetList(cUtilities.StringToInt(objBuffer.JobData)))
+            Case cTCPServer2.IRCJobTypes.UpdateWaitingList
+                SendReply(If(New cWaitingList().SaveLine(objBuffer.JobData, True), "1", "0"))
+            Case cTCPServer2.IRCJobTypes.RemoveWaitingList
+                SendReply(If(New cWaitingList().Remove(objBuffer.JobData), "1", "0"))
+            Case cTCPServer2.IRCJobTypes.UpdateSMSStatus
+                Dim arrSMS() As String = objBuffer.JobData.Split(MSG_FLD_DELIM)
+                SendReply(If(New cWaitingList().SetSMSStatus(arrSMS(0), cUtilities.StringToLong(arrSMS(1))), "1", "0"))
+            Case cTCPServer2.IRCJobTypes.GetKioskOrders
+                SendReply(New cKioskOrders().GetList())
+            Case cTCPServer2.IRCJobTypes.UpdateKioskOrder
+                SendReply(UpdateKioskOrder(objBuffer.JobData))
+            Case cTCPServer2.IRCJobTypes.GetPlayLinkCheckins
+                SendReply(New cPlayLinkBookingsHead().GetList(cUtilities.StringToLong(objBuffer.JobData)))
+            Case cTCPServer2.IRCJobTypes.UpdatePlayLinkRecord
+                Dim objBookings As New cPlayLinkBookingsHead
+                SendReply(If(objBookings.SaveLine(objBuffer.JobData, False), "1", "0" & vbLf & objBookings.GetLastError().Description))
+            Case cTCPServer2.IRCJobTypes.GetSteltronicOrders
+                Dim arrOrder() As String = objBuffer.JobData.Split(MSG_FLD_DELIM)
+                SendReply(New cSteltronicOrdersHead().GetList(cUtilities.StringToLong(arrOrder(0)), cUtilities.StringToLong(arrOrder(1)), cUtilities.StringToLong(arrOrder(2)), arrOrder(3)))
             Case Else
                 Return False
         End Select
@@ -495,6 +538,10 @@ Partial Public Class cTCPSession
     ''' </summary>
     Private Function DoKVJob(ByVal objBuffer As cTCPDataBuffer2) As Boolean
         Select Case objBuffer.KVJobCode
+            Case cTCPServer2.IRCKV2JobTypes.SendTransItemsToKV
+                ' CloseConnection hands the list on to the till program.
+                m_arrEposKVPackets.Add(objBuffer)
+                SendReply("1")
             Case Else
                 Return False
         End Select

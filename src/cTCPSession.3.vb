@@ -290,4 +290,48 @@ Partial Public Class cTCPSession
 
     End Sub
 
+    ''' <summary>
+    ''' GetRoomInfo: asks the hotel's property-management system for the guests of the room in the fifth
+    ''' field of the request (fields ended by ASCII.US) and answers with cRoomInfoResult.DataString.
+    ''' </summary>
+    Private Function GetRoomInfo(ByVal szRequest As String) As String
+        Dim objReply As New cTCPClient2.cRoomInfoResult
+        objReply.m_szRoomNo = szRequest.Split(ASCII.US)(4)
+        Dim objRoom As cExternalDeviceRoomComms.cRoomResult = New cExternalDeviceRoomComms().GetRoom(objReply.m_szRoomNo)
+        objReply.m_lBookingNo = objRoom.m_lBookingNo
+        objReply.m_bError = objRoom.m_bError
+        objReply.m_szErrorDesc = objRoom.m_szErrorDesc
+        For Each objGuest As cExternalDeviceRoomComms.cRoomResult.cRoomGuest In objRoom.m_arrGuests
+            objReply.AddGuest(objGuest)
+        Next
+        Return objReply.DataString
+    End Function
+
+    ''' <summary>
+    ''' PostRoomInfo: posts the charge of a cPostToRoomData.DataString to the property-management system
+    ''' and answers with cPostToRoomResult.DataString.
+    ''' </summary>
+    Private Function PostToRoom(ByVal szRequest As String) As String
+        Dim objCharge As New cPostToRoomData
+        objCharge.DecodeDataString(szRequest)
+        Dim objPosted As cExternalDeviceRoomComms.cPostToRoomResult = New cExternalDeviceRoomComms().PostToRoom(objCharge)
+        Dim objReply As New cTCPClient2.cPostToRoomResult
+        objReply.m_bError = objPosted.m_bError
+        objReply.m_szErrorDesc = objPosted.m_szErrorDesc
+        objReply.m_szReference = objPosted.m_szReference
+        Return objReply.DataString
+    End Function
+
+    ''' <summary>
+    ''' UpdateKioskOrder: saves the order of a TrackInfoReply line and tells the till program through
+    ''' OnKioskOrderUpdated; "1" when saved.
+    ''' </summary>
+    Private Function UpdateKioskOrder(ByVal szLine As String) As String
+        Dim objOrder As New cKioskOrders.cKioskOrdersRec
+        objOrder.DecodeTrackInfoReply(szLine)
+        If Not New cKioskOrders().SaveLine(szLine, False) Then Return "0"
+        OnKioskOrderUpdate(m_iEcrNo, objOrder.m_szKioskOrderRef, objOrder.m_szKioskID, objOrder.m_iStatus)
+        Return "1"
+    End Function
+
 End Class
