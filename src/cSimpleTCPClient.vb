@@ -801,6 +801,7 @@ Public Class cSimpleTCPClient
     ''' abort it.
     ''' </summary>
     Public Function StartListening() As Boolean
+        m_bListening = True
         m_objDoWorkThread = New Threading.Thread(AddressOf DoWork)
         m_objDoWorkThread.Name = "TCPSession Start"
         Try

@@ -432,7 +432,7 @@ Public Class cSimpleTCPSession
                             Next i
                         End If
                     Else
-                        m_iStartMarkerPos = 0
+                        m_iStartMarkerPos = -1  ' no start marker: the packet starts at byte 0
                     End If
 
                     If (m_iEndMarker > 0) Then
