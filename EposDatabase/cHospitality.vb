@@ -63,14 +63,6 @@ Public Class cPlayLinkBookingsHead
     End Class
 End Class
 
-Public Class cWastageBookHead
-    Public Class cWastageBookHeadRec
-        Public Sub DecodeTrackInfoReply(ByVal szRow As String)
-            Throw New NotImplementedException("Wastage: cWastageBookHeadRec.DecodeTrackInfoReply")
-        End Sub
-    End Class
-End Class
-
 Public Class cReservationRec
     Public Enum eStatus
         None = 0

@@ -210,34 +210,6 @@ Public Class cEFTTransactionsComplete
     End Function
 End Class
 
-Public Class cJournalFile
-    Public Shared Function AddJournalEntry(ByVal szAppPath As String, ByVal szText As String, ByVal eType As cTransaction.eManualJournalTypes, ByVal objEcr As cECRRec, ByVal obj5 As Object, ByVal obj6 As Object, ByVal b7 As Boolean, ByVal n8 As Integer, ByVal n9 As Integer, ByVal obj10 As Object, ByVal n11 As Integer, ByVal n12 As Integer) As Boolean
-        Throw New NotImplementedException("Reports: cJournalFile.AddJournalEntry")
-    End Function
-End Class
-
-Public Class cReceiptHistoryRec
-    Public m_iGotFromTerminal As Integer
-    Public m_lTransPos As Long
-    Public m_szTransGUID As String = String.Empty
-
-    Public Sub DecodeString(ByVal szRow As String)
-        Throw New NotImplementedException("Receipts: cReceiptHistoryRec.DecodeString")
-    End Sub
-End Class
-
-Public Class cPluStockRec
-    Public Enum eNumCountDownType
-        None = 0
-    End Enum
-End Class
-
-Public Class cReportTotals
-    Public Enum eNumReports
-        None = 0
-    End Enum
-End Class
-
 Public Class cClerkRec
     Public ClerkID As Long
     Public EngineerClerk As Boolean

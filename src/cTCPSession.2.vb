@@ -481,6 +481,34 @@ Partial Public Class cTCPSession
             ' Backup bills and numbers
             ' Clerks
             ' Reports, receipts and sales data
+            Case cTCPServer2.IRCJobTypes.GetReport
+                SendReportFile(objBuffer.JobData)
+            Case cTCPServer2.IRCJobTypes.CompleteReportData
+                Dim arrReport() As String = objBuffer.JobData.Split(New Char() {ASCII.EOT}, 2)
+                SendReply(If(arrReport.Length = 2 AndAlso cReportEngine.CompleteReport(CInt(Val(arrReport(0))), arrReport(1)), "1", "0"))
+            Case cTCPServer2.IRCJobTypes.BackOfficeGetSalesData
+                SendBackOfficeSalesData(objBuffer.JobData.Split(","c))
+            Case cTCPServer2.IRCJobTypes.BackOfficeClearSalesData
+                ClearBackOfficeSalesData(CInt(Val(objBuffer.JobData)))
+            Case cTCPServer2.IRCJobTypes.CashDecRequired
+                SendCashDecRequired()
+            Case cTCPServer2.IRCJobTypes.EndOfSessionMarker
+                SendReply(If(RecordEndOfSession(objBuffer.JobData.Split(ChrW(31))), "1", "0"))
+            Case cTCPServer2.IRCJobTypes.HandheldWriteSales
+                WriteHandHeldSales(objBuffer.JobData.Split(ChrW(2)))
+            Case cTCPServer2.IRCJobTypes.PendingSalesFilesCount
+                Dim szSales As String = IO.Path.Combine(m_szAppPath, "HandHeldSales")
+                SendReply(If(IO.Directory.Exists(szSales), IO.Directory.GetFiles(szSales, "*", IO.SearchOption.AllDirectories).Length, 0).ToString())
+            Case cTCPServer2.IRCJobTypes.SaveReceipt
+                SaveReceipt(objBuffer.JobData.Split("●"c))
+            Case cTCPServer2.IRCJobTypes.GetReceiptsList
+                SendReply(New cReceiptHistory().FindReceipts(objBuffer.JobData.Split(","c)))
+            Case cTCPServer2.IRCJobTypes.GetPluStock
+                SendPluStock()
+            Case cTCPServer2.IRCJobTypes.GetWastageBook
+                SendReply(New cWastageBookHead().BookReply())
+            Case cTCPServer2.IRCJobTypes.ResetWastage
+                SendReply(If(New cWastageBookHead().Reset(objBuffer.JobData), "1", "0"))
             ' Printer ports
             ' Files, images and program data
             ' Hospitality and kitchen video
@@ -697,5 +725,184 @@ Partial Public Class cTCPSession
 
 #Region "EVENTS"
 #End Region
+
+    ''' <summary>
+    ''' A download job's file: answers "1", the file name and its size, waits for the client's
+    ''' go-ahead and sends the file raw (SendFileReply); "0" when the file cannot be opened.
+    ''' </summary>
+    Private Sub ReplyWithFile(ByVal szFileName As String, ByVal bDeleteAfterSend As Boolean)
+        m_fs = cUtilities.OpenFileStream(szFileName)
+        If m_fs Is Nothing Then
+            SendReply("0")
+        ElseIf SendReply("1" & vbLf & IO.Path.GetFileName(szFileName) & vbLf & m_fs.Length) Then
+            Dim objGoAhead As New cTCPDataBuffer2(Nothing, -1)
+            GetClientPacket(objGoAhead, m_iJobPacketNo)
+            If objGoAhead.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
+                SendFileReply(bDeleteAfterSend)
+                Return
+            End If
+        End If
+        ' Not sent: the stream is closed and a temporary file dropped here.
+        cUtilities.CloseFileStream(m_fs)
+        If bDeleteAfterSend Then cUtilities.DeleteFile(szFileName)
+    End Sub
+
+    ''' <summary>
+    ''' An upload job's file: answers "1" and writes the lSize raw bytes that follow into szFileName;
+    ''' "0" and the reason when the file cannot be made or is not received whole (then it is deleted).
+    ''' </summary>
+    Private Function ReceiveJobFile(ByVal szFileName As String, ByVal lSize As Long) As Boolean
+        cUtilities.CreateFolder(IO.Path.GetDirectoryName(szFileName))
+        Dim fs As FileStream = cUtilities.CreateFileStream(szFileName)
+        If fs Is Nothing Then
+            SendReply("0" & vbLf & "Cannot Open File")
+            Return False
+        End If
+        Dim bOK As Boolean = SendReply("1")
+        If bOK AndAlso lSize > 0 Then
+            Dim objFile As New cTCPDataBuffer2(fs, lSize)
+            GetClientPacket(objFile, m_iJobPacketNo)
+            bOK = (objFile.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK)
+        End If
+        cUtilities.CloseFileStream(fs)
+        If Not bOK Then
+            cUtilities.DeleteFile(szFileName)
+            SendReply("0" & vbLf & "File Not Received")
+        End If
+        Return bOK
+    End Function
+
+    ''' <summary>The business date sent as day, month and year fields from arrFields(iDay) on.</summary>
+    Private Shared Function BusDate(ByVal arrFields() As String, ByVal iDay As Integer) As Date
+        Return New Date(CInt(arrFields(iDay + 2)), CInt(arrFields(iDay + 1)), CInt(arrFields(iDay)))
+    End Function
+
+    ''' <summary>GetReport "till EOT day EOT month EOT year EOT reports": the report engine's file, sent whole.</summary>
+    Private Sub SendReportFile(ByVal szData As String)
+        Dim arrFields() As String = szData.Split(New Char() {ASCII.EOT}, 5)
+        Dim szFileName As String = IO.Path.Combine(m_szAppPath, "Report-" & m_szGUID & ".tmp")
+        If arrFields.Length = 5 AndAlso cReportEngine.MakeReportFile(szFileName, CInt(Val(arrFields(0))), BusDate(arrFields, 1), arrFields(4)) Then
+            ReplyWithFile(szFileName, True)
+        Else
+            SendReply("0")
+        End If
+    End Sub
+
+    ''' <summary>BackOfficeGetSalesData "report,day,month,year": the report's lines of that date, sent as a file.</summary>
+    Private Sub SendBackOfficeSalesData(ByVal arrFields() As String)
+        Dim szFileName As String = IO.Path.Combine(m_szAppPath, "StockLink-" & m_szGUID & ".tmp")
+        SyncLock m_objBackOfficeGetSalesDataLock
+            Try
+                IO.File.WriteAllText(szFileName, New cReportTotals().ReportLines(CInt(Val(arrFields(0))), BusDate(arrFields, 1)), System.Text.Encoding.Default)
+            Catch ex As Exception
+                If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "Back Office Sales Data Exception: " & ex.Message))
+            End Try
+        End SyncLock
+        ReplyWithFile(szFileName, True)
+    End Sub
+
+    ''' <summary>
+    ''' BackOfficeClearSalesData: clears the report's totals and lists the clear and the totals to
+    ''' re-cache for CloseConnection, which journals it and sends the RECACHE notice.
+    ''' </summary>
+    Private Sub ClearBackOfficeSalesData(ByVal eReport As cReportTotals.eNumReports)
+        Dim objTotals As New cReportTotals
+        If Not objTotals.ClearReport(eReport) Then
+            SendReply("0")
+            Return
+        End If
+        If m_arrBackOfficeClearData Is Nothing Then m_arrBackOfficeClearData = New ArrayList
+        m_arrBackOfficeClearData.Add(eReport)
+        If m_arrBackOfficePrograms Is Nothing Then m_arrBackOfficePrograms = New ArrayList
+        If Not m_arrBackOfficePrograms.Contains(objTotals.TableName) Then m_arrBackOfficePrograms.Add(objTotals.TableName)
+        SendReply("1")
+    End Sub
+
+    ''' <summary>
+    ''' CashDecRequired: "required,sales,declared". A declaration is required once this till has
+    ''' sales (the financial report) and no cash has been declared against them.
+    ''' </summary>
+    Private Sub SendCashDecRequired()
+        Dim objTotals As New cReportTotals
+        Dim dSales As Double = objTotals.ReportTotal(cReportTotals.eNumReports.Financial)
+        Dim dDeclared As Double = objTotals.ReportTotal(cReportTotals.eNumReports.CashDeclaration)
+        SendReply(If(dSales <> 0 AndAlso dDeclared = 0, "1", "0") & "," & dSales.ToString(Globalization.CultureInfo.InvariantCulture) & "," & dDeclared.ToString(Globalization.CultureInfo.InvariantCulture))
+    End Sub
+
+    ''' <summary>EndOfSessionMarker: the marker's ten fields as a row of EndOfSession.</summary>
+    Private Function RecordEndOfSession(ByVal arrFields() As String) As Boolean
+        If arrFields.Length <> 10 Then Return False
+        Dim objMarker As New cEndOfSession
+        objMarker.AddNew()
+        objMarker.Fields("SessionGUID") = arrFields(0)
+        objMarker.Fields("Location") = arrFields(1)
+        objMarker.Fields("BusDate") = BusDate(arrFields, 2)
+        objMarker.Fields("SessionNo") = CInt(arrFields(5))
+        objMarker.Fields("TillNo") = CInt(arrFields(6))
+        objMarker.Fields("NewSessionNo") = CInt(arrFields(7))
+        objMarker.Fields("Selected") = cUtilities.StringToBool(arrFields(8))
+        objMarker.Fields("SessionsFromTill") = cUtilities.StringToBool(arrFields(9))
+        objMarker.Fields("TimeRecorded") = Date.Now
+        Return objMarker.Update()
+    End Function
+
+    ''' <summary>
+    ''' HandheldWriteSales "name, size, day, month, year, to back office": the sales file waits in
+    ''' HandHeldSales/yyyyMMdd (its BackOffice folder when it also goes to the back office) until the
+    ''' till program takes it.
+    ''' </summary>
+    Private Sub WriteHandHeldSales(ByVal arrFields() As String)
+        Dim szFolder As String = IO.Path.Combine(m_szAppPath, "HandHeldSales", BusDate(arrFields, 2).ToString("yyyyMMdd"))
+        If cUtilities.StringToBool(arrFields(5)) Then szFolder = IO.Path.Combine(szFolder, "BackOffice")
+        If ReceiveJobFile(IO.Path.Combine(szFolder, IO.Path.GetFileName(arrFields(0))), CLng(arrFields(1))) Then SendReply("1")
+    End Sub
+
+    ''' <summary>
+    ''' SaveReceipt: the receipt's "●" fields, then its file, which goes to Receipts/GUID-position.rcp
+    ''' with its ReceiptHistory row. "0" and the reason when it is not saved.
+    ''' </summary>
+    Private Sub SaveReceipt(ByVal arrFields() As String)
+        Dim objHistory As New cReceiptHistory
+        Dim szFileName As String = IO.Path.Combine(m_szAppPath, "Receipts", "Receipt-" & m_szGUID & ".tmp")
+        Try
+            objHistory.AddNew()
+            Dim arrNames() As String = {"ClerkID", "TransNo", "TransPos", "TrackType", "TrackOffset"}
+            For i As Integer = 0 To 4
+                objHistory.Fields(arrNames(i)) = CLng(arrFields(i))
+            Next
+            objHistory.Fields("SaleTotal") = CDbl(arrFields(5))
+            objHistory.Fields("ReceiptDate") = New Date(CInt(arrFields(8)), CInt(arrFields(7)), CInt(arrFields(6)), CInt(arrFields(9)), CInt(arrFields(10)), 0)
+            objHistory.Fields("TrackName") = arrFields(11)
+            objHistory.Fields("TransGUID") = arrFields(12)
+            objHistory.Fields("MainMediaNo") = CLng(arrFields(14))
+            objHistory.Fields("Discount") = CDbl(arrFields(15))
+            objHistory.Fields("TerminalNo") = m_iEcrNo
+            objHistory.Fields("FileName") = IO.Path.GetFileName(arrFields(12) & "-" & arrFields(2) & ".rcp")
+        Catch ex As Exception
+            SendReply("0" & vbLf & "Bad Receipt Data: " & ex.Message)
+            Return
+        End Try
+        If Not ReceiveJobFile(szFileName, CLng(arrFields(13))) Then Return
+        SyncLock m_ReceiptUpdateLock
+            If cUtilities.MoveFileEx(szFileName, IO.Path.Combine(m_szAppPath, "Receipts", objHistory.Fields("FileName"))) AndAlso objHistory.Update() Then
+                SendReply("1")
+            Else
+                SendReply("0" & vbLf & "Cannot Save Receipt")
+            End If
+        End SyncLock
+    End Sub
+
+    ''' <summary>GetPluStock: the stock file, or "2" when no PLU keeps stock.</summary>
+    Private Sub SendPluStock()
+        Dim szFileName As String = IO.Path.Combine(m_szAppPath, "PluStock-" & m_szGUID & ".tmp")
+        Select Case New cPluStockRec().WriteStockFile(szFileName)
+            Case 0
+                SendReply("2")
+            Case Is > 0
+                ReplyWithFile(szFileName, True)
+            Case Else
+                SendReply("0")
+        End Select
+    End Sub
 
 End Class
