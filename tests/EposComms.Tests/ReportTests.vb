@@ -43,10 +43,10 @@ Public Class ReportTests
             Assert.True(objResult.m_bOK, objResult.m_szError)
             Assert.Equal(szApp & "BatchReport-4.tmp", objResult.m_szFileName)
             Assert.Equal("R01 Till 1 07/03/2024" & vbLf & "Food" & US & "3" & US & "12.5" & vbLf & "R02 Till 1 07/03/2024" & vbLf, File.ReadAllText(objResult.m_szFileName))
-            Assert.Empty(Directory.GetFiles(szApp, "Report-*"))
 
             Assert.True(objClient.CompleteReport(1, "R01"))
             Assert.Equal("1,R01", cReportEngine.Completed.Last())
+            Assert.Empty(Directory.GetFiles(szApp, "Report-*"))
         Finally
             Close(objClient, objServer)
         End Try
