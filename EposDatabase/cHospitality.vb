@@ -1,12 +1,3 @@
-
-Public Class cWastageBookHead
-    Public Class cWastageBookHeadRec
-        Public Sub DecodeTrackInfoReply(ByVal szRow As String)
-            Throw New NotImplementedException("Wastage: cWastageBookHeadRec.DecodeTrackInfoReply")
-        End Sub
-    End Class
-End Class
-
 Public Class cImages
     Public Enum eImageType
         BootImage = 0
