@@ -477,6 +477,14 @@ Partial Public Class cTCPSession
                 End If
                 SendReply("1")
             ' Bills
+            Case cTCPServer2.IRCJobTypes.OpenTrack
+                OpenTrackJob(objBuffer)
+            Case cTCPServer2.IRCJobTypes.GetTrackForUpdate
+                GetTrackForUpdateProc(objBuffer)
+            Case cTCPServer2.IRCJobTypes.SendTrackToMaster, cTCPServer2.IRCJobTypes.UpdateTrackInfo, cTCPServer2.IRCJobTypes.StoreTrackAfterUpdate, cTCPServer2.IRCJobTypes.MakeTrackNextTableOrTab
+                StoreTrackProc(objBuffer)
+            Case cTCPServer2.IRCJobTypes.GetTrackFile, cTCPServer2.IRCJobTypes.GetTrackFileForBillPrint, cTCPServer2.IRCJobTypes.GetKioskTrackFile
+                SendTrackCopy(objBuffer)
             ' Bills II
             ' Backup bills and numbers
             ' Clerks

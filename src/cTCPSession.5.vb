@@ -39,14 +39,14 @@ Partial Public Class cTCPSession
         Dim bMultiTracks As Boolean = False
         Dim bNoTrackHere As Boolean = False
         Dim bEscOnNoBill As Boolean
-        Dim bIsSuspended As Boolean
+        Dim bIgnoreClerkNextPickup As Boolean
         Dim lThisEcr As Integer
         Dim bPrevious As Boolean
         Dim lCurrentOffset As Long
         Dim eTrackType As EposDatabase.cTransaction.eTrackType
         Dim bCreateIfMissing As Boolean
         Dim bTraining As Boolean
-        Dim bNextBill As Boolean
+        Dim bServer As Boolean
         Dim lLockToClerk As Long = 0
         Dim szSeats As String = String.Empty
         Dim szTrackDesc As String = String.Empty
@@ -60,14 +60,14 @@ Partial Public Class cTCPSession
         Dim szLockedTrackFileName As String = String.Empty
         Dim bNewTrack As Boolean = False
         Dim szError As String = String.Empty
-        Dim szKioskSessionGUID As String = String.Empty
+        Dim szPrevTransGUID As String = String.Empty
         Dim lManageQueueCourseNumber As Long
         Dim lNextPickupClerk As Long
 
         ' Split Packet Into Fields
         Dim szParams() As String = DataBuffer.JobData.Split(ChrW(&H1F))
         ' Fields are split on the unit separator (0x1F). Fifteen are required. Fields 16 and 17
-        ' are optional and fall back to an empty session GUID and a course number of 0.
+        ' are optional and fall back to an empty previous bill GUID and a course number of 0.
         If szParams.Length < 15 Then
             szError = "Invalid Packet Length (" & CStr(szParams.Length) & ")"
             bContinueOnError = True
@@ -158,9 +158,9 @@ Partial Public Class cTCPSession
                 bContinueOnError = True
             End Try
 
-            ' Never Used and no longer there Next Bill
+            ' Till Is Not IrcBinary (Not Used Here)
             Try
-                bNextBill = CBool(szParams(10))
+                bServer = CBool(szParams(10))
             Catch ex As Exception
                 szError = "OpenTrack Field 11 Error: " & ex.Message
                 bContinueOnError = True
@@ -190,19 +190,19 @@ Partial Public Class cTCPSession
                 bContinueOnError = True
             End Try
 
-            ' Get Suspended flag
+            ' Ignore Clerk Next Pickup
             Try
-                bIsSuspended = CBool(szParams(14))
+                bIgnoreClerkNextPickup = CBool(szParams(14))
             Catch ex As Exception
                 szError = "OpenTrack Field 15 Error: " & ex.Message
                 bContinueOnError = True
             End Try
 
-            ' Get Kiosk Session GUID
+            ' Previous Transaction GUID
             Try
-                szKioskSessionGUID = szParams(15)
+                szPrevTransGUID = szParams(15)
             Catch ex As Exception
-                szKioskSessionGUID = String.Empty
+                szPrevTransGUID = String.Empty
             End Try
 
             ' Manage Queue Number
@@ -272,7 +272,7 @@ Partial Public Class cTCPSession
         If szError.Length > 0 Then
 
             ' Update Database - Removed Locking
-            cDB.UpDateONEcr(szKioskSessionGUID, m_iEcrNo)
+            cDB.UpDateONEcr(szPrevTransGUID, m_iEcrNo)
 
             ' Send Data
             SendReply("1" & ControlChars.Lf &
@@ -427,7 +427,7 @@ Partial Public Class cTCPSession
 
             ' No Bill Open - Allowed Ed Tab Open With No Bill
             'Move This Clerk's Last Pickup To Top Of List
-            If Not bIsSuspended Then
+            If Not bIgnoreClerkNextPickup Then
                 If eTrackType = EposDatabase.cTransaction.eTrackType.eclerk Then
                     lNextPickupClerk = lCurrentOffset
                 End If
@@ -721,7 +721,7 @@ Partial Public Class cTCPSession
             If bNoTrackHere Then
 
                 ' Update Database - Removed Locking
-                cDB.UpDateONEcr(szKioskSessionGUID, m_iEcrNo)
+                cDB.UpDateONEcr(szPrevTransGUID, m_iEcrNo)
 
                 ' Locked On Another Till
                 SendReply("4" & ControlChars.Lf & lReplyTrackInUseECR & ControlChars.Lf & szError)
@@ -745,7 +745,7 @@ Partial Public Class cTCPSession
             Else
 
                 ' Update Database - Removed Locking
-                cDB.UpDateONEcr(szKioskSessionGUID, m_iEcrNo)
+                cDB.UpDateONEcr(szPrevTransGUID, m_iEcrNo)
 
                 ' Error Reply
                 szReply = "1" & ControlChars.Lf &
@@ -807,6 +807,210 @@ Partial Public Class cTCPSession
         SetClerkLock(0, 0) 'Clear Ecr/Location That Might Be Left By Floatin Tracks
 
     End Sub
+#End Region
+
+#Region "Bill Jobs"
+    ''' <summary>
+    ''' OpenTrack: OpenTrackProc answers. When it left the bill's file open, the file follows the
+    ''' till's go-ahead and the till's answer, "1" when it read the bill, is sent back to it; on any
+    ''' other answer this till's hold on the bill is let go again.
+    ''' </summary>
+    Private Sub OpenTrackJob(ByVal objBuffer As cTCPDataBuffer2)
+        OpenTrackProc(objBuffer)
+        If m_fs Is Nothing Then Return
+        Dim szTrackGUID As String = Path.GetFileNameWithoutExtension(m_fs.Name)
+        Dim objAck As New cTCPDataBuffer2(Nothing, -1)
+        If SendTrackFile() Then GetClientPacket(objAck, m_iJobPacketNo)
+        If objAck.DataString <> "1" Then ReleaseTrackLock(szTrackGUID)
+        SendReply(objAck.DataString)
+    End Sub
+
+    ''' <summary>
+    ''' GetTrackForUpdate ("clerk US GUID US"), answered as OpenTrack is: 4 when the master has no
+    ''' such bill, 1 and the lock when an EFT payment, another till or another clerk holds it, else
+    ''' 2 and the file's size. The bill is then held by this till and its file follows the go-ahead.
+    ''' </summary>
+    Private Sub GetTrackForUpdateProc(ByVal objBuffer As cTCPDataBuffer2)
+        Dim szParams() As String = (objBuffer.JobData & ASCII.US).Split(ASCII.US)
+        Dim szTrackGUID As String = szParams(1)
+        Dim cDB As New cTrackingMaster
+        Dim szError As String = String.Empty
+        SyncLock m_TrackUpdateLock
+            If Not cDB.FindTrackByGUID(szTrackGUID).m_bFound Then
+                SendReply("4" & ControlChars.Lf & "0" & ControlChars.Lf & "Track " & szTrackGUID & " Does Not Exist")
+                Return
+            End If
+            Dim lInUseECR As Long = cDB.TrackInUse(m_iEcrNo, 0)
+            Dim lLockedToClerk As Long = cDB.TrackLockedToClerk(cUtilities.StringToLong(szParams(0)), 0)
+            Dim lEFTLockedByECR As Long = cDB.LongValue("EFTLockedByECR")
+            If lEFTLockedByECR > 0 Then
+                szError = "Track Is EFT Locked On Ecr: " & lEFTLockedByECR
+            ElseIf lInUseECR > 0 Then
+                szError = "Track Is Open On Terminal: " & lInUseECR
+            ElseIf lLockedToClerk > 0 Then
+                szError = "Track Is Locked To Clerk: " & lLockedToClerk
+            Else
+                szError = HoldTrack(cDB, szTrackGUID)
+            End If
+            If szError.Length > 0 Then
+                SendReply("1" & ControlChars.Lf & lInUseECR & ControlChars.Lf & lLockedToClerk & ControlChars.Lf & szError & ControlChars.Lf & lLockedToClerk & ControlChars.Lf & lEFTLockedByECR & ControlChars.Lf & szTrackGUID)
+                Return
+            End If
+        End SyncLock
+        If SendReply("2" & ControlChars.Lf & szTrackGUID & ControlChars.Lf & m_fs.Length & ControlChars.Lf & False & ControlChars.Lf & False & ControlChars.Lf & cDB.LongValue("ItemCount")) Then SendTrackFile()
+    End Sub
+
+    ''' <summary>
+    ''' Opens the bill's file into m_fs and marks the current row as held by this till; the error, or
+    ''' an empty string.
+    ''' </summary>
+    Private Function HoldTrack(ByVal cDB As cTrackingMaster, ByVal szTrackGUID As String) As String
+        m_fs = cUtilities.OpenFileStream(TrackFile(szTrackGUID))
+        If m_fs Is Nothing Then Return "Failed To Open File: " & szTrackGUID & ".Bin On TrackMaster"
+        cDB.Edit()
+        cDB.Fields("OnEcr") = m_iEcrNo
+        If Not cDB.Update() Then
+            cUtilities.CloseFileStream(m_fs)
+            Return "Cannot Update Database On Trackmaster"
+        End If
+        OnTrackUpdate(m_iEcrNo, szTrackGUID, m_eCurrentJob)
+        Return String.Empty
+    End Function
+
+    ''' <summary>
+    ''' Stores a bill that a till sends back after its cTrackSendData header (SendTrackToMaster,
+    ''' UpdateTrackInfo, StoreTrackAfterUpdate, MakeTrackNextTableOrTab). Answers "2" when another
+    ''' till holds the bill, else "1" (and the next free table or tab number when re-filing), takes
+    ''' the file into TrackMaster, writes the bill's row as held by this till and answers "1". The
+    ''' hold is let go when the header asks (BillRelease, ReleaseTrackLock) and after
+    ''' StoreTrackAfterUpdate, which ends a GetTrackForUpdate; ClerkToRelease lets go this till's
+    ''' clerk. "0" answers a failure.
+    ''' </summary>
+    Private Sub StoreTrackProc(ByVal objBuffer As cTCPDataBuffer2)
+        Dim objInfo As New cTrackSendData
+        Dim cDB As New cTrackingMaster
+        Dim bNextTableOrTab As Boolean = (m_eCurrentJob = cTCPServer2.IRCJobTypes.MakeTrackNextTableOrTab)
+        If Not objInfo.DecodeString(objBuffer.JobData) Then
+            SendReply("0")
+            Return
+        End If
+        Dim szFileName As String = TrackFile(objInfo.TransactionGUID)
+        Dim bFound As Boolean = cDB.FindTrackByGUID(objInfo.TransactionGUID).m_bFound
+        If bFound AndAlso cDB.TrackInUse(m_iEcrNo, 0) > 0 Then
+            SendReply("2")
+            Return
+        End If
+        If bNextTableOrTab Then objInfo.Offset = NextTabTableSequenceNo(objInfo.TrackType)
+        If (bNextTableOrTab AndAlso objInfo.Offset = 0) OrElse Not ReceiveTrackFile(szFileName, objInfo.FileSize, "1" & If(bNextTableOrTab, ControlChars.Lf & objInfo.Offset, "")) Then
+            SendReply("0")
+            Return
+        End If
+        If bNextTableOrTab Then
+            Dim objTrans As cTransaction = cTransaction.Deserialize(szFileName, True)
+            If objTrans IsNot Nothing Then
+                objTrans.TrackType = objInfo.TrackType
+                objTrans.Offset = objInfo.Offset
+                objTrans.Serialize(szFileName, String.Empty)
+            End If
+        End If
+        If bFound Then
+            cDB.Edit()
+        Else
+            cDB.AddNew()
+            cDB.Fields("TrackFileName") = objInfo.TransactionGUID
+            cDB.Fields("TimeCreated") = Date.Now
+            cDB.Fields("TimeBillPrinted") = New Date(1900, 1, 1)
+        End If
+        cDB.Fields("TrackType") = objInfo.TrackType
+        cDB.Fields("Offset") = objInfo.Offset
+        cDB.Fields("BillNo") = objInfo.BillNo
+        cDB.Fields("TrackDesc") = objInfo.TrackName
+        cDB.Fields("Location") = objInfo.Location
+        cDB.Fields("SaleSuspend") = objInfo.SuspendedSale
+        cDB.Fields("Training") = objInfo.Training
+        cDB.Fields("ClerkLastUsed") = objInfo.CurrentClerk
+        cDB.Fields("FirstClerkSoldItem") = objInfo.FirstClerkSoldItem
+        cDB.Fields("LocalTrack") = objInfo.LocalTrack
+        If m_eCurrentJob = cTCPServer2.IRCJobTypes.SendTrackToMaster Then cDB.Fields("CourseStatus") = objInfo.CourseStatus
+        cDB.Fields("LastEcrStored") = m_iEcrNo
+        cDB.Fields("TimeLastStored") = Date.Now
+        cDB.Fields("OnEcr") = m_iEcrNo
+        If Not cDB.Update() Then
+            SendReply("0")
+            Return
+        End If
+        If objInfo.ClerkToRelease > 0 Then SetClerkLock(0, 0)
+        If objInfo.BillRelease OrElse objInfo.ReleaseTrackLock OrElse m_eCurrentJob = cTCPServer2.IRCJobTypes.StoreTrackAfterUpdate Then
+            ReleaseTrackLock(objInfo.TransactionGUID)
+        Else
+            OnTrackUpdate(m_iEcrNo, objInfo.TransactionGUID, m_eCurrentJob)
+        End If
+        SendReply("1")
+    End Sub
+
+    ''' <summary>
+    ''' GetTrackFile, GetKioskTrackFile and GetTrackFileForBillPrint: "1", the GUID and the size of
+    ''' a bill's file, which follows the go-ahead, or "0" and the reason. The bill is not taken,
+    ''' except for a bill print whose second line (the lock) is 1: the bill must then be free or
+    ''' held by this till, and this till holds it.
+    ''' </summary>
+    Private Sub SendTrackCopy(ByVal objBuffer As cTCPDataBuffer2)
+        Dim szTrackGUID As String = objBuffer.JobData
+        Dim szError As String = String.Empty
+        If m_eCurrentJob = cTCPServer2.IRCJobTypes.GetTrackFileForBillPrint AndAlso objBuffer(6) = "1" Then
+            SyncLock m_TrackUpdateLock
+                Dim cDB As New cTrackingMaster
+                If Not cDB.FindTrackByGUID(szTrackGUID).m_bFound Then
+                    szError = "Track " & szTrackGUID & " Does Not Exist"
+                ElseIf cDB.TrackInUse(m_iEcrNo, 0) > 0 Then
+                    szError = "Track Is Open On Terminal: " & cDB.TrackInUse(m_iEcrNo, 0)
+                Else
+                    szError = HoldTrack(cDB, szTrackGUID)
+                End If
+            End SyncLock
+        Else
+            m_fs = cUtilities.OpenFileStream(TrackFile(szTrackGUID))
+            If m_fs Is Nothing Then szError = "Failed To Open File: " & szTrackGUID & ".Bin On TrackMaster"
+        End If
+        If szError.Length > 0 Then
+            SendReply("0" & ControlChars.Lf & szError)
+        ElseIf SendReply("1" & ControlChars.Lf & szTrackGUID & ControlChars.Lf & m_fs.Length) Then
+            SendTrackFile()
+        End If
+    End Sub
+
+    ''' <summary>The path of a bill's file on this master: TrackMaster/&lt;GUID&gt;.Bin.</summary>
+    Private Function TrackFile(ByVal szTrackGUID As String) As String
+        Return Path.Combine(m_szAppPath, "TrackMaster", szTrackGUID & ".Bin")
+    End Function
+
+    ''' <summary>Waits for the till's go-ahead (an empty packet), then streams m_fs to it raw.</summary>
+    Private Function SendTrackFile() As Boolean
+        Dim objGoAhead As New cTCPDataBuffer2(Nothing, -1)
+        GetClientPacket(objGoAhead, m_iJobPacketNo)
+        If objGoAhead.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then Return SendFileReply(False)
+        cUtilities.CloseFileStream(m_fs)
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' Answers szGoAhead, then takes lSize raw bytes from the till into szFileName through a .tmp
+    ''' file beside it, so a broken transfer leaves the file as it was.
+    ''' </summary>
+    Private Function ReceiveTrackFile(ByVal szFileName As String, ByVal lSize As Long, ByVal szGoAhead As String) As Boolean
+        Dim szTempFile As String = szFileName & ".tmp"
+        Dim fs As FileStream = cUtilities.CreateFileStream(szTempFile)
+        If fs Is Nothing OrElse Not SendReply(szGoAhead) Then
+            cUtilities.CloseFileStream(fs)
+            Return False
+        End If
+        Dim objFile As New cTCPDataBuffer2(fs, lSize)
+        GetClientPacket(objFile, m_iJobPacketNo)
+        cUtilities.CloseFileStream(fs)
+        If objFile.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK AndAlso objFile.BytesRecieved = lSize AndAlso cUtilities.MoveFileEx(szTempFile, szFileName) Then Return True
+        cUtilities.DeleteFile(szTempFile)
+        Return False
+    End Function
 #End Region
 
 End Class
