@@ -9,6 +9,7 @@ Public Class BillTests
     Private ReadOnly m_objServer As cTCPServer2
     Private ReadOnly m_arrUpdates As New List(Of String)
     Private ReadOnly m_objClerk As New cClerkRec With {.ClerkID = 7}
+    Private ReadOnly m_arrTills As New List(Of cTCPClient2)
 
     Public Sub New()
         AddTerminal(New cTerminalConfig, 1, True)
@@ -22,12 +23,14 @@ Public Class BillTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        m_arrTills.ForEach(Sub(objTill) objTill.Disconnect())
         m_objServer.StopServer(False)
     End Sub
 
     Private Function Till(iEcrNo As Integer) As cTCPClient2
         Dim objClient As New cTCPClient2(m_szApp, TestEnv.Till(iEcrNo))
         Assert.True(objClient.Connect("127.0.0.1", m_iPort))
+        m_arrTills.Add(objClient)
         Return objClient
     End Function
 
