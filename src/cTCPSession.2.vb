@@ -482,6 +482,10 @@ Partial Public Class cTCPSession
             ' Clerks
             ' Reports, receipts and sales data
             ' Printer ports
+            Case cTCPServer2.IRCJobTypes.OpenComPort, cTCPServer2.IRCJobTypes.OpenUSBPort, cTCPServer2.IRCJobTypes.OpenLPTPort, cTCPServer2.IRCJobTypes.OpenOPOSPort, cTCPServer2.IRCJobTypes.OpenWindowsPort
+                OpenPrinterPort(objBuffer.JobData)
+            Case cTCPServer2.IRCJobTypes.CloseComPort, cTCPServer2.IRCJobTypes.CloseUSBPort, cTCPServer2.IRCJobTypes.CloseLPTPort, cTCPServer2.IRCJobTypes.CloseOPOSPort, cTCPServer2.IRCJobTypes.CloseWindowsPort
+                ClosePrinterPort()
             ' Files, images and program data
             ' Hospitality and kitchen video
             Case Else
@@ -506,6 +510,11 @@ Partial Public Class cTCPSession
     ''' ends the session.
     ''' </summary>
     Private Function DoDataPacket(ByVal objBuffer As cTCPDataBuffer2) As Boolean
+        Select Case m_eCurrentJob
+            ' Printer ports: bytes for the port that the last job opened
+            Case cTCPServer2.IRCJobTypes.OpenComPort, cTCPServer2.IRCJobTypes.OpenUSBPort, cTCPServer2.IRCJobTypes.OpenLPTPort, cTCPServer2.IRCJobTypes.OpenOPOSPort, cTCPServer2.IRCJobTypes.OpenWindowsPort
+                Return PrintPortData(objBuffer.DataBytes)
+        End Select
         Return False
     End Function
 

@@ -290,4 +290,167 @@ Partial Public Class cTCPSession
 
     End Sub
 
+    ' The printer port that this session opened: its settings as the open job sent them.
+    Private m_iPortBufferLength As Integer = 1024
+    Private m_ePortHandShake As cPrinters.eHandShake = cPrinters.eHandShake.None
+    Private m_iPortPrinterDelay As Integer = 0
+    Private m_bPortPaperStatus As Boolean = False
+    Private m_bPortSendWholePacket As Boolean = False
+
+    ''' <summary>
+    ''' The lock, shared by every session, of the port that the current job opens or closes.
+    ''' </summary>
+    Private Function PortLock() As Object
+        Select Case m_eCurrentJob
+            Case cTCPServer2.IRCJobTypes.OpenUSBPort, cTCPServer2.IRCJobTypes.CloseUSBPort
+                Return m_USBPortLock
+            Case cTCPServer2.IRCJobTypes.OpenLPTPort, cTCPServer2.IRCJobTypes.CloseLPTPort
+                Return m_LPTPortLock
+            Case cTCPServer2.IRCJobTypes.OpenOPOSPort, cTCPServer2.IRCJobTypes.CloseOPOSPort
+                Return m_OPOSPortLock
+            Case cTCPServer2.IRCJobTypes.OpenWindowsPort, cTCPServer2.IRCJobTypes.CloseWindowsPort
+                Return m_WindowsPortLock
+        End Select
+        Return m_ComPortLock
+    End Function
+
+    ''' <summary>
+    ''' Opens the port of an open job from "port,baud,False,buffer length,handshake,printer delay,..."
+    ''' with the paper-status flag in field 6 (8 after the OPOS and Windows logo and code page) and
+    ''' the whole-packet flag last. A port already open in this session is closed first. Replies
+    ''' "1" or "0", the error text and the paper status.
+    ''' </summary>
+    Private Sub OpenPrinterPort(ByVal szJobData As String)
+        Dim arrParts() As String = szJobData.Split(","c)
+        Dim szError As String = String.Empty
+        Dim ePaper As eNumPrinterPaperStatus = eNumPrinterPaperStatus.eUnknown
+        Dim bLogoFields As Boolean = (m_eCurrentJob = cTCPServer2.IRCJobTypes.OpenOPOSPort OrElse m_eCurrentJob = cTCPServer2.IRCJobTypes.OpenWindowsPort)
+        Try
+            m_iPortBufferLength = Math.Max(1, CInt(Val(arrParts(3))))
+            m_ePortHandShake = CInt(Val(arrParts(4)))
+            m_iPortPrinterDelay = CInt(Val(arrParts(5)))
+            m_bPortPaperStatus = (Val(arrParts(If(bLogoFields, 8, 6))) = 1)
+            m_bPortSendWholePacket = (Val(arrParts(arrParts.Length - 1)) = 1)
+            SyncLock PortLock()
+                Select Case m_eCurrentJob
+                    Case cTCPServer2.IRCJobTypes.OpenComPort
+                        CloseSerialPort()
+                        m_objSerialPort = New System.IO.Ports.SerialPort(arrParts(0), CInt(Val(arrParts(1))))
+                        ' A printer that does not answer must not hold ReadPortBytes in one Read.
+                        m_objSerialPort.ReadTimeout = 100
+                        m_objSerialPort.Open()
+                    Case cTCPServer2.IRCJobTypes.OpenUSBPort
+                        CloseUSBPort()
+                        m_objUSBPort = New cUSB(m_szAppPath, "USB" & arrParts(0))
+                    Case cTCPServer2.IRCJobTypes.OpenLPTPort
+                        CloseLPTPort()
+                        m_objLPTPort = New cLPT(m_szAppPath, arrParts(0))
+                    Case cTCPServer2.IRCJobTypes.OpenOPOSPort
+                        CloseOPOSPort()
+                        m_objOPOSPort = New cOpos(m_szAppPath, arrParts(0))
+                    Case Else
+                        CloseWindowsPort()
+                        m_objWindowsPort = New cWindowsPrinting(m_szAppPath, arrParts(0))
+                End Select
+            End SyncLock
+            If m_bPortPaperStatus Then ePaper = PortPaperStatus()
+        Catch ex As Exception
+            szError = ex.Message
+            If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "OpenPrinterPort Exception: " & szError))
+        End Try
+        SendReply(If(szError = String.Empty, "1", "0") & vbLf & szError & vbLf & CInt(ePaper))
+    End Sub
+
+    ''' <summary>
+    ''' Closes the port of a close job and replies "1".
+    ''' </summary>
+    Private Sub ClosePrinterPort()
+        SyncLock PortLock()
+            Select Case m_eCurrentJob
+                Case cTCPServer2.IRCJobTypes.CloseComPort
+                    CloseSerialPort()
+                Case cTCPServer2.IRCJobTypes.CloseUSBPort
+                    CloseUSBPort()
+                Case cTCPServer2.IRCJobTypes.CloseLPTPort
+                    CloseLPTPort()
+                Case cTCPServer2.IRCJobTypes.CloseOPOSPort
+                    CloseOPOSPort()
+                Case Else
+                    CloseWindowsPort()
+            End Select
+        End SyncLock
+        SendReply("1")
+    End Sub
+
+    ''' <summary>
+    ''' Prints the bytes of a data packet on the port that the current open job opened, in blocks
+    ''' of the buffer length sent, then reads the paper status if the open job asked for it.
+    ''' Replies "1" or "0", the error text and the paper status; the session goes on either way.
+    ''' </summary>
+    Private Function PrintPortData(ByVal arrData() As Byte) As Boolean
+        Dim bOK As Boolean = True
+        Dim lSent As Integer = 0
+        Dim lBuff As Integer
+        Dim ePaper As eNumPrinterPaperStatus = eNumPrinterPaperStatus.eUnknown
+        Dim iLength As Integer = 0
+        If arrData IsNot Nothing Then iLength = arrData.Length
+        SyncLock If(m_eCurrentJob = cTCPServer2.IRCJobTypes.OpenComPort, m_ComPortDataLock, PortLock())
+            Try
+                Do While bOK AndAlso lSent < iLength
+                    lBuff = Math.Min(m_iPortBufferLength, iLength - lSent)
+                    bOK = WritePortData(arrData, lSent, lBuff)
+                    lSent += lBuff
+                Loop
+                If bOK AndAlso m_bPortPaperStatus Then ePaper = PortPaperStatus()
+            Catch ex As Exception
+                bOK = False
+            End Try
+        End SyncLock
+        SendReply(If(bOK, "1" & vbLf, "0" & vbLf & "Cannot Print To Port") & vbLf & CInt(ePaper))
+        Return True
+    End Function
+
+    Private Function WritePortData(ByVal arrData() As Byte, ByVal lSent As Integer, ByVal lBuff As Integer) As Boolean
+        Select Case m_eCurrentJob
+            Case cTCPServer2.IRCJobTypes.OpenComPort
+                Return WritePortBytes(m_objSerialPort, arrData, lSent, lBuff, m_iPortPrinterDelay, m_ePortHandShake, m_bPortSendWholePacket)
+            Case cTCPServer2.IRCJobTypes.OpenUSBPort
+                Return WritePortBytes(m_objUSBPort, arrData, lSent, lBuff, m_iPortPrinterDelay, m_ePortHandShake)
+            Case cTCPServer2.IRCJobTypes.OpenLPTPort
+                Return WritePortBytes(m_objLPTPort, arrData, lSent, lBuff, m_iPortPrinterDelay, m_ePortHandShake)
+            Case cTCPServer2.IRCJobTypes.OpenOPOSPort
+                Return m_objOPOSPort IsNot Nothing AndAlso m_objOPOSPort.Write(arrData, lSent, lBuff)
+            Case Else
+                Return m_objWindowsPort IsNot Nothing AndAlso m_objWindowsPort.Write(arrData, lSent, lBuff)
+        End Select
+    End Function
+
+    ''' <summary>
+    ''' Sends the printer the status and off-line queries and decodes the byte it answers to each.
+    ''' </summary>
+    Private Function PortPaperStatus() As eNumPrinterPaperStatus
+        Dim arrStatus() As Byte = PrinterStatusBytes()
+        Dim arrOffLine() As Byte = PrinterOffLineBytes()
+        If WritePortData(arrStatus, 0, arrStatus.Length) Then arrStatus = ReadPortData() Else arrStatus = Nothing
+        If WritePortData(arrOffLine, 0, arrOffLine.Length) Then arrOffLine = ReadPortData() Else arrOffLine = Nothing
+        Return GetPaperStatus(arrStatus, arrOffLine)
+    End Function
+
+    Private Function ReadPortData() As Byte()
+        Dim arrByte(0) As Byte
+        Select Case m_eCurrentJob
+            Case cTCPServer2.IRCJobTypes.OpenComPort
+                Return ReadPortBytes(m_objSerialPort, 1)
+            Case cTCPServer2.IRCJobTypes.OpenUSBPort
+                Return ReadPortBytes(m_objUSBPort, 1)
+            Case cTCPServer2.IRCJobTypes.OpenLPTPort
+                Return ReadPortBytes(m_objLPTPort, 1)
+            Case cTCPServer2.IRCJobTypes.OpenOPOSPort
+                If m_objOPOSPort.Read(arrByte, 0, 1) = 1 Then Return arrByte
+            Case Else
+                If m_objWindowsPort.Read(arrByte, 0, 1) = 1 Then Return arrByte
+        End Select
+        Return Nothing
+    End Function
+
 End Class
