@@ -528,6 +528,10 @@ Partial Public Class cTCPSession
             Case cTCPServer2.IRCJobTypes.ResetWastage
                 SendReply(If(New cWastageBookHead().Reset(objBuffer.JobData), "1", "0"))
             ' Printer ports
+            Case cTCPServer2.IRCJobTypes.OpenComPort, cTCPServer2.IRCJobTypes.OpenUSBPort, cTCPServer2.IRCJobTypes.OpenLPTPort, cTCPServer2.IRCJobTypes.OpenOPOSPort, cTCPServer2.IRCJobTypes.OpenWindowsPort
+                OpenPrinterPort(objBuffer.JobData)
+            Case cTCPServer2.IRCJobTypes.CloseComPort, cTCPServer2.IRCJobTypes.CloseUSBPort, cTCPServer2.IRCJobTypes.CloseLPTPort, cTCPServer2.IRCJobTypes.CloseOPOSPort, cTCPServer2.IRCJobTypes.CloseWindowsPort
+                ClosePrinterPort()
             ' Files, images and program data
             Case cTCPServer2.IRCJobTypes.SendFile, cTCPServer2.IRCJobTypes.GetFile, cTCPServer2.IRCJobTypes.ListFiles, cTCPServer2.IRCJobTypes.DeleteFile,
                  cTCPServer2.IRCJobTypes.SendProgram, cTCPServer2.IRCJobTypes.GetProgramData, cTCPServer2.IRCJobTypes.DoPosUpgrade, cTCPServer2.IRCJobTypes.SendImage,
@@ -603,6 +607,11 @@ Partial Public Class cTCPSession
     ''' ends the session.
     ''' </summary>
     Private Function DoDataPacket(ByVal objBuffer As cTCPDataBuffer2) As Boolean
+        Select Case m_eCurrentJob
+            ' Printer ports: bytes for the port that the last job opened
+            Case cTCPServer2.IRCJobTypes.OpenComPort, cTCPServer2.IRCJobTypes.OpenUSBPort, cTCPServer2.IRCJobTypes.OpenLPTPort, cTCPServer2.IRCJobTypes.OpenOPOSPort, cTCPServer2.IRCJobTypes.OpenWindowsPort
+                Return PrintPortData(objBuffer.DataBytes)
+        End Select
         Return False
     End Function
 
