@@ -45,13 +45,6 @@ Public Class cTransaction
 
 End Class
 
-Public Class cTransItem
-    Public Enum eLineTypes
-        Sale = 0
-    End Enum
-    Public LineType As eLineTypes
-End Class
-
 ''' <summary>The TrackingMaster table: which till holds which bill, locks, bill numbers, backups.</summary>
 Public Class cTrackingMaster
     Inherits cRecordset

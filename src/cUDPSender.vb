@@ -184,7 +184,7 @@ Public Class cUDPSender
 
 #Region "TCPCLient Process"
     ''' <summary>
-    ''' Sends the data to m_iPort without a CreateSendBuff header.
+    ''' Sends the data to m_iPort in a CreateSendBuff frame with this instance's job code, as a cUDPServer reads it.
     ''' </summary>
     Private Function TransmitSales(ByVal szData As String, szIP As String) As Boolean
 
@@ -199,7 +199,7 @@ Public Class cUDPSender
             Return False
         End Try
 
-        arrBuff = cTCPServer2.ConvertStringToByteArray(szData)
+        arrBuff = CreateSendBuff(m_objThisEcr, cTCPServer2.ConvertStringToByteArray(szData), m_eJobCode)
 
         While lIndex < arrBuff.Length
 
@@ -226,6 +226,7 @@ Public Class cUDPSender
 
         If objTransItem IsNot Nothing Then
             Dim eLineType As cTransItem.eLineTypes = objTransItem.LineType
+            szSalesData = objTransItem.SalesString()
         End If
 
         If szSalesData.Length > 0 Then
