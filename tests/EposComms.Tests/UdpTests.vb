@@ -90,7 +90,8 @@ Public Class UdpTests
             Assert.Equal(J.eIRCInit, arrGot(0).JobCode)
             Assert.Equal("1 - Till 1 (127.0.0.1)", Decode(arrGot(0)).FormattedDescriptionWithIP)
 
-            ' A second till answering with the same number, then one with the same licence.
+            ' A second till answering with the same number, then one with the same licence (its own
+            ' session plays it; its record has no IP, as clashes count only between different IPs).
             For Each objTwin As cECRRec In {New cECRRec With {.EcrNo = 2}, New cECRRec With {.EcrNo = 3, .LicenceNo = 77}}
                 Dim objSender As cUDPSender = Sender(szApp, J.eIRCInit, "", Rec(1))
                 Dim objTwinSession As New cUDPSession(szApp, New IPEndPoint(IPAddress.Loopback, 12000), objTwin)
