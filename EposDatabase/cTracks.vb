@@ -1,12 +1,5 @@
 Imports System.IO
 
-Public Class cTransItem
-    Public Enum eLineTypes
-        Sale = 0
-    End Enum
-    Public LineType As eLineTypes
-End Class
-
 ''' <summary>One TrackingMaster row as sent between tills.</summary>
 Public Class cTrackMasterRec
     Public m_bSentFromMaster As Boolean
