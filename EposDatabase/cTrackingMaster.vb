@@ -17,12 +17,29 @@ Public Class cTrackingMaster
         End Get
     End Property
 
+    ''' <summary>
+    ''' Files the bill in szTrackFile (TrackMasterBackup/&lt;GUID&gt;.Bin, a copy of a master's bill)
+    ''' as its backup row (IsBackup=1) in place of an earlier one; nothing when the file is no bill.
+    ''' </summary>
     Public Sub AddBackupTrack(ByVal szTrackFile As String)
-        Throw New NotImplementedException("Backup bills: cTrackingMaster.AddBackupTrack")
+        Dim objTrans As cTransaction = cTransaction.Deserialize(szTrackFile, False)
+        If objTrans Is Nothing Then Return
+        Dim szTrackGUID As String = IO.Path.GetFileNameWithoutExtension(szTrackFile)
+        RunSQL("DELETE FROM TrackingMaster WHERE IsBackup=1 AND TrackFileName=@p0", False, szTrackGUID)
+        RunSQL("INSERT INTO TrackingMaster (IsBackup, TrackFileName, TrackType, Offset, BillNo, TrackDesc, Location, SaleSuspend, Training, FirstClerkSoldItem, TimeLastStored) VALUES (1,@p0,@p1,@p2,@p3,@p4,@p5,@p6,@p7,@p8,@p9)", False,
+               szTrackGUID, CInt(objTrans.TrackType), objTrans.Offset, objTrans.BillNo, objTrans.TrackName, objTrans.Location, objTrans.SuspendedSale, objTrans.TrainingTrack, objTrans.FirstClerkSoldItem, Date.Now)
     End Sub
 
+    ''' <summary>Removes the backup row of bill szTrackGUID and its file in TrackMasterBackup.</summary>
+    Public Function DeleteBackupTrack(ByVal szAppPath As String, ByVal szTrackGUID As String) As Boolean
+        RunSQL("DELETE FROM TrackingMaster WHERE IsBackup=1 AND TrackFileName=@p0", False, szTrackGUID)
+        Return cUtilities.DeleteFile(IO.Path.Combine(szAppPath, "TrackMasterBackup", szTrackGUID & ".Bin"))
+    End Function
+
+    ''' <summary>Removes every backup row and the bill files in TrackMasterBackup.</summary>
     Public Sub DeleteBackupTracks(ByVal szAppPath As String)
-        Throw New NotImplementedException("Backup bills: cTrackingMaster.DeleteBackupTracks")
+        RunSQL("DELETE FROM TrackingMaster WHERE IsBackup=1", False)
+        cUtilities.DeleteFilesFromFolder(IO.Path.Combine(szAppPath, "TrackMasterBackup"), "*.Bin", 0)
     End Sub
 
     ''' <summary>

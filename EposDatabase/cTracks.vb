@@ -12,8 +12,9 @@ Public Class cTrackMasterRec
     Public m_bSentFromMaster As Boolean
     Public m_szFileName As String = String.Empty
 
+    ''' <summary>Reads one row of a bills list (cTrackingMaster.ReplyString); so far only the file (GUID).</summary>
     Public Sub DecodeString(ByVal szRow As String)
-        Throw New NotImplementedException("Bills II: cTrackMasterRec.DecodeString")
+        m_szFileName = szRow.Split(ASCII.US)(0)
     End Sub
 
     Public Sub DecodeTrackInfoReply(ByVal szRow As String)

@@ -489,6 +489,28 @@ Partial Public Class cTCPSession
                 SendTrackCopy(objBuffer)
             ' Bills II
             ' Backup bills and numbers
+            Case cTCPServer2.IRCJobTypes.SendTrackToBackup
+                ReceiveBackupTrack(objBuffer.JobData.Split(","c))
+            Case cTCPServer2.IRCJobTypes.RemoveBackupTrack
+                SendReply(If(New cTrackingMaster().DeleteBackupTrack(m_szAppPath, objBuffer.JobData), "1", "0"))
+            Case cTCPServer2.IRCJobTypes.RemoveAllBackupTracks
+                Call New cTrackingMaster().DeleteBackupTracks(m_szAppPath)
+                SendReply("1")
+            Case cTCPServer2.IRCJobTypes.GetMasterTracksList
+                SendMasterTracksList()
+            Case cTCPServer2.IRCJobTypes.GetMasterTrackFile
+                SendTrackCopy(objBuffer)
+            Case cTCPServer2.IRCJobTypes.NextOrderNo
+                Dim arrOrder() As String = objBuffer.JobData.Split(","c)
+                SendReply(NextOrderNo(CType(cUtilities.StringToInt(arrOrder(0)), cControl.ControlTypes), True, cUtilities.StringToLong(arrOrder(1))).ToString())
+            Case cTCPServer2.IRCJobTypes.NextTabTableSequence
+                SendReply(NextTabTableSequenceNo(CType(cUtilities.StringToInt(objBuffer.JobData), cTransaction.eTrackType)).ToString())
+            Case cTCPServer2.IRCJobTypes.ResetBillNumbers
+                SendReply(If(ResetNextNo(cControl.ControlTypes.eBill, True), "1", "0"))
+            Case cTCPServer2.IRCJobTypes.ResetTicketNumbers
+                SendReply(If(ResetNextNo(cControl.ControlTypes.DirectOrderNo, True), "1", "0"))
+            Case cTCPServer2.IRCJobTypes.GetRandomCodes, cTCPServer2.IRCJobTypes.ResetRandomCodes
+                SendReply(RandomCodesReply(objBuffer.JobData.Split(MSG_FLD_DELIM)))
             ' Clerks
             Case cTCPServer2.IRCJobTypes.SetClerkStatus
                 SetClerkStatus(objBuffer.JobData)

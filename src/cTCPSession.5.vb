@@ -1013,4 +1013,35 @@ Partial Public Class cTCPSession
     End Function
 #End Region
 
+#Region "Backup Bills"
+    ''' <summary>
+    ''' SendTrackToBackup ("GUID,size,offset"; the offset is always 0): answers "1", takes the
+    ''' master's bill into TrackMasterBackup/&lt;GUID&gt;.Bin, files it as a backup row and answers
+    ''' "1", or "0" on a failure.
+    ''' </summary>
+    Private Sub ReceiveBackupTrack(ByVal arrParams() As String)
+        Dim szFileName As String = Path.Combine(m_szAppPath, "TrackMasterBackup", arrParams(0) & ".Bin")
+        If ReceiveTrackFile(szFileName, cUtilities.StringToLong(arrParams(1)), "1") Then
+            Call New cTrackingMaster().AddBackupTrack(szFileName)
+            SendReply("1")
+        Else
+            SendReply("0")
+        End If
+    End Sub
+
+    ''' <summary>GetMasterTracksList: the master's own bills (not backup, not local), one row each.</summary>
+    Private Sub SendMasterTracksList()
+        Dim cDB As New cTrackingMaster
+        Dim szReply As String = String.Empty
+        If cDB.Open("Select * From TrackingMaster Where IsBackup = 0 AND LocalTrack = 0", True) Then
+            Do While Not cDB.EOF
+                szReply &= cDB.ReplyString(m_iThisEcrNo)
+                cDB.MoveNext()
+            Loop
+        End If
+        cDB.Close()
+        SendReply(szReply)
+    End Sub
+#End Region
+
 End Class

@@ -428,6 +428,27 @@ Partial Public Class cTCPSession
     End Function
 
     ''' <summary>
+    ''' GetRandomCodes ("count US min US max US type US"): one "N US code" line per code handed out,
+    ''' or "E US reason". ResetRandomCodes ("type US"): "1" or "0", then the message.
+    ''' </summary>
+    Private Function RandomCodesReply(ByVal arrParams() As String) As String
+        Dim bReset As Boolean = (m_eCurrentJob = cTCPServer2.IRCJobTypes.ResetRandomCodes)
+        SyncLock m_objRandomCodeLock
+            Try
+                If bReset Then
+                    Call New cRandomCodes().Reset(arrParams(0))
+                    Return "1" & vbLf & "Random Codes Reset"
+                End If
+                Dim arrCodes As List(Of Long) = New cRandomCodes().Issue(cUtilities.StringToInt(arrParams(0)), cUtilities.StringToInt(arrParams(1)), cUtilities.StringToInt(arrParams(2)), arrParams(3))
+                If arrCodes Is Nothing Then Return "E" & MSG_FLD_DELIM & "Not Enough Random Codes Left"
+                Return String.Join(vbLf, arrCodes.ConvertAll(Function(lCode) "N" & MSG_FLD_DELIM & lCode))
+            Catch ex As Exception
+                Return If(bReset, "0" & vbLf, "E" & MSG_FLD_DELIM) & ex.Message
+            End Try
+        End SyncLock
+    End Function
+
+    ''' <summary>
     ''' Close the Serial Port if we have it open
     ''' </summary>
     Private Sub CloseSerialPort()
