@@ -828,12 +828,13 @@ Partial Public Class cTCPSession
 
     ''' <summary>
     ''' A download job's file: answers "1", the file name and its size, waits for the client's
-    ''' go-ahead and sends the file raw (SendFileReply); "0" when the file cannot be opened.
+    ''' go-ahead and sends the file raw (SendFileReply); "0" and the reason when szFileName is "" or
+    ''' cannot be opened.
     ''' </summary>
     Private Sub ReplyWithFile(ByVal szFileName As String, ByVal bDeleteAfterSend As Boolean)
-        m_fs = cUtilities.OpenFileStream(szFileName)
+        If szFileName.Length > 0 Then m_fs = cUtilities.OpenFileStream(szFileName)
         If m_fs Is Nothing Then
-            SendReply("0")
+            SendReply("0" & vbLf & "Cannot Open File: " & IO.Path.GetFileName(szFileName))
         ElseIf SendReply("1" & vbLf & IO.Path.GetFileName(szFileName) & vbLf & m_fs.Length) Then
             Dim objGoAhead As New cTCPDataBuffer2(Nothing, -1)
             GetClientPacket(objGoAhead, m_iJobPacketNo)
@@ -849,13 +850,14 @@ Partial Public Class cTCPSession
 
     ''' <summary>
     ''' An upload job's file: answers "1" and writes the lSize raw bytes that follow into szFileName;
-    ''' "0" and the reason when the file cannot be made or is not received whole (then it is deleted).
+    ''' "0" and the reason when szFileName is "" or cannot be made, or the file is not received whole
+    ''' (then it is deleted).
     ''' </summary>
     Private Function ReceiveJobFile(ByVal szFileName As String, ByVal lSize As Long) As Boolean
-        cUtilities.CreateFolder(IO.Path.GetDirectoryName(szFileName))
-        Dim fs As FileStream = cUtilities.CreateFileStream(szFileName)
+        Dim fs As FileStream = Nothing
+        If szFileName.Length > 0 AndAlso cUtilities.CreateFolder(IO.Path.GetDirectoryName(szFileName)) Then fs = cUtilities.CreateFileStream(szFileName)
         If fs Is Nothing Then
-            SendReply("0" & vbLf & "Cannot Open File")
+            SendReply("0" & vbLf & "Cannot Create File: " & IO.Path.GetFileName(szFileName))
             Return False
         End If
         Dim bOK As Boolean = SendReply("1")

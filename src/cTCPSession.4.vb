@@ -756,7 +756,7 @@ Partial Public Class cTCPSession
           ReceiveFile(szFile, cUtilities.StringToLong(arrParts(1)))
         End If
       Case cTCPServer2.IRCJobTypes.GetFile
-        SendFileDownload(AppFolderPath(arrParts(1), arrParts(0)))
+        ReplyWithFile(AppFolderPath(arrParts(1), arrParts(0)), False)
       Case cTCPServer2.IRCJobTypes.ListFiles
         SendReply(String.Join(ChrW(2), FileNames(AppFolderPath(arrParts(0), String.Empty), arrParts(1))))
       Case cTCPServer2.IRCJobTypes.DeleteFile
@@ -765,7 +765,7 @@ Partial Public Class cTCPSession
       Case cTCPServer2.IRCJobTypes.SendProgram
         ReceiveFile(AppFolderPath(String.Empty, arrParts(0)), cUtilities.StringToLong(arrParts(1)))
       Case cTCPServer2.IRCJobTypes.GetProgramData
-        SendFileDownload(AppFolderPath(String.Empty, szData))
+        ReplyWithFile(AppFolderPath(String.Empty, szData), False)
       Case cTCPServer2.IRCJobTypes.SendTheme
         ReceiveFile(AppFolderPath("Themes", arrParts(0)), cUtilities.StringToLong(arrParts(1)))
       Case cTCPServer2.IRCJobTypes.DoPosUpgrade
@@ -789,7 +789,7 @@ Partial Public Class cTCPSession
       Case cTCPServer2.IRCJobTypes.GetImagesList
         SendReply(String.Join(vbLf, FileNames(AppFolderPath(ImageFolder(eType), String.Empty), szMask)))
       Case cTCPServer2.IRCJobTypes.GetImage
-        SendFileDownload(AppFolderPath(ImageFolder(eType), arrParts(1)))
+        ReplyWithFile(AppFolderPath(ImageFolder(eType), arrParts(1)), False)
       Case cTCPServer2.IRCJobTypes.DeleteALLImages
         szFile = AppFolderPath(ImageFolder(eType), String.Empty)
         SendReply(If(szFile.Length > 0 AndAlso cUtilities.DeleteFilesFromFolder(szFile, szMask, 0), "1", "0"))
@@ -842,48 +842,15 @@ Partial Public Class cTCPSession
   End Function
 
   ''' <summary>
-  ''' Takes an upload as cTCPClient2 sends it: answers "1", reads the lSize raw bytes that
-  ''' SendFileStream writes into szFile and answers "1" again. "0" and the reason when szFile is ""
-  ''' or cannot be written, or the bytes do not all arrive (the part written is deleted).
+  ''' Takes an upload as cTCPClient2 sends it (ReceiveJobFile) and answers "1" again once the bytes
+  ''' are written.
   ''' </summary>
   Private Function ReceiveFile(ByVal szFile As String, ByVal lSize As Long) As Boolean
-    If szFile.Length > 0 AndAlso cUtilities.CreateFolder(Path.GetDirectoryName(szFile)) Then m_fs = cUtilities.CreateFileStream(szFile)
-    If m_fs Is Nothing Then
-      SendReply("0" & vbLf & "Cannot Create File: " & Path.GetFileName(szFile))
-      Return False
-    End If
-    Dim bOK As Boolean = SendReply("1")
-    If bOK AndAlso lSize > 0 Then
-      Dim objBuffer As New cTCPDataBuffer2(m_fs, lSize)
-      GetClientPacket(objBuffer, m_iJobPacketNo)
-      bOK = (objBuffer.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK)
-    End If
-    cUtilities.CloseFileStream(m_fs)
-    If bOK Then
-      SendReply("1")
-    Else
-      cUtilities.DeleteFile(szFile)
-      SendReply("0" & vbLf & "Failed To Get File: " & Path.GetFileName(szFile))
-    End If
-    Return bOK
+    If Not ReceiveJobFile(szFile, lSize) Then Return False
+    SendReply("1")
+    Return True
   End Function
 
-  ''' <summary>
-  ''' Serves a download as cTCPClient2 reads it: "1", the file name and its length, then, after the
-  ''' client's empty go-ahead packet, the raw bytes through SendFileReply. "0" and the reason when
-  ''' szFile is "" or cannot be opened.
-  ''' </summary>
-  Private Sub SendFileDownload(ByVal szFile As String)
-    If szFile.Length > 0 Then m_fs = cUtilities.OpenFileStream(szFile)
-    If m_fs Is Nothing Then
-      SendReply("0" & vbLf & "Cannot Open File: " & Path.GetFileName(szFile))
-    ElseIf SendReply("1" & vbLf & Path.GetFileName(szFile) & vbLf & m_fs.Length) Then
-      Dim objBuffer As New cTCPDataBuffer2(Nothing, -1)
-      GetClientPacket(objBuffer, m_iJobPacketNo)
-      If objBuffer.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then SendFileReply(False)
-    End If
-    cUtilities.CloseFileStream(m_fs)
-  End Sub
 
 
 
@@ -984,18 +951,9 @@ Partial Public Class cTCPSession
       SendReply("2")
       Return
     End If
-    cUtilities.CreateFolder(Path.GetDirectoryName(szFile))
-    m_fs = cUtilities.CreateFileStream(szFile)
-    If m_fs Is Nothing Then
-      SendReply("0")
-      Return
-    End If
-    SendReply("1")
-    Dim objBuffer As New cTCPDataBuffer2(m_fs, lSize)
-    If lSize > 0 Then GetClientPacket(objBuffer, m_iJobPacketNo) Else objBuffer.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK
-    cUtilities.CloseFileStream(m_fs)
+    If Not ReceiveJobFile(szFile, lSize) Then Return
     Dim objMsg As New cClerkMsgRec With {.m_lClerkNo = CLng(arrParams(4)), .m_szFileName = arrParams(0)}
-    If objBuffer.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK AndAlso New cClerkMessages().AddMessage(objMsg, arrParams(2), CBool(arrParams(5)), CBool(arrParams(6))) Then
+    If New cClerkMessages().AddMessage(objMsg, arrParams(2), CBool(arrParams(5)), CBool(arrParams(6))) Then
       SendReply("1")
     Else
       cUtilities.DeleteFile(szFile)
