@@ -49,9 +49,25 @@ Public Class cTrackingMaster
 
     ''' <summary>Opens the live (not backup) rows that szWhere selects.</summary>
     Private Function Find(ByVal szWhere As String, ByVal ParamArray arrValues() As Object) As cFindTrackResult
+        Return FindWhere("IsBackup=0 AND " & szWhere, arrValues)
+    End Function
+
+    ''' <summary>Opens the rows, live or backup, that szWhere (@p0, @p1 ... for arrValues) selects.</summary>
+    Public Function FindWhere(ByVal szWhere As String, ByVal ParamArray arrValues() As Object) As cFindTrackResult
         Dim objResult As New cFindTrackResult
-        objResult.m_bFound = OpenWith("SELECT * FROM TrackingMaster WHERE IsBackup=0 AND " & szWhere, arrValues) AndAlso Not EOF
+        objResult.m_bFound = OpenWith("SELECT * FROM TrackingMaster WHERE " & szWhere, arrValues) AndAlso Not EOF
         Return objResult
+    End Function
+
+    ''' <summary>Deletes the live row of the bill szTransGUID; False on a database error.</summary>
+    Public Function DeleteTrack(ByVal szTransGUID As String) As Boolean
+        Try
+            RunSQL("DELETE FROM TrackingMaster WHERE IsBackup=0 AND TrackFileName=@p0", False, szTransGUID)
+            Return True
+        Catch ex As Exception
+            GetLastError().Description = ex.Message
+            Return False
+        End Try
     End Function
 
     ''' <summary>The latest value of a date column over the rows that szWhere selects.</summary>
@@ -70,6 +86,14 @@ Public Class cTrackingMaster
     ''' </summary>
     Public Function ReplyString(ByVal iThisEcrNo As Integer) As String
         Return String.Join(ASCII.US, New Object() {StringValue("TrackFileName"), LongValue("TrackType"), LongValue("Offset"), LongValue("BillNo"), StringValue("TrackDesc"), LongValue("Location"), LongValue("OnEcr"), StringValue("SubTotal"), LongValue("ItemCount"), iThisEcrNo}) & vbLf
+    End Function
+
+    ''' <summary>
+    ''' The current bill as one row of a track info list: the ReplyString fields, then the clerk who
+    ''' last used it, the clerk it is locked to, covers, suspended and training, split by ASCII.US.
+    ''' </summary>
+    Public Function TrackInfoReply(ByVal iThisEcrNo As Integer) As String
+        Return ReplyString(iThisEcrNo).TrimEnd(ControlChars.Lf) & ASCII.US & String.Join(ASCII.US, New Object() {LongValue("ClerkLastUsed"), LongValue("LockedToClerk"), LongValue("Covers"), LongValue("SaleSuspend"), LongValue("Training")}) & vbLf
     End Function
 
     ''' <summary>Counts master (F,F), backup (F,T) and local (T,F) bills.</summary>

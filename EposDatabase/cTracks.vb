@@ -7,35 +7,6 @@ Public Class cTransItem
     Public LineType As eLineTypes
 End Class
 
-''' <summary>One TrackingMaster row as sent between tills.</summary>
-Public Class cTrackMasterRec
-    Public m_bSentFromMaster As Boolean
-    Public m_szFileName As String = String.Empty
-
-    Public Sub DecodeString(ByVal szRow As String)
-        Throw New NotImplementedException("Bills II: cTrackMasterRec.DecodeString")
-    End Sub
-
-    Public Sub DecodeTrackInfoReply(ByVal szRow As String)
-        Throw New NotImplementedException("Bills II: cTrackMasterRec.DecodeTrackInfoReply")
-    End Sub
-End Class
-
-''' <summary>Final values of completed EFT transactions.</summary>
-Public Class cEFTTransactionsComplete
-    Inherits cRecordset
-
-    Public Overrides ReadOnly Property TableName() As String
-        Get
-            Return "EFTTransactionsComplete"
-        End Get
-    End Property
-
-    Public Function AddFinal(ByVal szEFTRef As String, ByVal dFinalValue As Decimal) As Boolean
-        Throw New NotImplementedException("Bills II: cEFTTransactionsComplete.AddFinal")
-    End Function
-End Class
-
 Public Class cClerkRec
     Public ClerkID As Long
     Public EngineerClerk As Boolean

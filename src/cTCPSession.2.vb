@@ -488,6 +488,26 @@ Partial Public Class cTCPSession
             Case cTCPServer2.IRCJobTypes.GetTrackFile, cTCPServer2.IRCJobTypes.GetTrackFileForBillPrint, cTCPServer2.IRCJobTypes.GetKioskTrackFile
                 SendTrackCopy(objBuffer)
             ' Bills II
+            Case cTCPServer2.IRCJobTypes.TracksList, cTCPServer2.IRCJobTypes.OpenTracksList, cTCPServer2.IRCJobTypes.GetTrackInfo, cTCPServer2.IRCJobTypes.GetTrackListFromTrackCard,
+                 cTCPServer2.IRCJobTypes.GetBackupTracks, cTCPServer2.IRCJobTypes.AnySuspendedSales, cTCPServer2.IRCJobTypes.TrackCount
+                SendReply(TrackQueryReply(objBuffer.JobData))
+            Case cTCPServer2.IRCJobTypes.RemoveTrack, cTCPServer2.IRCJobTypes.SubTrackFinalized
+                RemoveTrackJob(objBuffer.JobData)
+            Case cTCPServer2.IRCJobTypes.DeleteTrack
+                SendReply(RemoveTrack(objBuffer.JobData, True))
+            Case cTCPServer2.IRCJobTypes.ClearAllTracks
+                SendReply(If(TrackGUIDs("IsBackup=0").TrueForAll(Function(szGUID) RemoveTrack(szGUID, True) = "1"), "1", "0"))
+            Case cTCPServer2.IRCJobTypes.MoveTrack
+                MoveTrackProc(objBuffer.JobData.Split("●"c))
+            Case cTCPServer2.IRCJobTypes.ChangeTransactionGUID
+                ChangeTransactionGUIDProc(objBuffer)
+            Case cTCPServer2.IRCJobTypes.SetTrackOwner, cTCPServer2.IRCJobTypes.EditClerkLock, cTCPServer2.IRCJobTypes.EditTrackingRecord
+                SendReply(EditTrackJob(objBuffer))
+            Case cTCPServer2.IRCJobTypes.ResetAllTrackLocks, cTCPServer2.IRCJobTypes.ResetAllTrackLocksForTill
+                ResetTrackLocks(objBuffer.JobData.Split(","c))
+            Case cTCPServer2.IRCJobTypes.ResetTrackLocksForTrack
+                ReleaseTrackLock(objBuffer.JobData.Split(","c)(1))
+                SendReply("1")
             ' Backup bills and numbers
             ' Clerks
             Case cTCPServer2.IRCJobTypes.SetClerkStatus

@@ -1013,4 +1013,213 @@ Partial Public Class cTCPSession
     End Function
 #End Region
 
+#Region "Bill Lists, Removal And Locks"
+    ''' <summary>
+    ''' The answer to a bill query. TrackCount "local,backup": the count. AnySuspendedSales "location,
+    ''' clerk,current GUID,training,float-in": 1 when the clerk has another suspended bill, else 0. The
+    ''' lists answer one row per bill, ReplyString rows for TracksList "location,type,suspended,
+    ''' training,float-in,number" (number 0: any) and OpenTracksList "location,type,number,bill no
+    ''' (-1: any),float-in,True"; TrackInfoReply rows for GetTrackInfo "type US number US location US
+    ''' float-in US training US engineer", GetTrackListFromTrackCard "card US training US engineer US
+    ''' location US clerk, table and tab float-in" (the card is the number of a clerk, table or tab
+    ''' bill) and GetBackupTracks "location" (the backup bills). Float-in keeps to the location.
+    ''' </summary>
+    Private Function TrackQueryReply(ByVal szData As String) As String
+        Dim arr() As String = szData.Split(If(m_eCurrentJob = cTCPServer2.IRCJobTypes.GetTrackInfo OrElse m_eCurrentJob = cTCPServer2.IRCJobTypes.GetTrackListFromTrackCard, ASCII.US, ","c))
+        Dim L As Func(Of Integer, Long) = Function(i) cUtilities.StringToLong(arr(i))
+        Dim B As Func(Of Integer, Boolean) = Function(i) cUtilities.StringToBool(arr(i))
+        Dim cDB As New cTrackingMaster
+        Select Case m_eCurrentJob
+            Case cTCPServer2.IRCJobTypes.TrackCount
+                Return cDB.TrackCount(B(0), B(1)).ToString()
+            Case cTCPServer2.IRCJobTypes.AnySuspendedSales
+                Return If(cDB.FindWhere("IsBackup=0 AND SaleSuspend=1 AND TrackType=@p0 AND Offset=@p1 AND TrackFileName<>@p2 AND Training=@p3 AND (@p4=0 OR Location=@p5)", CInt(cTransaction.eTrackType.eClerk), L(1), arr(2), B(3), B(4), L(0)).m_bFound, "1", "0")
+            Case cTCPServer2.IRCJobTypes.TracksList
+                cDB.FindWhere("IsBackup=0 AND TrackType=@p1 AND SaleSuspend=@p2 AND Training=@p3 AND (@p4=0 OR Location=@p0) AND (@p5=0 OR Offset=@p5)", L(0), L(1), B(2), B(3), B(4), L(5))
+            Case cTCPServer2.IRCJobTypes.OpenTracksList
+                cDB.FindWhere("IsBackup=0 AND TrackType=@p1 AND Offset=@p2 AND (@p3=-1 OR BillNo=@p3) AND (@p4=0 OR Location=@p0)", L(0), L(1), L(2), L(3), B(4))
+            Case cTCPServer2.IRCJobTypes.GetTrackInfo
+                cDB.FindWhere("IsBackup=0 AND TrackType=@p0 AND Offset=@p1 AND (@p3=0 OR Location=@p2) AND Training=@p4 AND Engineer=@p5", L(0), L(1), L(2), B(3), B(4), B(5))
+            Case cTCPServer2.IRCJobTypes.GetTrackListFromTrackCard
+                cDB.FindWhere("IsBackup=0 AND Offset=@p0 AND Training=@p1 AND Engineer=@p2 AND TrackType IN (@p7,@p8,@p9) AND (CASE TrackType WHEN @p7 THEN @p4 WHEN @p8 THEN @p5 ELSE @p6 END=0 OR Location=@p3)", L(0), B(1), B(2), L(3), B(4), B(5), B(6), CInt(cTransaction.eTrackType.eClerk), CInt(cTransaction.eTrackType.eTable), CInt(cTransaction.eTrackType.eTab))
+            Case Else
+                cDB.FindWhere("IsBackup=1 AND Location=@p0", L(0))
+        End Select
+        Dim szReply As String = String.Empty
+        Do While Not cDB.EOF
+            szReply &= If(m_eCurrentJob = cTCPServer2.IRCJobTypes.TracksList OrElse m_eCurrentJob = cTCPServer2.IRCJobTypes.OpenTracksList, cDB.ReplyString(m_iThisEcrNo), cDB.TrackInfoReply(m_iThisEcrNo))
+            cDB.MoveNext()
+        Loop
+        Return szReply
+    End Function
+
+    ''' <summary>
+    ''' A till is done with a bill: RemoveTrack "log off clerk,GUID" (RemoveTrackByName) or with
+    ''' ",was local,total,EFT ref,type,number,finalise" after it (RemoveTrackFromMaster), and
+    ''' SubTrackFinalized "GUID,was local,total,EFT ref,type,number,finalise,POS". The bill goes as
+    ''' RemoveTrack says; once it has, the log-off flag lets go this till's clerk.
+    ''' </summary>
+    Private Sub RemoveTrackJob(ByVal szData As String)
+        Dim arrParams() As String = szData.Split(","c)
+        Dim bSubTrack As Boolean = (m_eCurrentJob = cTCPServer2.IRCJobTypes.SubTrackFinalized)
+        Dim szReply As String = RemoveTrack(arrParams(If(bSubTrack, 0, 1)), False)
+        If szReply = "1" AndAlso Not bSubTrack AndAlso cUtilities.StringToBool(arrParams(0)) Then SetClerkLock(0, 0)
+        SendReply(szReply)
+    End Sub
+
+    ''' <summary>
+    ''' Deletes a bill's row and file and raises OnTrackUpdated: "1", or "2" when another till holds
+    ''' the bill and bForce is not set, or the database error. A bill the master does not hold is gone already: "1".
+    ''' </summary>
+    Private Function RemoveTrack(ByVal szTrackGUID As String, ByVal bForce As Boolean) As String
+        SyncLock m_TrackUpdateLock
+            Dim cDB As New cTrackingMaster
+            If Not bForce AndAlso cDB.FindTrackByGUID(szTrackGUID).m_bFound AndAlso cDB.TrackInUse(m_iEcrNo, 0) > 0 Then Return "2"
+            If Not cDB.DeleteTrack(szTrackGUID) Then Return "Cannot Update Database On Trackmaster: " & cDB.GetLastError().Description
+            cUtilities.DeleteFile(TrackFile(szTrackGUID))
+        End SyncLock
+        OnTrackUpdate(m_iEcrNo, szTrackGUID, m_eCurrentJob)
+        Return "1"
+    End Function
+
+    ''' <summary>The GUIDs of the bills that szWhere (@p0 ... for arrValues) selects.</summary>
+    Private Function TrackGUIDs(ByVal szWhere As String, ByVal ParamArray arrValues() As Object) As List(Of String)
+        Dim arrGUIDs As New List(Of String)
+        Dim cDB As New cTrackingMaster
+        cDB.FindWhere(szWhere, arrValues)
+        Do While Not cDB.EOF
+            arrGUIDs.Add(cDB.StringValue("TrackFileName"))
+            cDB.MoveNext()
+        Loop
+        Return arrGUIDs
+    End Function
+
+    ''' <summary>
+    ''' MoveTrack "GUID●number●clerk": a bill that no other till holds becomes a new bill (new GUID)
+    ''' at that number of its type, held by this till, and goes to it as OpenTrack sends a bill: "0",
+    ''' the old GUID, the number, the kitchen printers and videos it was sent to (none here), the new
+    ''' GUID and the file's size, the file following the go-ahead. Else 6 not three fields, 5 no such
+    ''' bill, 4 held by another till, 3 unreadable, 7 a bill with items at that number, 2 unwritable,
+    ''' 1 a database error.
+    ''' </summary>
+    Private Sub MoveTrackProc(ByVal arrParams() As String)
+        Dim szReply As String
+        SyncLock m_TrackUpdateLock
+            szReply = MoveTrack(arrParams)
+        End SyncLock
+        If SendReply(szReply) AndAlso szReply.Length > 1 Then SendTrackFile()
+    End Sub
+
+    ''' <summary>MoveTrackProc's reply; on success m_fs holds the moved bill's file.</summary>
+    Private Function MoveTrack(ByVal arrParams() As String) As String
+        Dim cDB As New cTrackingMaster
+        If arrParams.Length <> 3 Then Return "6"
+        If Not cDB.FindTrackByGUID(arrParams(0)).m_bFound Then Return "5"
+        If cDB.TrackInUse(m_iEcrNo, 0) > 0 Then Return "4"
+        Dim objTrans As cTransaction = cTransaction.Deserialize(TrackFile(arrParams(0)), True)
+        If objTrans Is Nothing Then Return "3"
+        objTrans.Offset = cUtilities.StringToLong(arrParams(1))
+        If New cTrackingMaster().FindWhere("IsBackup=0 AND TrackType=@p0 AND Offset=@p1 AND ItemCount>0 AND TrackFileName<>@p2", CInt(objTrans.TrackType), objTrans.Offset, arrParams(0)).m_bFound Then Return "7"
+        objTrans.TransactionGUID = Guid.NewGuid().ToString()
+        If objTrans.Serialize(TrackFile(objTrans.TransactionGUID), String.Empty) = 0 Then Return "2"
+        cDB.Edit()
+        cDB.Fields("TrackFileName") = objTrans.TransactionGUID
+        cDB.Fields("Offset") = objTrans.Offset
+        cDB.Fields("ClerkLastUsed") = cUtilities.StringToLong(arrParams(2))
+        cDB.Fields("TimeLastStored") = Date.Now
+        If Not cDB.Update() OrElse HoldTrack(cDB, objTrans.TransactionGUID).Length > 0 Then Return "1"
+        cUtilities.DeleteFile(TrackFile(arrParams(0)))
+        OnTrackUpdate(m_iEcrNo, arrParams(0), m_eCurrentJob)
+        Return "0" & ControlChars.Lf & arrParams(0) & ControlChars.Lf & objTrans.Offset & ControlChars.Lf & ControlChars.Lf & ControlChars.Lf & objTrans.TransactionGUID & ControlChars.Lf & m_fs.Length
+    End Function
+
+    ''' <summary>
+    ''' ChangeTransactionGUID, lines "old GUID, size, new GUID, type, number": a bill that no other
+    ''' till holds is re-keyed. "1" is the go-ahead for the serialized bill, kept as the new GUID's
+    ''' file; the row takes the new GUID, type and number, the old file goes and "1" ends it. Else
+    ''' "0" and the reason.
+    ''' </summary>
+    Private Sub ChangeTransactionGUIDProc(ByVal objBuffer As cTCPDataBuffer2)
+        Dim szOldGUID As String = objBuffer.JobData, szNewGUID As String = objBuffer(7)
+        Dim cDB As New cTrackingMaster
+        If Not cDB.FindTrackByGUID(szOldGUID).m_bFound Then
+            SendReply("0" & ControlChars.Lf & "Track " & szOldGUID & " Does Not Exist")
+        ElseIf cDB.TrackInUse(m_iEcrNo, 0) > 0 Then
+            SendReply("0" & ControlChars.Lf & "Track Is Open On Terminal: " & cDB.TrackInUse(m_iEcrNo, 0))
+        ElseIf Not ReceiveTrackFile(TrackFile(szNewGUID), cUtilities.StringToLong(objBuffer(6)), "1") Then
+            SendReply("0" & ControlChars.Lf & "Failed To Receive Track " & szNewGUID)
+        Else
+            cDB.Edit()
+            cDB.Fields("TrackFileName") = szNewGUID
+            cDB.Fields("TrackType") = cUtilities.StringToInt(objBuffer(8))
+            cDB.Fields("Offset") = cUtilities.StringToLong(objBuffer(9))
+            cDB.Fields("TimeLastStored") = Date.Now
+            If Not cDB.Update() Then
+                SendReply("0" & ControlChars.Lf & "Cannot Update Database On Trackmaster")
+                Return
+            End If
+            If szNewGUID <> szOldGUID Then cUtilities.DeleteFile(TrackFile(szOldGUID))
+            OnTrackUpdate(m_iEcrNo, szNewGUID, m_eCurrentJob)
+            SendReply("1")
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Sets one column of a live bill and raises OnTrackUpdated; the error, or an empty string. With
+    ''' lClerkNo above -1 a bill locked to another clerk is refused.
+    ''' </summary>
+    Private Function EditTrack(ByVal szTrackGUID As String, ByVal szField As String, ByVal objValue As Object, Optional ByVal lClerkNo As Long = -1) As String
+        SyncLock m_TrackUpdateLock
+            Dim cDB As New cTrackingMaster
+            If Not cDB.FindTrackByGUID(szTrackGUID).m_bFound Then Return "Track " & szTrackGUID & " Does Not Exist"
+            If lClerkNo > -1 AndAlso cDB.TrackLockedToClerk(lClerkNo, 0) > 0 Then Return "Track Is Locked To Clerk: " & cDB.TrackLockedToClerk(lClerkNo, 0)
+            Try
+                ' Reading the field first keeps the name to the table's own columns.
+                Dim objOld As Object = cDB.Fields(szField)
+            Catch ex As Exception
+                Return "No Field " & szField & " In TrackingMaster"
+            End Try
+            cDB.Edit()
+            cDB.Fields(szField) = objValue
+            If Not cDB.Update() Then Return "Cannot Update Database On Trackmaster"
+        End SyncLock
+        OnTrackUpdate(m_iEcrNo, szTrackGUID, m_eCurrentJob)
+        Return String.Empty
+    End Function
+
+    ''' <summary>
+    ''' SetTrackOwner "GUID,till": the till now holds the bill. EditClerkLock "GUID,clerk": the bill is
+    ''' locked to the clerk (0: none). EditTrackingRecord, lines "GUID, value, column, clerk": the
+    ''' column takes the value unless the bill is locked to another clerk. "1", else "0" and the reason.
+    ''' </summary>
+    Private Function EditTrackJob(ByVal objBuffer As cTCPDataBuffer2) As String
+        Dim arrParams() As String = objBuffer.JobData.Split(","c)
+        Dim szError As String
+        Select Case m_eCurrentJob
+            Case cTCPServer2.IRCJobTypes.SetTrackOwner
+                szError = EditTrack(arrParams(0), "OnEcr", cUtilities.StringToInt(arrParams(1)))
+            Case cTCPServer2.IRCJobTypes.EditClerkLock
+                szError = EditTrack(arrParams(0), "LockedToClerk", cUtilities.StringToLong(arrParams(1)))
+            Case Else
+                szError = EditTrack(objBuffer.JobData, objBuffer(7), objBuffer(6), cUtilities.StringToLong(objBuffer(8)))
+        End Select
+        Return If(szError.Length = 0, "1", "0" & ControlChars.Lf & szError)
+    End Function
+
+    ''' <summary>
+    ''' ResetAllTrackLocks "all,clerk" lets go every bill (all 1) or those this till holds, and answers
+    ''' the master's clock "day,month,year,hour,minute,second,ms"; ResetAllTrackLocksForTill "till,
+    ''' clerk" lets go the bills that till holds and answers "1". Each bill let go raises OnTrackUpdated.
+    ''' </summary>
+    Private Sub ResetTrackLocks(ByVal arrParams() As String)
+        Dim bForTill As Boolean = (m_eCurrentJob = cTCPServer2.IRCJobTypes.ResetAllTrackLocksForTill)
+        For Each szTrackGUID As String In TrackGUIDs("IsBackup=0 AND OnEcr<>0 AND (@p0 OR OnEcr=@p1)", Not bForTill AndAlso arrParams(0) = "1", If(bForTill, cUtilities.StringToInt(arrParams(0)), m_iEcrNo))
+            EditTrack(szTrackGUID, "OnEcr", 0)
+        Next
+        If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "Track Locks Reset By Clerk: " & arrParams(1)))
+        Dim dtNow As Date = Date.Now
+        SendReply(If(bForTill, "1", dtNow.Day & "," & dtNow.Month & "," & dtNow.Year & "," & dtNow.Hour & "," & dtNow.Minute & "," & dtNow.Second & "," & dtNow.Millisecond))
+    End Sub
+#End Region
+
 End Class

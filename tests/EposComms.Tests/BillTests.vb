@@ -1,14 +1,17 @@
 Imports System.IO
 
-''' <summary>Bills on a running master (till 1) opened, stored and read by client tills over loopback.</summary>
+''' <summary>
+''' Bills on a running master (till 1) opened, stored and read by client tills over loopback. Its
+''' Friend set-up serves BillListTests too.
+''' </summary>
 Public Class BillTests
     Implements IDisposable
 
-    Private ReadOnly m_szApp As String = NewAppFolder()
+    Friend ReadOnly m_szApp As String = NewAppFolder()
     Private ReadOnly m_iPort As Integer = FreePort()
-    Private ReadOnly m_objServer As cTCPServer2
-    Private ReadOnly m_arrUpdates As New List(Of String)
-    Private ReadOnly m_objClerk As New cClerkRec With {.ClerkID = 7}
+    Friend ReadOnly m_objServer As cTCPServer2
+    Friend ReadOnly m_arrUpdates As New List(Of String)
+    Friend ReadOnly m_objClerk As New cClerkRec With {.ClerkID = 7}
     Private ReadOnly m_arrTills As New List(Of cTCPClient2)
 
     Public Sub New()
@@ -27,7 +30,7 @@ Public Class BillTests
         m_objServer.StopServer(False)
     End Sub
 
-    Private Function Till(iEcrNo As Integer) As cTCPClient2
+    Friend Function Till(iEcrNo As Integer) As cTCPClient2
         Dim objClient As New cTCPClient2(m_szApp, TestEnv.Till(iEcrNo))
         Assert.True(objClient.Connect("127.0.0.1", m_iPort))
         m_arrTills.Add(objClient)
@@ -35,7 +38,7 @@ Public Class BillTests
     End Function
 
     ''' <summary>Opens table lOffset for clerk 7 at location 1, creating it with the next bill number.</summary>
-    Private Function Open(objTill As cTCPClient2, lOffset As Long, Optional lBillNo As Long = -1, Optional bCreate As Boolean = True, Optional objPrev As cTransaction = Nothing) As cTCPClient2.TrackResult
+    Friend Function Open(objTill As cTCPClient2, lOffset As Long, Optional lBillNo As Long = -1, Optional bCreate As Boolean = True, Optional objPrev As cTransaction = Nothing) As cTCPClient2.TrackResult
         Return objTill.OpenTrack(1, m_objClerk, cTransaction.eTrackType.eTable, lOffset, lBillNo, True, False, False, False, bCreate, "", "Table " & lOffset, 0, False, objPrev, 0)
     End Function
 
@@ -51,11 +54,11 @@ Public Class BillTests
         Return ms
     End Function
 
-    Private Function OnMaster(szGUID As String) As cTransaction
+    Friend Function OnMaster(szGUID As String) As cTransaction
         Return cTransaction.Deserialize(Path.Combine(m_szApp, "TrackMaster", szGUID & ".Bin"), False)
     End Function
 
-    Private Sub StoreAndRelease(objTill As cTCPClient2, objTrans As cTransaction)
+    Friend Sub StoreAndRelease(objTill As cTCPClient2, objTrans As cTransaction)
         Assert.Equal(cTCPClient2.cStoreTrackResult.eNumErrorCodes.eOK, objTill.StoreTrack(7, 0, 1, objTrans, Bytes(objTrans), False, True, False, 0).m_eErrorCode)
     End Sub
 
