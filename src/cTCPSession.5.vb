@@ -1056,25 +1056,25 @@ Partial Public Class cTCPSession
     ''' bill) and GetBackupTracks "location" (the backup bills). Float-in keeps to the location.
     ''' </summary>
     Private Function TrackQueryReply(ByVal szData As String) As String
-        Dim arr() As String = szData.Split(If(m_eCurrentJob = cTCPServer2.IRCJobTypes.GetTrackInfo OrElse m_eCurrentJob = cTCPServer2.IRCJobTypes.GetTrackListFromTrackCard, ASCII.US, ","c))
-        Dim L As Func(Of Integer, Long) = Function(i) cUtilities.StringToLong(arr(i))
-        Dim B As Func(Of Integer, Boolean) = Function(i) cUtilities.StringToBool(arr(i))
+        Dim arrFields() As String = szData.Split(If(m_eCurrentJob = cTCPServer2.IRCJobTypes.GetTrackInfo OrElse m_eCurrentJob = cTCPServer2.IRCJobTypes.GetTrackListFromTrackCard, ASCII.US, ","c))
+        Dim LongField As Func(Of Integer, Long) = Function(i) cUtilities.StringToLong(arrFields(i))
+        Dim BoolField As Func(Of Integer, Boolean) = Function(i) cUtilities.StringToBool(arrFields(i))
         Dim cDB As New cTrackingMaster
         Select Case m_eCurrentJob
             Case cTCPServer2.IRCJobTypes.TrackCount
-                Return cDB.TrackCount(B(0), B(1)).ToString()
+                Return cDB.TrackCount(BoolField(0), BoolField(1)).ToString()
             Case cTCPServer2.IRCJobTypes.AnySuspendedSales
-                Return If(cDB.FindWhere("IsBackup=0 AND SaleSuspend=1 AND TrackType=@p0 AND Offset=@p1 AND TrackFileName<>@p2 AND Training=@p3 AND (@p4=0 OR Location=@p5)", CInt(cTransaction.eTrackType.eClerk), L(1), arr(2), B(3), B(4), L(0)).m_bFound, "1", "0")
+                Return If(cDB.FindWhere("IsBackup=0 AND SaleSuspend=1 AND TrackType=@p0 AND Offset=@p1 AND TrackFileName<>@p2 AND Training=@p3 AND (@p4=0 OR Location=@p5)", CInt(cTransaction.eTrackType.eClerk), LongField(1), arrFields(2), BoolField(3), BoolField(4), LongField(0)).m_bFound, "1", "0")
             Case cTCPServer2.IRCJobTypes.TracksList
-                cDB.FindWhere("IsBackup=0 AND TrackType=@p1 AND SaleSuspend=@p2 AND Training=@p3 AND (@p4=0 OR Location=@p0) AND (@p5=0 OR Offset=@p5)", L(0), L(1), B(2), B(3), B(4), L(5))
+                cDB.FindWhere("IsBackup=0 AND TrackType=@p1 AND SaleSuspend=@p2 AND Training=@p3 AND (@p4=0 OR Location=@p0) AND (@p5=0 OR Offset=@p5)", LongField(0), LongField(1), BoolField(2), BoolField(3), BoolField(4), LongField(5))
             Case cTCPServer2.IRCJobTypes.OpenTracksList
-                cDB.FindWhere("IsBackup=0 AND TrackType=@p1 AND Offset=@p2 AND (@p3=-1 OR BillNo=@p3) AND (@p4=0 OR Location=@p0)", L(0), L(1), L(2), L(3), B(4))
+                cDB.FindWhere("IsBackup=0 AND TrackType=@p1 AND Offset=@p2 AND (@p3=-1 OR BillNo=@p3) AND (@p4=0 OR Location=@p0)", LongField(0), LongField(1), LongField(2), LongField(3), BoolField(4))
             Case cTCPServer2.IRCJobTypes.GetTrackInfo
-                cDB.FindWhere("IsBackup=0 AND TrackType=@p0 AND Offset=@p1 AND (@p3=0 OR Location=@p2) AND Training=@p4 AND Engineer=@p5", L(0), L(1), L(2), B(3), B(4), B(5))
+                cDB.FindWhere("IsBackup=0 AND TrackType=@p0 AND Offset=@p1 AND (@p3=0 OR Location=@p2) AND Training=@p4 AND Engineer=@p5", LongField(0), LongField(1), LongField(2), BoolField(3), BoolField(4), BoolField(5))
             Case cTCPServer2.IRCJobTypes.GetTrackListFromTrackCard
-                cDB.FindWhere("IsBackup=0 AND Offset=@p0 AND Training=@p1 AND Engineer=@p2 AND TrackType IN (@p7,@p8,@p9) AND (CASE TrackType WHEN @p7 THEN @p4 WHEN @p8 THEN @p5 ELSE @p6 END=0 OR Location=@p3)", L(0), B(1), B(2), L(3), B(4), B(5), B(6), CInt(cTransaction.eTrackType.eClerk), CInt(cTransaction.eTrackType.eTable), CInt(cTransaction.eTrackType.eTab))
+                cDB.FindWhere("IsBackup=0 AND Offset=@p0 AND Training=@p1 AND Engineer=@p2 AND TrackType IN (@p7,@p8,@p9) AND (CASE TrackType WHEN @p7 THEN @p4 WHEN @p8 THEN @p5 ELSE @p6 END=0 OR Location=@p3)", LongField(0), BoolField(1), BoolField(2), LongField(3), BoolField(4), BoolField(5), BoolField(6), CInt(cTransaction.eTrackType.eClerk), CInt(cTransaction.eTrackType.eTable), CInt(cTransaction.eTrackType.eTab))
             Case Else
-                cDB.FindWhere("IsBackup=1 AND Location=@p0", L(0))
+                cDB.FindWhere("IsBackup=1 AND Location=@p0", LongField(0))
         End Select
         Dim szReply As String = String.Empty
         Do While Not cDB.EOF
