@@ -469,8 +469,7 @@ Partial Public Class cTCPSession
                     SendReply("0" & vbLf & If(szErr = String.Empty, "Cannot Find Terminal Configuration", szErr))
                 End If
             Case cTCPServer2.IRCJobTypes.GetDateAndTime
-                Dim dtNow As Date = Date.Now
-                SendReply(dtNow.Day & "," & dtNow.Month & "," & dtNow.Year & "," & dtNow.Hour & "," & dtNow.Minute & "," & dtNow.Second & "," & dtNow.Millisecond)
+                SendReply(ClockReply())
             Case cTCPServer2.IRCJobTypes.SetDateAndTime
                 SendReply(If(SetDateAndTime(objBuffer.JobData), "1", "0"))
             Case cTCPServer2.IRCJobTypes.SetTableEnabledDisabled
@@ -655,6 +654,15 @@ Partial Public Class cTCPSession
                 Return PrintPortData(objBuffer.DataBytes)
         End Select
         Return False
+    End Function
+
+    ''' <summary>
+    ''' This till's clock as "day,month,year,hour,minute,second,millisecond", as
+    ''' cTCPClient2.SetDateAndTime and ResetAllTrackLocks read it.
+    ''' </summary>
+    Private Shared Function ClockReply() As String
+        Dim dtNow As Date = Date.Now
+        Return dtNow.Day & "," & dtNow.Month & "," & dtNow.Year & "," & dtNow.Hour & "," & dtNow.Minute & "," & dtNow.Second & "," & dtNow.Millisecond
     End Function
 
     ''' <summary>

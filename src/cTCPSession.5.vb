@@ -1248,8 +1248,7 @@ Partial Public Class cTCPSession
             EditTrack(szTrackGUID, "OnEcr", 0)
         Next
         If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "Track Locks Reset By Clerk: " & arrParams(1)))
-        Dim dtNow As Date = Date.Now
-        SendReply(If(bForTill, "1", dtNow.Day & "," & dtNow.Month & "," & dtNow.Year & "," & dtNow.Hour & "," & dtNow.Minute & "," & dtNow.Second & "," & dtNow.Millisecond))
+        SendReply(If(bForTill, "1", ClockReply()))
     End Sub
 #End Region
 
