@@ -863,7 +863,7 @@ Partial Public Class cTCPClient2
     Public Function GetMasterTrackFile(ByVal szGetFileName As String, ByVal szLocalFile As String) As Boolean
         Dim fs As IO.FileStream = Nothing
         Dim objRec As cTCPDataBuffer2
-        Dim bSuccess As Boolean = True
+        Dim bSuccess As Boolean = False
         Dim szErrMsg As String = ""
         Dim lFileLength As Int64 = 0
 

@@ -863,6 +863,8 @@ Partial Public Class cTCPClient2
         m_objThisEcr.InitFromEcrRec(objThisEcr)
 
         m_szAppPath = szAppPath
+        ' Copies of bills fetched from the master are written to the Temp folder.
+        cUtilities.CreateFolder(m_szAppPath & "Temp")
 
     End Sub
 

@@ -505,8 +505,7 @@ Partial Public Class cTCPSession
             Case cTCPServer2.IRCJobTypes.ResetAllTrackLocks, cTCPServer2.IRCJobTypes.ResetAllTrackLocksForTill
                 ResetTrackLocks(objBuffer.JobData.Split(","c))
             Case cTCPServer2.IRCJobTypes.ResetTrackLocksForTrack
-                ReleaseTrackLock(objBuffer.JobData.Split(","c)(1))
-                SendReply("1")
+                ResetTrackLocksForTrackJob(objBuffer.JobData.Split(","c))
             ' Backup bills and numbers
             Case cTCPServer2.IRCJobTypes.SendTrackToBackup
                 ReceiveBackupTrack(objBuffer.JobData.Split(","c))

@@ -396,6 +396,10 @@ Partial Public Class cTCPSession
                     ' Set Bill No In New Track
                     cNewTrack.BillNo = lBillNo
 
+                    ' Set Track Name And Suspended Flag As The Row Has Them
+                    cNewTrack.TrackName = szTrackDesc
+                    cNewTrack.SuspendedSale = bPrevious
+
                     ' Serialise New Track
                     Dim szSerialiseError As String = String.Empty
                     ' Serialize returns a value above zero on success. The file must exist before
@@ -580,6 +584,7 @@ Partial Public Class cTCPSession
 
                     ' Set Track Name
                     cNewTrack.TrackName = szTrackDesc
+                    cNewTrack.SuspendedSale = bPrevious
 
                     ' Serialise New Track
                     Dim szSerialiseError As String = String.Empty
@@ -1088,12 +1093,15 @@ Partial Public Class cTCPSession
     ''' A till is done with a bill: RemoveTrack "log off clerk,GUID" (RemoveTrackByName) or with
     ''' ",was local,total,EFT ref,type,number,finalise" after it (RemoveTrackFromMaster), and
     ''' SubTrackFinalized "GUID,was local,total,EFT ref,type,number,finalise,POS". The bill goes as
-    ''' RemoveTrack says; once it has, the log-off flag lets go this till's clerk.
+    ''' RemoveTrack says; once it has, the log-off flag lets go this till's clerk and an EFT
+    ''' reference is recorded with the total.
     ''' </summary>
     Private Sub RemoveTrackJob(ByVal szData As String)
         Dim arrParams() As String = szData.Split(","c)
         Dim bSubTrack As Boolean = (m_eCurrentJob = cTCPServer2.IRCJobTypes.SubTrackFinalized)
-        Dim szReply As String = RemoveTrack(arrParams(If(bSubTrack, 0, 1)), False)
+        Dim iGUID As Integer = If(bSubTrack, 0, 1)
+        Dim szReply As String = RemoveTrack(arrParams(iGUID), False)
+        If szReply = "1" AndAlso arrParams.Length > iGUID + 3 Then HandleEFTRefComplete(arrParams(iGUID + 3), CDec(arrParams(iGUID + 2)))
         If szReply = "1" AndAlso Not bSubTrack AndAlso cUtilities.StringToBool(arrParams(0)) Then SetClerkLock(0, 0)
         SendReply(szReply)
     End Sub
@@ -1249,6 +1257,18 @@ Partial Public Class cTCPSession
         Next
         If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "Track Locks Reset By Clerk: " & arrParams(1)))
         SendReply(If(bForTill, "1", ClockReply()))
+    End Sub
+
+    ''' <summary>
+    ''' ResetTrackLocksForTrack "till,GUID,clerk,True|False": the till named no longer holds the bill,
+    ''' and with True the bill is no longer locked to a clerk. "1".
+    ''' </summary>
+    Private Sub ResetTrackLocksForTrackJob(ByVal arrParams() As String)
+        For Each szTrackGUID As String In TrackGUIDs("TrackFileName=@p0 AND OnEcr=@p1", arrParams(1), cUtilities.StringToInt(arrParams(0)))
+            EditTrack(szTrackGUID, "OnEcr", 0)
+        Next
+        If cUtilities.StringToBool(arrParams(3)) Then EditTrack(arrParams(1), "LockedToClerk", 0)
+        SendReply("1")
     End Sub
 #End Region
 

@@ -73,6 +73,7 @@ Public Class BackupNumberTests
                       Assert.True(objConfig.Update())
                       Call New cSendRemoveBackupTrack(szTill2, String.Empty, 0).StartResync()
                       Assert.True(WaitFor(Function() Backups(szTill2, arrGUIDs), 5))
+                      Assert.False(New cTCPClient2(szTill2, Till(2)).GetMasterTrackFile(arrGUIDs(0), szTill2 & "copy.Bin"))
                   End Sub)
     End Sub
 

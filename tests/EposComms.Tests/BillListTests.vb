@@ -19,6 +19,13 @@ Public Class BillListTests
         Return If(File.Exists(Path.Combine(m_objBills.m_szApp, "TrackMaster", szGUID & ".Bin")), 0, -1)
     End Function
 
+    ''' <summary>The final value recorded for an EFT reference.</summary>
+    Private Function EFTFinalValue(szRef As String) As Decimal
+        Dim objEFT As New cEFTTransactionsComplete
+        Assert.True(objEFT.Open("SELECT * FROM EFTTransactionsComplete WHERE EFTRef='" & szRef & "'", True))
+        Return Convert.ToDecimal(objEFT.Fields("FinalValue"))
+    End Function
+
     <Fact>
     Public Sub ListJobsDecodeTheBillsOnTheMasterAndAnEmptyMasterGivesEmptyLists()
         Dim objTill As cTCPClient2 = m_objBills.Till(2)
@@ -31,6 +38,7 @@ Public Class BillListTests
         Dim szTable5 As String = m_objBills.Open(objTill, 5).szFileName
         m_objBills.StoreAndRelease(objTill, m_objBills.Open(objTill, 6).objTrans)
         Dim szSuspended As String = objTill.OpenTrack(1, m_objBills.m_objClerk, cTransaction.eTrackType.eClerk, 7, -1, True, True, False, False, True, "", "Clerk 7", 0, False, Nothing, 0).szFileName
+        Assert.True(m_objBills.OnMaster(szSuspended).SuspendedSale)
         Dim objBackup As New cTrackingMaster
         objBackup.AddNew()
         objBackup.Fields("TrackFileName") = "backup"
@@ -68,15 +76,17 @@ Public Class BillListTests
         Assert.Equal(cTCPClient2.cStoreTrackResult.eNumErrorCodes.eTrackChangedSinceLastStore, objTill3.RemoveTrackFromMaster(szHeld, False, False, 10D, "", True, eTable, 5).m_eErrorCode)
         Assert.Equal(2L, OnEcr(szHeld))
         Assert.True(objTill2.SetClerkStatus(1, 7, True))
-        Assert.Equal(eOK, objTill2.RemoveTrackFromMaster(szHeld, True, False, 10D, "", True, eTable, 5).m_eErrorCode)
+        Assert.Equal(eOK, objTill2.RemoveTrackFromMaster(szHeld, True, False, 10D, "EFT5", True, eTable, 5).m_eErrorCode)
         Assert.Equal(-1L, OnEcr(szHeld))
+        Assert.Equal(10D, EFTFinalValue("EFT5"))
         Assert.Equal(0L, cTCPServer2.GetClerkStatus()(2).Clerk)
         Assert.Contains("2" & ChrW(3) & szHeld & ChrW(3) & "12" & ChrW(3), m_objBills.m_arrUpdates)
 
         Dim szByName As String = m_objBills.Open(objTill2, 6).szFileName
         Assert.True(objTill2.RemoveTrackByName(szByName))
         Dim szSub As String = m_objBills.Open(objTill2, 7).szFileName
-        Assert.Equal(eOK, objTill2.SubTrackFinalized(szSub, False, 5D, "", True, eTable, 7, 1).m_eErrorCode)
+        Assert.Equal(eOK, objTill2.SubTrackFinalized(szSub, False, 5D, "EFT7", True, eTable, 7, 1).m_eErrorCode)
+        Assert.Equal(5D, EFTFinalValue("EFT7"))
         Dim szDeleted As String = m_objBills.Open(objTill2, 8).szFileName
         Assert.Equal(eOK, objTill3.DeleteTrackFromMaster(szDeleted).m_eErrorCode)
         Assert.Equal({-1L, -1L, -1L}, {OnEcr(szByName), OnEcr(szSub), OnEcr(szDeleted)})
@@ -131,18 +141,24 @@ Public Class BillListTests
 
         m_objBills.Open(objTill2, 5)
         m_objBills.Open(objTill3, 6)
-        Assert.True(objTill3.ResetTrackLocksForTrack(3, sz6, 7, True))
-        Assert.Equal({2L, 0L}, {OnEcr(sz5), OnEcr(sz6)})
+        Assert.True(objTill3.EditClerkLock(sz5, 9))
+        Assert.True(objTill3.SetClerkStatus(1, 7, True))
+        Assert.True(objTill3.ResetTrackLocksForTrack(2, sz5, 7, True))
+        Dim objRow As New cTrackingMaster
+        Assert.True(objRow.FindTrackByGUID(sz5).m_bFound)
+        Assert.Equal({0L, 0L, 3L, 7L}, {objRow.LongValue("OnEcr"), objRow.LongValue("LockedToClerk"), OnEcr(sz6), CLng(cTCPServer2.GetClerkStatus()(3).Clerk)})
+        Assert.Contains("3" & ChrW(3) & sz5 & ChrW(3) & "108" & ChrW(3), m_objBills.m_arrUpdates)
+        Assert.True(objTill3.SetClerkStatus(1, 7, False))
         Assert.True(objTill3.ResetAllTrackLocks(True, Nothing))
-        Assert.Equal(0L, OnEcr(sz5))
-        Assert.Contains("3" & ChrW(3) & sz5 & ChrW(3) & "13" & ChrW(3), m_objBills.m_arrUpdates)
+        Assert.Equal(0L, OnEcr(sz6))
+        Assert.Contains("3" & ChrW(3) & sz6 & ChrW(3) & "13" & ChrW(3), m_objBills.m_arrUpdates)
 
         Assert.True(objTill2.EditClerkLock(sz5, 9))
         Dim objClerk9 As New cClerkRec With {.ClerkID = 9}
         Assert.False(objTill2.EditTrackMasterField(sz5, "Covers", "4", m_objBills.m_objClerk))
         Assert.False(objTill2.EditTrackMasterField(sz5, "Covers=0,OnEcr", "4", objClerk9))
         Assert.True(objTill2.EditTrackMasterField(sz5, "Covers", "4", objClerk9))
-        Dim objRow As New cTrackingMaster
+        objRow = New cTrackingMaster
         Assert.True(objRow.FindTrackByGUID(sz5).m_bFound)
         Assert.Equal({9L, 4L, 0L}, {objRow.LongValue("LockedToClerk"), objRow.LongValue("Covers"), objRow.LongValue("OnEcr")})
     End Sub
@@ -160,9 +176,7 @@ Public Class BillListTests
         AddHandler m_objBills.m_objServer.OnPacketsRecieved, Sub(sender, e) CType(sender, cTCPSession).HandleEFTRefComplete("EFT1", 12.5D)
         Assert.True(m_objBills.Till(4).RemoteSetWebOrderStatus(4, 1, 2, 3))
         Assert.Contains(arrStatus, Function(sz) sz.StartsWith("Out HandleEFTRefComplete Ref: EFT1") AndAlso sz.EndsWith("Result: True"))
-        Dim objEFT As New cEFTTransactionsComplete
-        Assert.True(objEFT.Open("SELECT * FROM EFTTransactionsComplete WHERE EFTRef='EFT1'", True))
-        Assert.Equal(12.5D, Convert.ToDecimal(objEFT.Fields("FinalValue")))
+        Assert.Equal(12.5D, EFTFinalValue("EFT1"))
     End Sub
 
 End Class

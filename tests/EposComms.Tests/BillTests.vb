@@ -16,7 +16,6 @@ Public Class BillTests
 
     Public Sub New()
         AddTerminal(New cTerminalConfig, 1, True)
-        Directory.CreateDirectory(m_szApp & "Temp")
         m_objServer = StartMaster(m_szApp, m_iPort)
         AddHandler m_objServer.OnTrackUpdated, Sub(sender, e)
                                                    SyncLock m_arrUpdates
@@ -38,8 +37,8 @@ Public Class BillTests
     End Function
 
     ''' <summary>Opens table lOffset for clerk 7 at location 1, creating it with the next bill number.</summary>
-    Friend Function Open(objTill As cTCPClient2, lOffset As Long, Optional lBillNo As Long = -1, Optional bCreate As Boolean = True, Optional objPrev As cTransaction = Nothing) As cTCPClient2.TrackResult
-        Return objTill.OpenTrack(1, m_objClerk, cTransaction.eTrackType.eTable, lOffset, lBillNo, True, False, False, False, bCreate, "", "Table " & lOffset, 0, False, objPrev, 0)
+    Friend Function Open(objTill As cTCPClient2, lOffset As Long, Optional lBillNo As Long = -1, Optional bCreate As Boolean = True, Optional objPrev As cTransaction = Nothing, Optional bSuspended As Boolean = False) As cTCPClient2.TrackResult
+        Return objTill.OpenTrack(1, m_objClerk, cTransaction.eTrackType.eTable, lOffset, lBillNo, True, bSuspended, False, False, bCreate, "", "Table " & lOffset, 0, False, objPrev, 0)
     End Function
 
     Private Function OnEcr(szGUID As String) As Long
@@ -97,6 +96,8 @@ Public Class BillTests
         Assert.Equal(cTCPClient2.eNumTrackResultReturnCodes.TrackNotOnMaster, Open(objTill2, 8, bCreate:=False).eReturn)
 
         Dim szSecond As String = Open(objTill2, 5, 99).szFileName
+        Assert.Equal("Table 5", OnMaster(szSecond).TrackName)
+        Assert.True(OnMaster(Open(objTill2, 6, 98, bSuspended:=True).szFileName).SuspendedSale)
         Dim objSeveral As cTCPClient2.TrackResult = Open(objTill2, 5)
         Assert.Equal(cTCPClient2.eNumTrackResultReturnCodes.MultiEntrys, objSeveral.eReturn)
         Assert.Contains(szHeld & ASCII.US, objSeveral.szFileName)
