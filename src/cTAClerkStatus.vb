@@ -118,7 +118,7 @@ Public Class cTAClerkStatus
 
         Public ReadOnly Property CheckLogon() As Boolean
             Get
-                If LastSet.Day <> DateTime.Now.Day And LastSet.Year <> DateTime.Now.Year Then
+                If LastSet.Date < DateTime.Now.Date Then
                     Return True
                 End If
 

@@ -235,6 +235,7 @@ Public Class cUDPSender
                 If hshEcrs IsNot Nothing Then
                     Dim objEcr As cECRRec
                     Dim bSend As Boolean
+                    Dim bSent As Boolean = False, bFailed As Boolean = False
                     For Each entry As DictionaryEntry In hshEcrs
                         objEcr = entry.Value
                         bSend = False
@@ -242,14 +243,15 @@ Public Class cUDPSender
                             If objEcr.OnLine Then
                                 bSend = True
                             End If
-                            If objEcr.EcrNo <> m_objThisEcr.EcrNo Then
-                                bSend = True
+                            If objEcr.EcrNo = m_objThisEcr.EcrNo Then
+                                bSend = False
                             End If
                         End If
                         If bSend Then
-                            Return TransmitSales(szSalesData, objEcr.IPAddress)
+                            If TransmitSales(szSalesData, objEcr.IPAddress) Then bSent = True Else bFailed = True
                         End If
                     Next
+                    Return bSent AndAlso Not bFailed
                 End If
             Else
                 Return TransmitSales(szSalesData, m_objThisEcr.BroadcastAddress)
@@ -1074,6 +1076,8 @@ Public Class cUDPSender
         'try binding to a port
         If (m_iBindPort > 0) Then
             Try
+                ' Not shared, so a second sender of this till gets a port of its own.
+                m_objSocket.ExclusiveAddressUse = True
                 m_objSocket.Bind(New IPEndPoint(IPAddress.Any, m_iBindPort))
             Catch ex As Exception
                 'means we cant litten to ircsetup when another terminal is running??

@@ -85,6 +85,9 @@ Public Class ClerkTests
         Try
             cTAClerkStatus.SetClerkStatus(szApp, 7, cTAClerkStatus.cTAClerkStatusRec.eStatus.eLoggedOn, False, Till(1))
             Assert.Equal(cTAClerkStatus.cTAClerkStatusRec.eStatus.eLoggedOn, cTAClerkStatus.GetClerkStatus(7).Status)
+            Assert.False(cTAClerkStatus.GetClerkStatus(7).CheckLogon)
+            cTAClerkStatus.GetClerkStatus(7).LastSet = Date.Now.AddDays(-1)
+            Assert.True(cTAClerkStatus.GetClerkStatus(7).CheckLogon)
             cTAClerkStatus.SetClerkStatus(szApp, 7, cTAClerkStatus.cTAClerkStatusRec.eStatus.eLoggedOff, True, Till(1))
             Assert.Equal(cTAClerkStatus.cTAClerkStatusRec.eStatus.eLoggedOff, cTAClerkStatus.GetClerkStatus(7).Status)
             ' Till 2 only: not this till (1), not the till off line (3), all on 127.0.0.1:11000.

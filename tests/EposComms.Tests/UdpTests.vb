@@ -49,6 +49,10 @@ Public Class UdpTests
             Dim objFound As cECRRec = cGlobal.FindTerminal(szApp, 2, Rec(1))
             Assert.Equal("2 - Till 2 (127.0.0.1)", objFound.FormattedDescriptionWithIP)
             Assert.Null(cGlobal.FindTerminal(szApp, 9, Rec(1)))
+            ' Two senders of this till at once: each gets its own answer.
+            Dim arrSenders() As cUDPSender = {Sender(szApp, J.eFindTerminal, "2", Rec(1)), Sender(szApp, J.eFindTerminal, "2", Rec(1))}
+            Assert.Equal({True, True}, arrSenders.Select(Function(o) o.RunJob(Rec(2))).ToArray())
+            Array.ForEach(arrSenders, Sub(o) o.CloseSocket())
 
             objListener.Start()
             Dim objClient As New cTCPClient2(szApp, Rec(1))
@@ -228,18 +232,35 @@ Public Class UdpTests
     End Sub
 
     <Fact>
-    Public Sub SendSalesBroadcastsASaleLine()
+    Public Sub SendSalesBroadcastsASaleLineOrSendsItToEachOtherTillOnLine()
         Dim szApp As String = NewAppFolder()
         Dim arrGot As New List(Of cUDPDataBuffer2)
         Dim objTill2 As cUDPServer = StartTill(szApp, Rec(2), arrGot)
+        Dim objLine As New cTransItem With {.PluNo = 101, .Description = "Cola", .Qty = 2, .Value = 3.5D}
         Try
             Dim objSender As cUDPSender = Sender(szApp, J.eIRCNoJobSpecified, "", Rec(1))
-            Assert.True(objSender.SendSales(New cTransItem With {.PluNo = 101, .Description = "Cola", .Qty = 2, .Value = 3.5D}))
+            Assert.True(objSender.SendSales(objLine))
             objSender.CloseSocket()
             Assert.True(WaitFor(Function() arrGot.Count = 1))
             Assert.Equal({"0", "101", "Cola", "2", "3.5"}, arrGot(0).DataArray)
         Finally
             objTill2.StopServer()
+        End Try
+
+        ' Per till: tills 2 and 3 get the line, this till (1) and till 4, off line, do not.
+        AddTerminal(New cIRCFile, 1, True, "127.0.0.11")
+        AddTerminal(New cIRCFile, 2, False, "127.0.0.2")
+        AddTerminal(New cIRCFile, 3, False, "127.0.0.3")
+        AddTerminal(New cIRCFile, 4, False, "127.0.0.4", False)
+        Dim arrTills() As UdpClient = {"127.0.0.2", "127.0.0.3", "127.0.0.11", "127.0.0.4"}.Select(Function(sz) New UdpClient(New IPEndPoint(IPAddress.Parse(sz), 11000))).ToArray()
+        Try
+            Dim objPerTill As New cUDPSender(szApp, J.eIRCNoJobSpecified, "", Rec(1), True)
+            Assert.True(objPerTill.SendSales(objLine))
+            objPerTill.CloseSocket()
+            Threading.Thread.Sleep(300)
+            Assert.Equal({True, True, False, False}, arrTills.Select(Function(o) o.Available > 0).ToArray())
+        Finally
+            Array.ForEach(arrTills, Sub(o) o.Close())
         End Try
     End Sub
 
