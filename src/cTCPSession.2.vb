@@ -993,7 +993,9 @@ Partial Public Class cTCPSession
     Private Sub SaveReceipt(ByVal arrFields() As String)
         Dim objHistory As New cReceiptHistory
         Dim szFileName As String = IO.Path.Combine(m_szAppPath, "Receipts", "Receipt-" & m_szGUID & ".tmp")
+        Dim lSize As Long
         Try
+            lSize = CLng(arrFields(13))
             objHistory.AddNew()
             Dim arrNames() As String = {"ClerkID", "TransNo", "TransPos", "TrackType", "TrackOffset"}
             For i As Integer = 0 To 4
@@ -1011,7 +1013,7 @@ Partial Public Class cTCPSession
             SendReply("0" & vbLf & "Bad Receipt Data: " & ex.Message)
             Return
         End Try
-        If Not ReceiveJobFile(szFileName, CLng(arrFields(13))) Then Return
+        If Not ReceiveJobFile(szFileName, lSize) Then Return
         SyncLock m_ReceiptUpdateLock
             If cUtilities.MoveFileEx(szFileName, IO.Path.Combine(m_szAppPath, "Receipts", objHistory.Fields("FileName"))) AndAlso objHistory.Update() Then
                 SendReply("1")

@@ -718,9 +718,9 @@ Partial Public Class cTCPSession
       If szNewLocation.Length > 0 Then
         Prog_Update_File = szNewLocation
       Else
-        ' If no update file was in the list, any Progupdate.exe already in the application folder
-        ' is used.
-        Prog_Update_File = szAppPath & "Progupdate.exe"
+        ' If no update file was in the list, a PROGUPDATE.EXE already in the application folder,
+        ' in any case, is used.
+        Prog_Update_File = Array.Find(Directory.GetFiles(szAppPath), Function(szName) System.IO.Path.GetFileName(szName).ToUpper = "PROGUPDATE.EXE")
       End If
       If File.Exists(Prog_Update_File) Then
         Return Prog_Update_File

@@ -76,14 +76,14 @@ Public Class cExternalDeviceRoomComms
         End Class
     End Class
 
-    ''' <summary>The guests of a room (iGuestNo 0) or the one guest asked for.</summary>
-    Private Shared Function Guests(ByVal szRoomNo As String, ByVal iGuestNo As Integer) As DataRowCollection
-        Return RunSQL("SELECT BookingNo, GuestNo, Name FROM RoomGuests WHERE RoomNo=@p0 AND (@p1=0 OR GuestNo=@p1) ORDER BY GuestNo", True, szRoomNo, iGuestNo).Rows
+    ''' <summary>The guests of a room in folio order.</summary>
+    Private Shared Function Guests(ByVal szRoomNo As String) As DataRowCollection
+        Return RunSQL("SELECT BookingNo, GuestNo, Name FROM RoomGuests WHERE RoomNo=@p0 ORDER BY GuestNo", True, szRoomNo).Rows
     End Function
 
     Public Function GetRoom(ByVal szRoomNo As String) As cRoomResult
         Dim objResult As New cRoomResult
-        For Each objRow As DataRow In Guests(szRoomNo, 0)
+        For Each objRow As DataRow In Guests(szRoomNo)
             objResult.m_lBookingNo = Convert.ToInt64(objRow("BookingNo"))
             objResult.m_arrGuests.Add(New cRoomResult.cRoomGuest With {.m_iGuestNo = Convert.ToInt32(objRow("GuestNo")), .m_szName = Convert.ToString(objRow("Name"))})
         Next
@@ -95,24 +95,25 @@ Public Class cExternalDeviceRoomComms
     End Function
 
     ''' <summary>
-    ''' Posts the charge; its reference is the posting's number. A charge without a guest to a room
-    ''' of several guests is refused with the folios to choose from: 16-character fields, "?" first,
-    ''' then each guest's number and name.
+    ''' Posts the charge to the guest whose folio (position from 1) it names; its reference is the
+    ''' posting's number. A charge without a guest to a room of several guests is refused with the
+    ''' folios to choose from: 16-character fields, "?" first, then "F" and each guest's name.
     ''' </summary>
     Public Function PostToRoom(ByVal objCharge As cPostToRoomData) As cPostToRoomResult
         Dim objResult As New cPostToRoomResult
-        Dim objGuests As DataRowCollection = Guests(objCharge.m_szRoomNo, objCharge.m_iGuestNo)
-        If objGuests.Count = 0 Then
+        Dim objGuests As DataRowCollection = Guests(objCharge.m_szRoomNo)
+        If objGuests.Count = 0 OrElse objCharge.m_iGuestNo > objGuests.Count Then
             objResult.m_bError = True
             objResult.m_szErrorDesc = ROOM_NOT_FOUND
-        ElseIf objGuests.Count > 1 Then
+        ElseIf objGuests.Count > 1 AndAlso objCharge.m_iGuestNo < 1 Then
             objResult.m_bError = True
             objResult.m_szErrorDesc = "?".PadRight(16)
             For Each objRow As DataRow In objGuests
-                objResult.m_szErrorDesc &= Left(objRow("GuestNo") & Convert.ToString(objRow("Name")), 16).PadRight(16)
+                objResult.m_szErrorDesc &= Left("F" & Convert.ToString(objRow("Name")), 16).PadRight(16)
             Next
         Else
-            objResult.m_szReference = Convert.ToString(RunSQL("INSERT INTO RoomPostings (RoomNo, GuestNo, Amount) VALUES (@p0, @p1, @p2);SELECT last_insert_rowid()", True, objCharge.m_szRoomNo, objGuests(0)("GuestNo"), objCharge.m_dAmount).Rows(0)(0))
+            Dim objGuest As DataRow = objGuests(Math.Max(objCharge.m_iGuestNo, 1) - 1)
+            objResult.m_szReference = Convert.ToString(RunSQL("INSERT INTO RoomPostings (RoomNo, GuestNo, Amount) VALUES (@p0, @p1, @p2);SELECT last_insert_rowid()", True, objCharge.m_szRoomNo, objGuest("GuestNo"), objCharge.m_dAmount).Rows(0)(0))
         End If
         Return objResult
     End Function

@@ -98,6 +98,10 @@ Public Class FileTests
             Assert.False(File.Exists(szUpdate))
             Assert.True(File.Exists(szApp & "PROGUPDATE.EXE"))
             Assert.True(WaitFor(Function() File.Exists(szApp & "started.txt"), 5))
+            ' Nothing new waits: the updater already in place runs again.
+            File.Delete(szApp & "started.txt")
+            Assert.True(objClient.DoPosUpgrade())
+            Assert.True(WaitFor(Function() File.Exists(szApp & "started.txt"), 5))
         Finally
             objClient.Disconnect()
             objServer.StopServer(False)

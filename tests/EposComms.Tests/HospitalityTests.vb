@@ -59,14 +59,14 @@ Public Class HospitalityTests
     Public Sub RoomInfoAndPostToRoomAskTheHotelSystem()
         Dim objClient As cTCPClient2 = Client()
         Dim objGuests As New cExternalDeviceRoomComms
-        AddRow(objGuests, "RoomNo", "101", "BookingNo", 42, "GuestNo", 1, "Name", "SMITH")
-        AddRow(objGuests, "RoomNo", "101", "BookingNo", 42, "GuestNo", 2, "Name", "JONES")
+        AddRow(objGuests, "RoomNo", "101", "BookingNo", 42, "GuestNo", 10, "Name", "EVANS")
+        AddRow(objGuests, "RoomNo", "101", "BookingNo", 42, "GuestNo", 11, "Name", "FOX")
         Dim objRooms As New cRoomsInterface With {.UserName = "user", .Password = "secret"}
 
         Dim objRoom As cTCPClient2.cRoomInfoResult = objClient.GetRoomInfo("Bar", "1", "2", objRooms, "101", "ROOM", New cClerkRec, Till(2), 0, "", 10)
         Assert.False(objRoom.m_bError)
         Assert.Equal(42L, objRoom.m_lBookingNo)
-        Assert.Equal({"1 SMITH", "2 JONES"}, objRoom.m_arrGuestInfo.Select(Function(g) g.m_iGuestNo & " " & g.m_szName))
+        Assert.Equal({"10 EVANS", "11 FOX"}, objRoom.m_arrGuestInfo.Select(Function(g) g.m_iGuestNo & " " & g.m_szName))
         objRoom = objClient.GetRoomInfo("Bar", "1", "2", objRooms, "999", "ROOM", New cClerkRec, Till(2), 0, "", 10)
         Assert.True(objRoom.m_bError)
         Assert.Equal(cExternalDeviceRoomComms.ROOM_NOT_FOUND, objRoom.m_szErrorDesc)
@@ -76,13 +76,14 @@ Public Class HospitalityTests
         Dim objCharge As New cPostToRoomData With {.m_szRoomNo = "101", .m_dAmount = 12.5D}
         Dim objPost As cTCPClient2.cPostToRoomResult = objClient.PostToRoom(objCharge, objRooms)
         Assert.True(objPost.m_bError)
-        Assert.Equal({"SMITH", "JONES"}, objPost.GetFolios().Select(Function(f) f.m_szDesc))
-        objCharge.m_iGuestNo = 2
+        Dim arrFolios = objPost.GetFolios()
+        Assert.Equal({"EVANS", "FOX"}, arrFolios.Select(Function(f) f.m_szDesc))
+        objCharge.m_iGuestNo = arrFolios(1).m_iGuestNo
         objPost = objClient.PostToRoom(objCharge, objRooms)
         Assert.False(objPost.m_bError, objPost.m_szErrorDesc)
         Assert.True(objGuests.Open("SELECT * FROM RoomPostings", True))
         Assert.Equal(1, objGuests.RecordCount)
-        Assert.Equal({objPost.m_szReference, "101", "2", "12.5"}, {objGuests.StringValue("ID"), objGuests.StringValue("RoomNo"), objGuests.StringValue("GuestNo"), CDec(objGuests.Fields("Amount")).ToString(Globalization.CultureInfo.InvariantCulture)})
+        Assert.Equal({objPost.m_szReference, "101", "11", "12.5"}, {objGuests.StringValue("ID"), objGuests.StringValue("RoomNo"), objGuests.StringValue("GuestNo"), CDec(objGuests.Fields("Amount")).ToString(Globalization.CultureInfo.InvariantCulture)})
     End Sub
 
     <Fact>

@@ -21,8 +21,9 @@ Public Class PortTests
         Dim objServer As cTCPServer2 = Nothing
         Try
             Assert.True(WaitFor(Function() File.Exists(szPort) AndAlso File.Exists(szPrinter), 5))
-            ' The printer: paper near its end (DLE EOT 4 answers 1Eh), cover shut (DLE EOT 2 answers 12h).
+            ' The printer: paper near its end (DLE EOT 4 answers 1Eh), cover shut (DLE EOT 2 answers 12h) until opened (16h).
             Dim arrPrinted As New List(Of Byte)
+            Dim bCoverOpen As Boolean = False
             ' Separate streams to read and to answer: one Mono FileStream would write its read buffer back.
             Dim fsPrinter As New FileStream(szPrinter, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
             Dim fsAnswer As New FileStream(szPrinter, FileMode.Open, FileAccess.Write, FileShare.ReadWrite)
@@ -34,7 +35,7 @@ Public Class PortTests
                             SyncLock arrPrinted
                                 arrPrinted.Add(CByte(iByte))
                                 If arrPrinted.Count >= 3 AndAlso arrPrinted(arrPrinted.Count - 3) = 16 AndAlso arrPrinted(arrPrinted.Count - 2) = 4 Then
-                                    fsAnswer.WriteByte(If(iByte = 4, CByte(&H1E), CByte(&H12)))
+                                    fsAnswer.WriteByte(If(iByte = 4, CByte(&H1E), If(bCoverOpen, CByte(&H16), CByte(&H12))))
                                     fsAnswer.Flush()
                                 End If
                             End SyncLock
@@ -48,13 +49,8 @@ Public Class PortTests
             objServer = StartMaster(szApp, iPort)
             Dim objClient As cTCPClient2 = Client(szApp, iPort)
 
+            ' tests/run preloads stubs/modemlines.c, which lets Mono's SerialPort open a pty.
             Dim objOpen As cOpenPortResult = objClient.OpenComPort(szPort, 9600, 4, 1, eHandShake.None, 0, True, False)
-            If objOpen.m_eResult = eComPortStatus.eNotAvailable AndAlso objOpen.m_szError.Contains("ioctl") Then
-                ' Mono before 6.12 cannot set DTR on a pty under Linux 5.13 and later (ENOTTY), so
-                ' SerialPort.Open fails there: the master must say so and go on.
-                Assert.True(objClient.CloseComPort())
-                Return
-            End If
             Assert.Equal(eComPortStatus.eOpenOK, objOpen.m_eResult)
             Assert.Equal(cTCPSession.eNumPrinterPaperStatus.ePaperLow, objOpen.m_ePaperStatus)
             Dim objReply As cTCPDataBuffer2 = objClient.SendAndReply(Encoding.Default.GetBytes("Hello printer" & vbLf), 10)
@@ -66,6 +62,12 @@ Public Class PortTests
                                     End SyncLock
                                     Return szPrinted.Contains("Hello printer" & vbLf & ChrW(16) & ChrW(4) & ChrW(4))
                                 End Function, 5), szPrinted)
+            bCoverOpen = True
+            Assert.Equal({"1", "", "4"}, objClient.SendAndReply(Encoding.Default.GetBytes("Second" & vbLf), 10).DataArray)
+            Dim szStatus As String = ChrW(16) & ChrW(4) & ChrW(4) & ChrW(16) & ChrW(4) & ChrW(2)
+            SyncLock arrPrinted
+                Assert.Equal(szStatus & "Hello printer" & vbLf & szStatus & "Second" & vbLf & szStatus, Encoding.Default.GetString(arrPrinted.ToArray()))
+            End SyncLock
             Assert.True(objClient.CloseComPort())
             objClient.Disconnect()
         Finally

@@ -159,6 +159,8 @@ Public Class ReportTests
             End Using
             Assert.False(objSave.m_bSent)
             Assert.Equal("No File Length", objSave.m_szError)
+            objSave = objClient.SaveReceipt(File.OpenRead(szReceipt), 5, dtSale, 103, 1, cTransaction.eTrackType.eTable, 12, 1, "Table ● 12", "guid-b", 3, 0)
+            Assert.StartsWith("Bad Receipt Data", objSave.m_szError)
 
             Dim objList As cTCPClient2.cGetReceiptsListResult = Nothing
             objClient.GetReceiptsList("2024-03-07", "2024-03-07", "14:00", "14:10", 2, 5, 1, 12, 3, False, objList, 1)
