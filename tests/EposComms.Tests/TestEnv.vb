@@ -9,6 +9,15 @@ Imports System.Net.Sockets
 ''' <summary>What every test sets up as the till program would: an app folder, its database, terminal rows.</summary>
 Public Module TestEnv
 
+    ''' <summary>
+    ''' Opens the X display (UDP replies wait in a WinForms dialog) once, before any test starts
+    ''' till threads: under Mono a first open while UDP sessions come and go fails now and then,
+    ''' and then fails every later dialog of the run.
+    ''' </summary>
+    Sub New()
+        Call New Windows.Forms.Form().Dispose()
+    End Sub
+
     ''' <summary>A new app folder (ending in a separator) with its own database; this till is not loaded yet.</summary>
     Public Function NewAppFolder() As String
         Dim szFolder As String = Path.Combine(Path.GetTempPath(), "eposcomms-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar

@@ -242,7 +242,9 @@ Public Class UdpTests
             Assert.True(objSender.SendSales(objLine))
             objSender.CloseSocket()
             Assert.True(WaitFor(Function() arrGot.Count = 1))
-            Assert.Equal({"0", "101", "Cola", "2", "3.5"}, arrGot(0).DataArray)
+            SyncLock arrGot
+                Assert.Equal({"0", "101", "Cola", "2", "3.5"}, arrGot(0).DataArray)
+            End SyncLock
         Finally
             objTill2.StopServer()
         End Try
