@@ -631,8 +631,8 @@ Partial Public Class cTCPClient2
                 'pass to slave to decode.
                 objResult.AddData(m_Recievebytebuffer, iByteCount)
 
-                'packet complete.
-                If objResult.PacketComplete Then
+                'packet complete, or more bytes than it declared.
+                If objResult.PacketComplete OrElse objResult.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOVERLOAD Then
                     Exit While
                 End If
 
@@ -708,8 +708,8 @@ Partial Public Class cTCPClient2
                 ' Only iByteCount bytes are passed, so bytes left in the buffer from an earlier
                 ' read are not decoded.
                 Result.AddData(m_Recievebytebuffer, iByteCount)
-                'packet complete.
-                If Result.PacketComplete Then
+                'packet complete, or more bytes than it declared.
+                If Result.PacketComplete OrElse Result.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOVERLOAD Then
                     Exit While
                 End If
             End If

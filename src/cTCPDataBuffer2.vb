@@ -39,6 +39,9 @@ Public Class cTCPDataBuffer2
 
     Private m_lBlockNo As Long 'Holds total no of blocks read for reconstruction.
 
+    'Largest packet a header may declare; a larger one is refused before anything is allocated.
+    Private Const MAX_PACKET_BYTES As Long = 64 * 1024 * 1024
+
     Public ReadOnly Property PacketType() As ePacketType
         Get
             If isPingBack Then
@@ -74,6 +77,9 @@ Public Class cTCPDataBuffer2
             m_arrTemp = Nothing
         End If
         m_szJobData = String.Empty
+        m_eJobCode = cTCPServer2.IRCJobTypes.NoJobSpecified
+        m_eKVJobCode = cTCPServer2.IRCKV2JobTypes.NoJobSpecified
+        m_szError = String.Empty
         m_eStatus = enumStatusTypes.TIMEOUT
         m_lFromVLan = 0
         m_lBytesRecieved = 0
@@ -147,7 +153,7 @@ Public Class cTCPDataBuffer2
                 Catch ex As Exception
                 End Try
             End If
-            If szRet.Length > 0 Then
+            If szRet IsNot Nothing AndAlso szRet.Length > 0 Then
                 Try
                     lRet = Val(szRet)
                 Catch ex As Exception
@@ -269,15 +275,25 @@ Public Class cTCPDataBuffer2
                 End If
 
                 If m_lBytesExpected > -1 Then
+                    'The packet starts with every byte held so far, the header included.
+                    arrBytes = m_arrTemp
+                    iBytesToAdd = m_arrTemp.Length
+                    m_lBytesRecieved = 0
                     m_arrTemp = Nothing
                     If m_fs Is Nothing Then
                         If m_arrPacket Is Nothing Then
-                            Try
-                                ReDim m_arrPacket(m_lBytesExpected - 1)
-                            Catch ex As Exception
+                            If m_lBytesExpected > MAX_PACKET_BYTES Then
+                                m_eStatus = enumStatusTypes.PACKETOVERLOAD
                                 m_lBytesExpected = -1
                                 arrBytes = Nothing
-                            End Try
+                            Else
+                                Try
+                                    ReDim m_arrPacket(m_lBytesExpected - 1)
+                                Catch ex As Exception
+                                    m_lBytesExpected = -1
+                                    arrBytes = Nothing
+                                End Try
+                            End If
                         End If
                     End If
                 End If
@@ -289,6 +305,9 @@ Public Class cTCPDataBuffer2
                         'Add the bytes to the array
                         If m_lBytesRecieved + iBytesToAdd <= m_arrPacket.Length Then
                             Array.Copy(arrBytes, 0, m_arrPacket, m_lBytesRecieved, iBytesToAdd)
+                            m_lBytesRecieved += iBytesToAdd
+                        Else
+                            'Counted without being kept, so the overload below is flagged.
                             m_lBytesRecieved += iBytesToAdd
                         End If
                     Else

@@ -50,7 +50,13 @@ Partial Public Class cTCPSession
         If Not m_objOPOSPort Is Nothing Then
 
             Dim bOpen As Boolean = False
-            Dim szPort As String = m_objOPOSPort.PortName
+            Dim szPort As String
+
+            Try
+                szPort = m_objOPOSPort.PortName
+            Catch ex As Exception
+                szPort = String.Empty
+            End Try
 
             Try
                 bOpen = m_objOPOSPort.ISOpen
@@ -77,7 +83,13 @@ Partial Public Class cTCPSession
         If Not m_objWindowsPort Is Nothing Then
 
             Dim bOpen As Boolean = False
-            Dim szPort As String = m_objWindowsPort.PortName
+            Dim szPort As String
+
+            Try
+                szPort = m_objWindowsPort.PortName
+            Catch ex As Exception
+                szPort = String.Empty
+            End Try
 
             Try
                 bOpen = m_objWindowsPort.ISOpen
@@ -825,10 +837,12 @@ Partial Public Class cTCPSession
                 If bytesRead <> -1 Then
                     iTotalBytesRead = iTotalBytesRead + bytesRead
                     objBuffer.AddData(bytes, bytesRead)
-                    ' Reading stops only when the buffer reports a whole packet; partial data
-                    ' loops back to wait for more.
+                    ' Reading stops when the buffer reports a whole packet or more bytes than its
+                    ' header declared; partial data loops back to wait for more.
                     If objBuffer.PacketComplete Then
                         Exit Do
+                    ElseIf objBuffer.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOVERLOAD Then
+                        Return
                     End If
                 End If
             End If

@@ -12,6 +12,17 @@ Public Class MasterJobTests
         Dim objClient As New cTCPClient2(szApp, Till(2))
         Assert.True(objClient.Connect("127.0.0.1", iPort))
         Assert.True(objClient.ConnectedWithPingBack)
+
+        ' A ping whose header comes in two reads is answered too.
+        Using objRaw As New TcpClient("127.0.0.1", iPort)
+            Dim arrPing() As Byte = cTCPSession.CreateSendBuff({}, cTCPServer2.PacketTypes.PINGBACK)
+            objRaw.Client.Send(arrPing, 4, SocketFlags.None)
+            Threading.Thread.Sleep(500)
+            objRaw.Client.Send(arrPing, 4, arrPing.Length - 4, SocketFlags.None)
+            objRaw.Client.ReceiveTimeout = 5000
+            Dim arrReply(15) As Byte
+            Assert.Equal(10, objRaw.Client.Receive(arrReply))
+        End Using
         objServer.StopServer(False)
         cTCPSession.AbortSessions = True
         Assert.True(WaitFor(Function() Not objClient.ConnectedWithPingBack))
@@ -146,6 +157,12 @@ Public Class MasterJobTests
                 objRaw.Client.Send({1, 100, 0, 0, 0, 0, 0, 0, 0, 65})
             End Using
             Assert.True(WaitFor(Function() iDisconnects = 2, 25))
+
+            ' A ping and a disconnect in one read: more bytes than the ping declares end the session at once.
+            Using objRaw As New TcpClient("127.0.0.1", iPort)
+                objRaw.Client.Send(cTCPSession.CreateSendBuff({}, cTCPServer2.PacketTypes.PINGBACK).Concat(cTCPSession.CreateSendBuff({}, cTCPServer2.PacketTypes.DISCONNECT)).ToArray())
+                Assert.True(WaitFor(Function() iDisconnects = 3))
+            End Using
 
             Dim objOther As New cTCPClient2(szApp, Till(3))
             Assert.True(objOther.Connect("127.0.0.1", iPort))
