@@ -63,6 +63,7 @@ Partial Public Class cTCPSession
         Dim szPrevTransGUID As String = String.Empty
         Dim lManageQueueCourseNumber As Long
         Dim lNextPickupClerk As Long
+        Dim lSize As Long
 
         ' Split Packet Into Fields
         Dim szParams() As String = DataBuffer.JobData.Split(ChrW(&H1F))
@@ -302,191 +303,27 @@ Partial Public Class cTCPSession
             RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "OpenTrackProc Location: " & lThisEcr & " TrackType: " & CInt(eTrackType) & " CurrentOffset: " & lCurrentOffset & " BillNo: " & lBillNo & " SuspendedSale: " & bPrevious & " Training: " & bTraining & " FloatInLocationOnly: " & bFloatInOnly))
         End If
 
-        ' Try To Open Existing Track
-        If lBillNo > -1 Then
-            Dim cFind As cTrackingMaster.cFindTrackResult = cDB.FindTrack(False, lThisEcr, eTrackType, lCurrentOffset, lBillNo, False, bPrevious, bTraining, bFloatInOnly, False)
-            If cFind.m_bFound Then
+        ' Claim this lock from the find until OnEcr is written, so two tills cannot both pass the
+        ' in-use check and open the same bill.
+        SyncLock m_TrackUpdateLock
+            ' Try To Open Existing Track
+            If lBillNo > -1 Then
+                Dim cFind As cTrackingMaster.cFindTrackResult = cDB.FindTrack(False, lThisEcr, eTrackType, lCurrentOffset, lBillNo, False, bPrevious, bTraining, bFloatInOnly, False)
+                If cFind.m_bFound Then
 
-                ' If We Want Status Events, Send Status Event
-                If m_bWantStatusEvents Then
-                    RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "OpenTrackProc Found With CurrentBillNo Count: " & cDB.RecordCount))
-                End If
-
-                ' Get Ecr Track Is Open On
-                lReplyTrackInUseECR = cDB.TrackInUse(m_iEcrNo, 0)
-
-                ' Get Clerk Track Is Locked To
-                lReplyTrackLockedToClerk = cDB.TrackLockedToClerk(lClerkNo, lLockToClerk)
-
-                ' Item Count
-                lItemCount = cDB.LongValue("ItemCount")
-
-                ' Locked to ECR
-                lEFTLockedByECR = cDB.LongValue("EFTLockedByECR")
-
-                ' TrackFile Name
-                szLockedTrackFileName = cDB.StringValue("TrackFileName")
-
-                ' Track Type
-                Dim eFoundTrackType As EposDatabase.cTransaction.eTrackType = CType(cDB.LongValue("TrackType"), EposDatabase.cTransaction.eTrackType)
-
-                ' Clerk For Next Pickup
-                Dim lClerkForNextPickup As Long = cDB.LongValue("ClerkForNextPickup")
-
-                ' Check ECR EFTLockedByECR - Physical 
-                If lEFTLockedByECR > 0 Then
-                    szError = szTrackDescription & " Is EFT Locked On Ecr: " & lEFTLockedByECR
-                End If
-
-                ' Set Track Found Flag
-                bFound = True
-
-                ' If Error Return Bill Lock Detail
-                If szError.Length = 0 Then
-
-                    ' Is It On Another ECR
-                    If lReplyTrackInUseECR > 0 Then
-
-                        ' Is It Logged Onto Another ECR
-                        szError = szTrackDescription & " Is Open On Terminal: " & lReplyTrackInUseECR
-
-                    Else
-
-                        ' Bodge To Stop Kitchen Show Screen Remaining Locked On One Table
-                        If eFoundTrackType <> EposDatabase.cTransaction.eTrackType.eclerk AndAlso
-                       lClerkForNextPickup > 0 AndAlso lClerkNo > 0 AndAlso lClerkForNextPickup <> lClerkNo Then
-                            lReplyTrackLockedToClerk = lClerkForNextPickup
-                        End If
-
-                        ' Is It Locked To A Clerk
-                        If lReplyTrackLockedToClerk > 0 Then
-                            szError = szTrackDescription & " Is Locked To Clerk: " & lReplyTrackLockedToClerk
-                            ' This holds the clerk number, not a terminal number, and is sent in
-                            ' the lock-on-this-till field of reply 1.
-                            lReplyTrackLockedOnThisTill = lReplyTrackLockedToClerk
-                        Else
-
-                            ' Return Track File Name For Transfer
-                            szTrackFileName = cDB.StringValue("TrackFileName")
-                        End If
-                    End If
-                End If
-
-                ' No Track Found
-            Else
-
-                ' Not Locked To ECR
-                lReplyTrackInUseECR = 0
-
-                ' Create New Track
-                If bEscOnNoBill Then
-
-                    ' Create New Track
-                    Dim cNewTrack As New EposDatabase.cTransaction(eTrackType, lCurrentOffset, lClerkNo, m_iEcrNo, bTraining, lThisEcr, False, 0)
-                    ' m_szAppPath must end with a separator. The stored and replied file name is
-                    ' the GUID alone, and the folder and ".Bin" are added again when the file is
-                    ' opened, so both places must build the path the same way.
-                    Dim szNewTrackFile As String = m_szAppPath & "TrackMaster" & IO.Path.DirectorySeparatorChar & cNewTrack.TransactionGUID & ".Bin"
-
-                    ' Set Originating Ecr In New Track
-                    If Not cGlobal.gblThisEcr Is Nothing Then
-                        cNewTrack.CreatedOnMasterTerminal = cGlobal.gblThisEcr.EcrNo
-                    End If
-
-                    ' Set Bill No In New Track
-                    cNewTrack.BillNo = lBillNo
-
-                    ' Set Track Name And Suspended Flag As The Row Has Them
-                    cNewTrack.TrackName = szTrackDesc
-                    cNewTrack.SuspendedSale = bPrevious
-
-                    ' Serialise New Track
-                    Dim szSerialiseError As String = String.Empty
-                    ' Serialize returns a value above zero on success. The file must exist before
-                    ' the open below, which fails otherwise.
-                    If cNewTrack.Serialize(szNewTrackFile, szSerialiseError) > 0 Then
-                        szTrackFileName = cNewTrack.TransactionGUID
-                        bNewTrack = True
-
-                        ' Failed To Create New Track
-                    Else
-                        szError = "Failed to serialize Track " & szSerialiseError
-                    End If
-
-                Else
-
-                    ' Type Not Train Room, Create Error
-                    szError = szTrackDescription & " Does Not Exist"
-
-                    ' Await Re-Caching, And Send Back To Client For Cache Update 
-                    bNoTrackHere = True
-
-                End If
-            End If
-
-        Else
-
-            ' Initialise Find Track Result
-            Dim cFindResult As New cTrackingMaster.cFindTrackResult
-
-            ' No Bill Open - Allowed Ed Tab Open With No Bill
-            'Move This Clerk's Last Pickup To Top Of List
-            If Not bIgnoreClerkNextPickup Then
-                If eTrackType = EposDatabase.cTransaction.eTrackType.eclerk Then
-                    lNextPickupClerk = lCurrentOffset
-                End If
-            Else
-                lNextPickupClerk = 0
-            End If
-
-
-            If lNextPickupClerk > 0 Then
-                ' Try To Find First Clerk Track To Pick Up For Her
-                ' Only Applies When Trying To Open Clarks Bill
-                cFindResult = cDB.FindNextPickupForClerkTrack(False, lThisEcr, bPrevious, bTraining, bFloatInOnly, lNextPickupClerk)
-
-                ' If Found Send Event Here, Otherwise We Looked For It Then Changed Mind And Ownt Look 
-                If cFindResult.m_bFound Then
                     ' If We Want Status Events, Send Status Event
                     If m_bWantStatusEvents Then
-                        RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "OpenTrackProc Found With ClerkForNextPickup Count: " & cDB.RecordCount))
+                        RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "OpenTrackProc Found With CurrentBillNo Count: " & cDB.RecordCount))
                     End If
-                End If
-
-            End If
-
-            ' If no pickup bill is found, a normal search by offset runs with bill number -1.
-            If Not cFindResult.m_bFound Then
-
-                ' The recordset is closed before it is reused for the next query.
-                cDB.Close()
-                'Run Search To Find Next Ready For Pickup Owned By A Clerk Which Logged Here (For Picking Up - Does Not Include Tables)
-                cFindResult = cDB.FindTrack(False, lThisEcr, eTrackType, lCurrentOffset, -1, False, bPrevious, bTraining, bFloatInOnly, False)
-
-                ' If We Want Status Events, Send Status Event
-                If cFindResult.m_bFound Then
-                    ' If We Want Status Events, Send Status Event
-                    If m_bWantStatusEvents Then
-                        RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "OpenTrackProc Found With FindTrack Normal Count: " & cDB.RecordCount))
-                    End If
-
-                End If
-            End If
-
-
-            If cFindResult.m_bFound Then
-
-                ' Is Record Set Multi Track
-                If cDB.RecordCount = 1 Then
-
-                    ' Item Count
-                    lItemCount = cDB.LongValue("ItemCount")
 
                     ' Get Ecr Track Is Open On
-                    lReplyTrackInUseECR = cDB.TrackInUse(m_iEcrNo, lNextPickupClerk)
+                    lReplyTrackInUseECR = cDB.TrackInUse(m_iEcrNo, 0)
 
                     ' Get Clerk Track Is Locked To
                     lReplyTrackLockedToClerk = cDB.TrackLockedToClerk(lClerkNo, lLockToClerk)
+
+                    ' Item Count
+                    lItemCount = cDB.LongValue("ItemCount")
 
                     ' Locked to ECR
                     lEFTLockedByECR = cDB.LongValue("EFTLockedByECR")
@@ -500,7 +337,7 @@ Partial Public Class cTCPSession
                     ' Clerk For Next Pickup
                     Dim lClerkForNextPickup As Long = cDB.LongValue("ClerkForNextPickup")
 
-                    ' Check ECR EFTLockedByECR Virtual
+                    ' Check ECR EFTLockedByECR - Physical 
                     If lEFTLockedByECR > 0 Then
                         szError = szTrackDescription & " Is EFT Locked On Ecr: " & lEFTLockedByECR
                     End If
@@ -519,16 +356,18 @@ Partial Public Class cTCPSession
 
                         Else
 
-                            'Bodge To Stop Kitchen Show Screen Remaining Locked On One Table
+                            ' Bodge To Stop Kitchen Show Screen Remaining Locked On One Table
                             If eFoundTrackType <> EposDatabase.cTransaction.eTrackType.eclerk AndAlso
-                                lClerkForNextPickup > 0 AndAlso lClerkNo > 0 AndAlso lClerkForNextPickup <> lClerkNo Then
+                           lClerkForNextPickup > 0 AndAlso lClerkNo > 0 AndAlso lClerkForNextPickup <> lClerkNo Then
                                 lReplyTrackLockedToClerk = lClerkForNextPickup
                             End If
 
                             ' Is It Locked To A Clerk
                             If lReplyTrackLockedToClerk > 0 Then
-                                lReplyTrackLockedOnThisTill = lReplyTrackLockedToClerk
                                 szError = szTrackDescription & " Is Locked To Clerk: " & lReplyTrackLockedToClerk
+                                ' This holds the clerk number, not a terminal number, and is sent in
+                                ' the lock-on-this-till field of reply 1.
+                                lReplyTrackLockedOnThisTill = lReplyTrackLockedToClerk
                             Else
 
                                 ' Return Track File Name For Transfer
@@ -537,149 +376,314 @@ Partial Public Class cTCPSession
                         End If
                     End If
 
-                    ' Multi Track Yet To Be Analysed
+                    ' No Track Found
                 Else
 
-                    ' Set Multi Track Flag
-                    bMultiTracks = True
-
-                    ' Create Multi Track Record Set Reply
-                    Do While Not cDB.EOF
-                        ' szError carries the list of bills back to the till. Because it is not
-                        ' empty, the file open and database update below are skipped and reply 3
-                        ' is sent.
-                        szError &= cDB.ReplyString(m_iThisEcrNo)
-                        cDB.MoveNext()
-                    Loop
-
-                End If
-
-            Else
-
-                ' Not Locked To ECR
-                lReplyTrackInUseECR = 0
-
-                ' Set Create Flag
-                If bEscOnNoBill Then
+                    ' Not Locked To ECR
+                    lReplyTrackInUseECR = 0
 
                     ' Create New Track
-                    Dim cNewTrack As New EposDatabase.cTransaction(eTrackType, lCurrentOffset, lClerkNo, m_iEcrNo, bTraining, lThisEcr, False, 0)
-                    Dim szNewTrackFile As String = m_szAppPath & "TrackMaster" & IO.Path.DirectorySeparatorChar & cNewTrack.TransactionGUID & ".Bin"
+                    If bEscOnNoBill Then
 
-                    ' New Track Flag
-                    bNewTrack = True
+                        ' Create New Track
+                        Dim cNewTrack As New EposDatabase.cTransaction(eTrackType, lCurrentOffset, lClerkNo, m_iEcrNo, bTraining, lThisEcr, False, 0)
+                        ' m_szAppPath must end with a separator. The stored and replied file name is
+                        ' the GUID alone, and the folder and ".Bin" are added again when the file is
+                        ' opened, so both places must build the path the same way.
+                        Dim szNewTrackFile As String = m_szAppPath & "TrackMaster" & IO.Path.DirectorySeparatorChar & cNewTrack.TransactionGUID & ".Bin"
 
-                    ' Set Bill No
-                    If bCreateIfMissing Then
-                        ' A new bill number is used only when bCreateIfMissing is set. Otherwise
-                        ' lBillNo stays at -1 and is stored as 0 below.
-                        cNewTrack.BillNo = NextOrderNo(cControl.ControlTypes.eBill, True, lManageQueueCourseNumber)
-                        lBillNo = cNewTrack.BillNo
-                    End If
+                        ' Set Originating Ecr In New Track
+                        If Not cGlobal.gblThisEcr Is Nothing Then
+                            cNewTrack.CreatedOnMasterTerminal = cGlobal.gblThisEcr.EcrNo
+                        End If
 
-                    ' Set Originating Ecr In New Track
-                    If Not cGlobal.gblThisEcr Is Nothing Then
-                        cNewTrack.CreatedOnMasterTerminal = cGlobal.gblThisEcr.EcrNo
-                    End If
+                        ' Set Bill No In New Track
+                        cNewTrack.BillNo = lBillNo
 
-                    ' Set Track Name
-                    cNewTrack.TrackName = szTrackDesc
-                    cNewTrack.SuspendedSale = bPrevious
+                        ' Set Track Name And Suspended Flag As The Row Has Them
+                        cNewTrack.TrackName = szTrackDesc
+                        cNewTrack.SuspendedSale = bPrevious
 
-                    ' Serialise New Track
-                    Dim szSerialiseError As String = String.Empty
-                    If cNewTrack.Serialize(szNewTrackFile, szSerialiseError) > 0 Then
-                        szTrackFileName = cNewTrack.TransactionGUID
+                        ' Serialise New Track
+                        Dim szSerialiseError As String = String.Empty
+                        ' Serialize returns a value above zero on success. The file must exist before
+                        ' the open below, which fails otherwise.
+                        If cNewTrack.Serialize(szNewTrackFile, szSerialiseError) > 0 Then
+                            szTrackFileName = cNewTrack.TransactionGUID
+                            bNewTrack = True
 
-                        ' Failed To Create New Track
+                            ' Failed To Create New Track
+                        Else
+                            szError = "Failed to serialize Track " & szSerialiseError
+                        End If
+
                     Else
-                        szError = "Failed to serialize Track " & szSerialiseError
+
+                        ' Type Not Train Room, Create Error
+                        szError = szTrackDescription & " Does Not Exist"
+
+                        ' Await Re-Caching, And Send Back To Client For Cache Update 
+                        bNoTrackHere = True
+
+                    End If
+                End If
+
+            Else
+
+                ' Initialise Find Track Result
+                Dim cFindResult As New cTrackingMaster.cFindTrackResult
+
+                ' No Bill Open - Allowed Ed Tab Open With No Bill
+                'Move This Clerk's Last Pickup To Top Of List
+                If Not bIgnoreClerkNextPickup Then
+                    If eTrackType = EposDatabase.cTransaction.eTrackType.eclerk Then
+                        lNextPickupClerk = lCurrentOffset
+                    End If
+                Else
+                    lNextPickupClerk = 0
+                End If
+
+
+                If lNextPickupClerk > 0 Then
+                    ' Try To Find First Clerk Track To Pick Up For Her
+                    ' Only Applies When Trying To Open Clarks Bill
+                    cFindResult = cDB.FindNextPickupForClerkTrack(False, lThisEcr, bPrevious, bTraining, bFloatInOnly, lNextPickupClerk)
+
+                    ' If Found Send Event Here, Otherwise We Looked For It Then Changed Mind And Ownt Look 
+                    If cFindResult.m_bFound Then
+                        ' If We Want Status Events, Send Status Event
+                        If m_bWantStatusEvents Then
+                            RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "OpenTrackProc Found With ClerkForNextPickup Count: " & cDB.RecordCount))
+                        End If
+                    End If
+
+                End If
+
+                ' If no pickup bill is found, a normal search by offset runs with bill number -1.
+                If Not cFindResult.m_bFound Then
+
+                    ' The recordset is closed before it is reused for the next query.
+                    cDB.Close()
+                    'Run Search To Find Next Ready For Pickup Owned By A Clerk Which Logged Here (For Picking Up - Does Not Include Tables)
+                    cFindResult = cDB.FindTrack(False, lThisEcr, eTrackType, lCurrentOffset, -1, False, bPrevious, bTraining, bFloatInOnly, False)
+
+                    ' If We Want Status Events, Send Status Event
+                    If cFindResult.m_bFound Then
+                        ' If We Want Status Events, Send Status Event
+                        If m_bWantStatusEvents Then
+                            RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "OpenTrackProc Found With FindTrack Normal Count: " & cDB.RecordCount))
+                        End If
+
+                    End If
+                End If
+
+
+                If cFindResult.m_bFound Then
+
+                    ' Is Record Set Multi Track
+                    If cDB.RecordCount = 1 Then
+
+                        ' Item Count
+                        lItemCount = cDB.LongValue("ItemCount")
+
+                        ' Get Ecr Track Is Open On
+                        lReplyTrackInUseECR = cDB.TrackInUse(m_iEcrNo, lNextPickupClerk)
+
+                        ' Get Clerk Track Is Locked To
+                        lReplyTrackLockedToClerk = cDB.TrackLockedToClerk(lClerkNo, lLockToClerk)
+
+                        ' Locked to ECR
+                        lEFTLockedByECR = cDB.LongValue("EFTLockedByECR")
+
+                        ' TrackFile Name
+                        szLockedTrackFileName = cDB.StringValue("TrackFileName")
+
+                        ' Track Type
+                        Dim eFoundTrackType As EposDatabase.cTransaction.eTrackType = CType(cDB.LongValue("TrackType"), EposDatabase.cTransaction.eTrackType)
+
+                        ' Clerk For Next Pickup
+                        Dim lClerkForNextPickup As Long = cDB.LongValue("ClerkForNextPickup")
+
+                        ' Check ECR EFTLockedByECR Virtual
+                        If lEFTLockedByECR > 0 Then
+                            szError = szTrackDescription & " Is EFT Locked On Ecr: " & lEFTLockedByECR
+                        End If
+
+                        ' Set Track Found Flag
+                        bFound = True
+
+                        ' If Error Return Bill Lock Detail
+                        If szError.Length = 0 Then
+
+                            ' Is It On Another ECR
+                            If lReplyTrackInUseECR > 0 Then
+
+                                ' Is It Logged Onto Another ECR
+                                szError = szTrackDescription & " Is Open On Terminal: " & lReplyTrackInUseECR
+
+                            Else
+
+                                'Bodge To Stop Kitchen Show Screen Remaining Locked On One Table
+                                If eFoundTrackType <> EposDatabase.cTransaction.eTrackType.eclerk AndAlso
+                                    lClerkForNextPickup > 0 AndAlso lClerkNo > 0 AndAlso lClerkForNextPickup <> lClerkNo Then
+                                    lReplyTrackLockedToClerk = lClerkForNextPickup
+                                End If
+
+                                ' Is It Locked To A Clerk
+                                If lReplyTrackLockedToClerk > 0 Then
+                                    lReplyTrackLockedOnThisTill = lReplyTrackLockedToClerk
+                                    szError = szTrackDescription & " Is Locked To Clerk: " & lReplyTrackLockedToClerk
+                                Else
+
+                                    ' Return Track File Name For Transfer
+                                    szTrackFileName = cDB.StringValue("TrackFileName")
+                                End If
+                            End If
+                        End If
+
+                        ' Multi Track Yet To Be Analysed
+                    Else
+
+                        ' Set Multi Track Flag
+                        bMultiTracks = True
+
+                        ' Create Multi Track Record Set Reply
+                        Do While Not cDB.EOF
+                            ' szError carries the list of bills back to the till. Because it is not
+                            ' empty, the file open and database update below are skipped and reply 3
+                            ' is sent.
+                            szError &= cDB.ReplyString(m_iThisEcrNo)
+                            cDB.MoveNext()
+                        Loop
+
                     End If
 
                 Else
 
-                    ' Type Not Train Room, Create Error
-                    szError = szTrackDescription & " Does Not Exist"
+                    ' Not Locked To ECR
+                    lReplyTrackInUseECR = 0
 
-                    ' Await Re-Caching, And Send Back To Client For Cache Update 
-                    bNoTrackHere = True
+                    ' Set Create Flag
+                    If bEscOnNoBill Then
+
+                        ' Create New Track
+                        Dim cNewTrack As New EposDatabase.cTransaction(eTrackType, lCurrentOffset, lClerkNo, m_iEcrNo, bTraining, lThisEcr, False, 0)
+                        Dim szNewTrackFile As String = m_szAppPath & "TrackMaster" & IO.Path.DirectorySeparatorChar & cNewTrack.TransactionGUID & ".Bin"
+
+                        ' New Track Flag
+                        bNewTrack = True
+
+                        ' Set Bill No
+                        If bCreateIfMissing Then
+                            ' A new bill number is used only when bCreateIfMissing is set. Otherwise
+                            ' lBillNo stays at -1 and is stored as 0 below.
+                            cNewTrack.BillNo = NextOrderNo(cControl.ControlTypes.eBill, True, lManageQueueCourseNumber)
+                            lBillNo = cNewTrack.BillNo
+                        End If
+
+                        ' Set Originating Ecr In New Track
+                        If Not cGlobal.gblThisEcr Is Nothing Then
+                            cNewTrack.CreatedOnMasterTerminal = cGlobal.gblThisEcr.EcrNo
+                        End If
+
+                        ' Set Track Name
+                        cNewTrack.TrackName = szTrackDesc
+                        cNewTrack.SuspendedSale = bPrevious
+
+                        ' Serialise New Track
+                        Dim szSerialiseError As String = String.Empty
+                        If cNewTrack.Serialize(szNewTrackFile, szSerialiseError) > 0 Then
+                            szTrackFileName = cNewTrack.TransactionGUID
+
+                            ' Failed To Create New Track
+                        Else
+                            szError = "Failed to serialize Track " & szSerialiseError
+                        End If
+
+                    Else
+
+                        ' Type Not Train Room, Create Error
+                        szError = szTrackDescription & " Does Not Exist"
+
+                        ' Await Re-Caching, And Send Back To Client For Cache Update 
+                        bNoTrackHere = True
+                    End If
                 End If
             End If
-        End If
 
-        ' Open Track File
-        Dim lSize As Long
-        ' On success the stream stays open in m_fs after this method returns. Its length is sent
-        ' to the till as the file size.
-        If szError.Length = 0 Then
-            Dim szFileName As String = m_szAppPath & "TrackMaster" & IO.Path.DirectorySeparatorChar & szTrackFileName & ".Bin"
-            m_fs = EposDatabase.cUtilities.OpenFileStream(szFileName)
-            If Not m_fs Is Nothing Then
-                lSize = m_fs.Length
-                szError = String.Empty
-            Else
-                lSize = -1
-                szError = "Failed To Open File: " & System.IO.Path.GetFileName(szFileName) & " On TrackMaster"
-            End If
-        End If
-
-        ' Are We Sending A Reply
-        If szError.Length = 0 Then
-            ' Edit acts on the record the find left current, so no Close or other query may run
-            ' between the find and here.
-            If bFound Then
-                cDB.Edit()
-            Else
-                cDB.AddNew()
-                cDB.Fields("Offset") = lCurrentOffset                                   ' Code
-                cDB.Fields("TrackType") = eTrackType
-                cDB.Fields("TrackFileName") = szTrackFileName                           ' PathName
-                cDB.Fields("TimeCreated") = Date.Now                                    ' Time Created
-                cDB.Fields("TimeLastStored") = Date.Now                                 ' Time Stored
-                ' An unprinted bill gets a fixed date of 1 January 1900 rather than an empty
-                ' value.
-                cDB.Fields("TimeBillPrinted") = New Date(1900, 1, 1)                    ' Time Bill Printed
-                cDB.Fields("SubTotal") = 0                                              ' Amount
-                cDB.Fields("ClerkLastUsed") = lClerkNo                                  ' Clerk Used
-                cDB.Fields("ItemCount") = 0                                             ' Item Count
-                cDB.Fields("IsBackup") = False                                          ' Backup
-                cDB.Fields("LocalTrack") = False                                        ' Local Track
-                cDB.Fields("Location") = lThisEcr
-                cDB.Fields("SaleSuspend") = bPrevious                                   ' Suspended Sale
-                cDB.Fields("Training") = bTraining                                      ' Training
-                cDB.Fields("Engineer") = False                                          ' Engineer Bill
-                cDB.Fields("SeatsAssigned") = szSeats                                   ' Seats Assigned
-                cDB.Fields("TrackDesc") = szTrackDesc                                   ' Track Description
-                cDB.Fields("LockedToClerk") = lLockToClerk                              ' Locked To Clerk
-                cDB.Fields("EFTLockedByECR") = 0                                        ' Locked By ECR
-                cDB.Fields("CourseStatus") = 0                                          ' Course Status
-                cDB.Fields("TotalJournalItems") = 0                                     ' Total Journal Items
-                cDB.Fields("LastEcrStored") = 0                                         ' Last Ecr Stored On
-                cDB.Fields("FirstClerkSoldItem") = 0                                    ' First Clerk Sold Item
-                cDB.Fields("OrderKPStatus") = 0                                         ' Order KP Status
-                ' A request with no bill (-1) is stored with bill number 0.
-                If lBillNo = -1 Then
-                    lBillNo = 0
+            ' Open Track File
+            ' On success the stream stays open in m_fs after this method returns. Its length is sent
+            ' to the till as the file size.
+            If szError.Length = 0 Then
+                Dim szFileName As String = m_szAppPath & "TrackMaster" & IO.Path.DirectorySeparatorChar & szTrackFileName & ".Bin"
+                m_fs = EposDatabase.cUtilities.OpenFileStream(szFileName)
+                If Not m_fs Is Nothing Then
+                    lSize = m_fs.Length
+                    szError = String.Empty
+                Else
+                    lSize = -1
+                    szError = "Failed To Open File: " & System.IO.Path.GetFileName(szFileName) & " On TrackMaster"
                 End If
-                cDB.Fields("BillNo") = lBillNo                                          ' Bill No Is Open On
-                cDB.Fields("Covers") = 0
             End If
-            ' This applies to both new and existing records. Setting OnEcr marks the bill as held
-            ' by this terminal, and clearing ClerkForNextPickup releases any pickup hold once the
-            ' bill is opened.
-            cDB.Fields("OnEcr") = m_iEcrNo
-            cDB.Fields("ClerkForNextPickup") = 0
-            If Not cDB.Update Then
-                szError = "Cannot Update Database On Trackmaster" & vbCrLf & cDB.GetLastError().Description
-            Else
 
-                ' Track Update
-                OnTrackUpdate(m_iEcrNo, szTrackFileName, m_eCurrentJob)
+            ' Are We Sending A Reply
+            If szError.Length = 0 Then
+                ' Edit acts on the record the find left current, so no Close or other query may run
+                ' between the find and here.
+                If bFound Then
+                    cDB.Edit()
+                Else
+                    cDB.AddNew()
+                    cDB.Fields("Offset") = lCurrentOffset                                   ' Code
+                    cDB.Fields("TrackType") = eTrackType
+                    cDB.Fields("TrackFileName") = szTrackFileName                           ' PathName
+                    cDB.Fields("TimeCreated") = Date.Now                                    ' Time Created
+                    cDB.Fields("TimeLastStored") = Date.Now                                 ' Time Stored
+                    ' An unprinted bill gets a fixed date of 1 January 1900 rather than an empty
+                    ' value.
+                    cDB.Fields("TimeBillPrinted") = New Date(1900, 1, 1)                    ' Time Bill Printed
+                    cDB.Fields("SubTotal") = 0                                              ' Amount
+                    cDB.Fields("ClerkLastUsed") = lClerkNo                                  ' Clerk Used
+                    cDB.Fields("ItemCount") = 0                                             ' Item Count
+                    cDB.Fields("IsBackup") = False                                          ' Backup
+                    cDB.Fields("LocalTrack") = False                                        ' Local Track
+                    cDB.Fields("Location") = lThisEcr
+                    cDB.Fields("SaleSuspend") = bPrevious                                   ' Suspended Sale
+                    cDB.Fields("Training") = bTraining                                      ' Training
+                    cDB.Fields("Engineer") = False                                          ' Engineer Bill
+                    cDB.Fields("SeatsAssigned") = szSeats                                   ' Seats Assigned
+                    cDB.Fields("TrackDesc") = szTrackDesc                                   ' Track Description
+                    cDB.Fields("LockedToClerk") = lLockToClerk                              ' Locked To Clerk
+                    cDB.Fields("EFTLockedByECR") = 0                                        ' Locked By ECR
+                    cDB.Fields("CourseStatus") = 0                                          ' Course Status
+                    cDB.Fields("TotalJournalItems") = 0                                     ' Total Journal Items
+                    cDB.Fields("LastEcrStored") = 0                                         ' Last Ecr Stored On
+                    cDB.Fields("FirstClerkSoldItem") = 0                                    ' First Clerk Sold Item
+                    cDB.Fields("OrderKPStatus") = 0                                         ' Order KP Status
+                    ' A request with no bill (-1) is stored with bill number 0.
+                    If lBillNo = -1 Then
+                        lBillNo = 0
+                    End If
+                    cDB.Fields("BillNo") = lBillNo                                          ' Bill No Is Open On
+                    cDB.Fields("Covers") = 0
+                End If
+                ' This applies to both new and existing records. Setting OnEcr marks the bill as held
+                ' by this terminal, and clearing ClerkForNextPickup releases any pickup hold once the
+                ' bill is opened.
+                cDB.Fields("OnEcr") = m_iEcrNo
+                cDB.Fields("ClerkForNextPickup") = 0
+                If Not cDB.Update Then
+                    szError = "Cannot Update Database On Trackmaster" & vbCrLf & cDB.GetLastError().Description
+                Else
+
+                    ' Track Update
+                    OnTrackUpdate(m_iEcrNo, szTrackFileName, m_eCurrentJob)
+                End If
             End If
-        End If
 
-        ' Close RecordSet
-        cDB.Close()
+            ' Close RecordSet
+            cDB.Close()
+        End SyncLock
 
         ' Is There An Error
         If szError.Length = 0 Then

@@ -102,6 +102,17 @@ Public Class BillTests
         Assert.Equal(cTCPClient2.eNumTrackResultReturnCodes.MultiEntrys, objSeveral.eReturn)
         Assert.Contains(szHeld & ASCII.US, objSeveral.szFileName)
         Assert.Contains(szSecond & ASCII.US & "1" & ASCII.US & "5" & ASCII.US & "99" & ASCII.US, objSeveral.szFileName)
+
+        ' Two tills open a free bill at the same moment (the first find waits for a second one): one gets it.
+        StoreAndRelease(objTill2, Open(objTill2, 4).objTrans)
+        Dim iFinds As Integer, objSecondFind As New Threading.ManualResetEventSlim
+        AddHandler m_objServer.Status, Sub(sender, e)
+                                           If Not e.Message.StartsWith("OpenTrackProc Found With") Then Return
+                                           If Threading.Interlocked.Increment(iFinds) = 1 Then objSecondFind.Wait(3000) Else objSecondFind.Set()
+                                       End Sub
+        Dim objOther As Task(Of cTCPClient2.TrackResult) = Task.Run(Function() Open(objTill3, 4))
+        Dim arrResults() As cTCPClient2.TrackResult = {Open(objTill2, 4), objOther.Result}
+        Assert.Single(arrResults, Function(r) r.eReturn = cTCPClient2.eNumTrackResultReturnCodes.TrackOK)
     End Sub
 
     <Fact>
