@@ -723,15 +723,16 @@ Public Class cTCPServer2
         End If
 
         If Not m_Listener Is Nothing Then
-            ' Both buffers are set to 65530 bytes on the listening socket.
-            m_Listener.Server.ReceiveBufferSize = 65536 - 6
-            m_Listener.Server.SendBufferSize = 65536 - 6
-
             ' StopServer sets the shared AbortSessions flag and clears m_bRunning. AbortSessions
             ' must be reset on the next line, and m_bRunning set again below, or the new server
             ' would start in a stopped state.
             StopServer(False) 'make sure any previous clients/server is reset
             cTCPSession.AbortSessions = False
+
+            ' Both buffers are set to 65530 bytes on the listening socket, after StopServer, whose
+            ' Stop replaces that socket.
+            m_Listener.Server.ReceiveBufferSize = 65536 - 6
+            m_Listener.Server.SendBufferSize = 65536 - 6
             Try
                 m_Listener.Start()
                 m_bServerRunning = True

@@ -286,8 +286,10 @@ Partial Public Class cTCPSession
                         KCounter.Close()
                     Case cControl.ControlTypes.TabOrderNo
                         lNext = KCounter.NextNumber(eBillType)
+                        KCounter.Close()
                     Case Else
                         lNext = KCounter.NextNumber(eBillType)
+                        KCounter.Close()
                 End Select
 
                 ' Zero means no number was obtained, so nothing is broadcast.
@@ -303,10 +305,13 @@ Partial Public Class cTCPSession
                     End If
                 End If
             Catch ex As Exception
+                If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "NextOrderNo Exception: " & ex.Message))
+                KCounter.Close()
+                objRealTracking.Close()
             End Try
         End SyncLock
 
-        ' Returns 0 if any step throws, because the exception is swallowed inside the lock.
+        ' Returns 0 if any step throws; the reason goes to the Status event.
         Return lNext
 
     End Function
@@ -365,8 +370,10 @@ Partial Public Class cTCPSession
                         KCounter.Close()
                     Case cControl.ControlTypes.TabOrderNo
                         lNext = KCounter.NextNumber(eBillType, lMaxNo)
+                        KCounter.Close()
                     Case Else
                         lNext = KCounter.NextNumber(eBillType, lMaxNo)
+                        KCounter.Close()
                 End Select
 
                 If lNext > 0 Then
@@ -381,6 +388,9 @@ Partial Public Class cTCPSession
                     End If
                 End If
             Catch ex As Exception
+                If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "NextOrderNo Exception: " & ex.Message))
+                KCounter.Close()
+                objRealTracking.Close()
             End Try
         End SyncLock
 
@@ -403,6 +413,7 @@ Partial Public Class cTCPSession
                 Dim KCounterReset As New cControl
                 Dim objReset As EposDatabase.cControl.cResetVal
                 objReset = KCounterReset.Reset(eBillType)
+                KCounterReset.Close()
                 bDone = objReset.m_bRet
                 If bDone Then
                     'broadcast reset to other ecrs
