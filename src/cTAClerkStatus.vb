@@ -68,21 +68,25 @@ Public Class cTAClerkStatus
                     If objCache IsNot Nothing Then
                         Dim objEcrs As cECRRec
                         Dim c As New cUDPSender(m_szAppPath, cUDPSender.eIRCJobTypes.eSetTALogonStatus, m_lClerkID.ToString & vbLf & CInt(m_eStatus), m_objThisEcr, cGlobalFlags.GetOption(cGlobalFlags.eFlagOptions.UseWanIPForTCP), 11000, 12000)
-                        For Each x As DictionaryEntry In objCache
-                            objEcrs = x.Value
-                            If objEcrs IsNot Nothing Then
-                                If objEcrs.OnLine Then
-                                    'Don't send to the one we are connected to
-                                    If m_objThisEcr.EcrNo <> objEcrs.EcrNo Then
-                                        c.RunJob(objEcrs)
+                        Try
+                            For Each x As DictionaryEntry In objCache
+                                objEcrs = x.Value
+                                If objEcrs IsNot Nothing Then
+                                    If objEcrs.OnLine Then
+                                        'Don't send to the one we are connected to
+                                        If m_objThisEcr.EcrNo <> objEcrs.EcrNo Then
+                                            c.RunJob(objEcrs)
+                                        End If
                                     End If
                                 End If
-                            End If
-                        Next
-                        c.CloseSocket()
+                            Next
+                        Finally
+                            c.CloseSocket()
+                        End Try
                     End If
                     fil.Close()
                 Catch ex As System.Exception
+                    cLog.Log(m_szAppPath, cLog.eLogType.SCOT, "TAClerkStatus SendStatus Error: " & ex.Message)
                 End Try
             End SyncLock
         End Sub

@@ -35,6 +35,7 @@ Public Class cUDPDataBuffer2
 		m_szEcrName = String.Empty
 		m_szStringData = String.Empty
 		m_arrData = Nothing
+		m_ReplyArray = Nothing
 		m_eStatus = enumStatusTypes.PACKETOK
 		m_szFromIP = String.Empty
 		m_lFromVLan = 0

@@ -109,8 +109,8 @@ Public Class cUDPSender
         End Sub
 
         ''' <summary>
-        ''' Waits at most the timeout passed to Start. A False result only means no success was seen
-        ''' in that time; the worker thread carries on with any remaining retries.
+        ''' Waits until the worker thread has made its last try, each bounded by the timeout passed to
+        ''' Start, so the result is whether the buffer was sent.
         ''' </summary>
         Public Function WaitForComplete() As Boolean
 
@@ -119,7 +119,7 @@ Public Class cUDPSender
                     Try
                         ' DoProc closes the handle after setting it, so WaitOne can throw if the
                         ' worker has already finished. The catch lets m_bSent be returned anyway.
-                        m_objWaitHandle.WaitOne(m_iTimeOut * 1000, False)
+                        m_objWaitHandle.WaitOne()
                     Catch ex As Exception
 
                     End Try
@@ -273,11 +273,13 @@ Public Class cUDPSender
             Dim objThread As Threading.Thread = New Threading.Thread(AddressOf DoProcessTCP) With {.Name = "cUDPSender.RunJobTCP", .Priority = Threading.ThreadPriority.Lowest}
             Try
                 objThread.Start()
+                Return True
             Catch ex As Exception
 
             End Try
         Else
             DoProcessTCP()
+            Return True
         End If
 
     End Function
@@ -377,7 +379,7 @@ Public Class cUDPSender
             If arrTCP.Count > 0 Then
                 For Each entry In arrTCP
                     objTCPClient = entry
-                    ' Each client is waited on in turn for up to its own timeout. Any client that
+                    ' Each client is waited on in turn until its tries are over. Any client that
                     ' has not reported success is queued to disk.
                     If Not objTCPClient.WaitForComplete Then
                         cLog.Log(m_szAppPath, m_eLogType, "Client Did not Complete For: " & objTCPClient.m_szTOIP & " Data: " & m_szData)
@@ -1142,8 +1144,8 @@ Public Class cUDPSender
             'non blocking receive
             Dim iBytesAvailable As Integer = Me.Available
             If iBytesAvailable < 1 Then
-                ' DetectSameTerminal runs on both exits, so the clash counters reflect this read
-                ' even when it ends on a timeout.
+                ' DetectSameTerminal runs on both exits, so a clash in this read is counted even
+                ' when it ends on a timeout.
                 DetectSameTerminal(arrTerminalsReplied)
                 Return lTtlBytes
             End If
@@ -1151,8 +1153,10 @@ Public Class cUDPSender
             ' The buffer is sized to what Available reports, and ReDim Preserve then trims it to
             ' the bytes actually read.
             ReDim arrRead(iBytesAvailable - 1)
+            Dim objFrom As EndPoint = New IPEndPoint(IPAddress.Any, 0)
             Try
-                iBytesRead = m_objSocket.ReceiveFrom(arrRead, System.Net.Sockets.SocketFlags.None, CType(m_Encrp, EndPoint))
+                iBytesRead = m_objSocket.ReceiveFrom(arrRead, System.Net.Sockets.SocketFlags.None, objFrom)
+                m_Encrp = objFrom
             Catch ex As Net.Sockets.SocketException
                 'we can get a <>0 on available  but if we call receive before all
                 'the bytes come in we could possible get an exception thrown
@@ -1247,8 +1251,8 @@ Public Class cUDPSender
     ''' </summary>
     Private Sub DetectSameTerminal(ByVal arrRecs As ArrayList)
 
-        m_iSameTerminalOnNetwork = 0
-        m_iSameLicenceOnNetwork = 0
+        ' ClearReplys zeroes the counters for each RunJob; a clash an earlier read found stands.
+        If m_iSameTerminalOnNetwork <> 0 OrElse m_iSameLicenceOnNetwork <> 0 Then Return
 
         If arrRecs IsNot Nothing Then
 
@@ -1325,8 +1329,10 @@ Public Class cUDPSender
                 Exit Do
             Else
                 ReDim arrRead(Me.Available - 1)
+                Dim objFrom As EndPoint = New IPEndPoint(IPAddress.Any, 0)
                 Try
-                    iBytesRead = m_objSocket.ReceiveFrom(arrRead, 0, arrRead.Length, SocketFlags.None, CType(m_Encrp, EndPoint))
+                    iBytesRead = m_objSocket.ReceiveFrom(arrRead, 0, arrRead.Length, SocketFlags.None, objFrom)
+                    m_Encrp = objFrom
                 Catch ex As SocketException
                     iBytesRead = 0
                 End Try
@@ -1444,8 +1450,8 @@ Public Class cUDPSender
     ''' <summary>
     ''' Resends queued jobs for each terminal folder. A folder name must be three digits giving a
     ''' till number above 0. A folder for a till no longer in the cache is deleted along with its
-    ''' contents. Files are sent in name order with one TCP attempt each, and a file is deleted only
-    ''' after it was sent.
+    ''' contents. Files are sent in the order they were queued, with one TCP attempt each, and a file
+    ''' is deleted only after it was sent.
     ''' </summary>
     Public Shared Sub SendFailedFiles(ByVal szAppPath As String, ByVal objThisEcr As cECRRec)
 
@@ -1461,7 +1467,7 @@ Public Class cUDPSender
                     If iNo > 0 Then
                         Dim objEcr As cECRRec = objECRList.FindCache(iNo)
                         If objEcr IsNot Nothing Then
-                            Dim arrTxtFiles As ArrayList = cUtilities.GetFiles(szFolderName, "*.txt", clsCompareFileInfo.eSortOrder.Name)
+                            Dim arrTxtFiles As ArrayList = cUtilities.GetFiles(szFolderName, "*.txt", clsCompareFileInfo.eSortOrder.DateCreated)
                             If arrTxtFiles IsNot Nothing AndAlso arrTxtFiles.Count > 0 Then
 
                                 For Each FileName As String In arrTxtFiles

@@ -60,6 +60,7 @@ Public Class cUDPServer
 			End If
 
 			If m_ThreadReceive Is Nothing Then
+				m_bRunning = True
 				m_ThreadReceive = New Threading.Thread(AddressOf Me.ReceiveMessages)
 				m_ThreadReceive.Name = "UDP Listen Thread"
 				m_ThreadReceive.Start()

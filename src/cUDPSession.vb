@@ -112,8 +112,10 @@ Public Class cUDPSession
 
 		ReDim arrToSend(0 To iTotalLength - 1)
 		arrToSend(0) = CByte(eCurrentJob)
-		arrToSend(1) = CByte(m_objThisEcr.EcrNo)
-		arrToSend(2) = CByte(m_objThisEcr.VLan)
+		If Not m_objThisEcr Is Nothing Then
+			arrToSend(1) = CByte(m_objThisEcr.EcrNo)
+			arrToSend(2) = CByte(m_objThisEcr.VLan)
+		End If
 		Array.Copy(arrBytesLen, 0, arrToSend, lenHeaderData, arrBytesLen.Length)
 		Array.Copy(arrData, 0, arrToSend, lenBytesLen + lenHeaderData, lenJustData)
 		arrToSend(iTotalLength - 1) = ENDMARKER

@@ -49,6 +49,10 @@ Public Class UdpTests
             Dim objFound As cECRRec = cGlobal.FindTerminal(szApp, 2, Rec(1))
             Assert.Equal("2 - Till 2 (127.0.0.1)", objFound.FormattedDescriptionWithIP)
             Assert.Null(cGlobal.FindTerminal(szApp, 9, Rec(1)))
+            ' Stopped and started again, till 2 still answers.
+            objTill2.StopServer()
+            Assert.True(objTill2.StartServer(szApp, 11000, Rec(2), False))
+            Assert.NotNull(cGlobal.FindTerminal(szApp, 2, Rec(1)))
             ' Two senders of this till at once: each gets its own answer.
             Dim arrSenders() As cUDPSender = {Sender(szApp, J.eFindTerminal, "2", Rec(1)), Sender(szApp, J.eFindTerminal, "2", Rec(1))}
             Assert.Equal({True, True}, arrSenders.Select(Function(o) o.RunJob(Rec(2))).ToArray())
@@ -83,9 +87,10 @@ Public Class UdpTests
         Try
             ' IRC init by broadcast: till 2 answers with its record and its last stored table time,
             ' and its till program gets this till's record.
-            Dim objInit As cUDPSender = Sender(szApp, J.eIRCInit, "", Rec(1))
+            Dim objInit As cUDPSender = Sender(szApp, J.eIRCInit, "", Till(1))
             Assert.True(objInit.RunJob(Nothing))
             objInit.CloseSocket()
+            Assert.Equal("127.0.0.1", CType(objInit.ReplyData(0), cUDPDataBuffer2).IPAddress)
             Dim objEcr As cECRRec = Decode(objInit.ReplyData(0))
             Assert.Equal({2L, 77L}, {objEcr.EcrNo, objEcr.LicenceNo})
             Assert.Equal(dtStored, objEcr.LastTableStoredTime)
@@ -105,6 +110,14 @@ Public Class UdpTests
                 objSender.CloseSocket()
                 Assert.Equal(If(objTwin.EcrNo = 2, {2, 0}, {0, 77}), {objSender.SameTerminalOnNetwork, objSender.SameLicenceOnNetwork})
             Next
+            ' In TCP mode the read from each till of the IRC table after the broadcast keeps the clash.
+            Dim objTCPInit As New cUDPSender(szApp, J.eIRCInit, "", Rec(1, ""), True) With {.MultiReplyTimeOut = 1}
+            Dim objTwin2 As New cUDPSession(szApp, New IPEndPoint(IPAddress.Loopback, 12000), New cECRRec With {.EcrNo = 2})
+            objTwin2.SendReply(J.eIRCInit, New cECRRec With {.EcrNo = 2}.TCPSendString())
+            objTwin2.Close()
+            objTCPInit.RunJob(Nothing)
+            objTCPInit.CloseSocket()
+            Assert.Equal(2, objTCPInit.SameTerminalOnNetwork)
 
             ' Config change to each till of the IRC table (this till's own IP left empty).
             Dim objCfg As cUDPSender = Sender(szApp, J.eBroadCastConfigChange, "", Rec(1, ""))
@@ -173,6 +186,15 @@ Public Class UdpTests
             Assert.Equal("Z 12", objEod.JobResponse.DataString)
             objHost.Wait()
             Assert.Empty(arrGot)
+
+            ' A session made without a till record answers as till 0.
+            Dim objRecache As cUDPSender = Sender(szApp, J.eLocalRecache, "", Rec(1))
+            Dim objBare As New cUDPSession(szApp, New IPEndPoint(IPAddress.Loopback, 12000), Nothing)
+            Assert.True(objBare.SendReply(J.eLocalRecache, "OK"))
+            objBare.Close()
+            Dim objReply As cUDPDataBuffer2 = objRecache.GetReply(2)
+            objRecache.CloseSocket()
+            Assert.Equal({"OK", "0"}, {objReply.DataString, CStr(objReply.FromEcr)})
         Finally
             objTill2.StopServer()
         End Try
@@ -216,9 +238,12 @@ Public Class UdpTests
             Assert.False(objListener.Pending())
             Assert.Equal(2, Directory.GetFiles(szQueue, "9-*.txt").Length)
             Assert.Equal(szData, File.ReadAllText(Directory.GetFiles(szQueue)(0)))
+            Threading.Thread.Sleep(50) ' a later file time than the files before (file times are coarse)
+            Call New cUDPSender(szApp, J.eIRCSetExchRate, "1.25", objThis, False).RunJobTCP(False, cLog.eLogType.SCOT, False)
 
+            ' Resent in the order queued.
             cUDPSender.SendFailedFiles(szApp, objThis)
-            Assert.Equal(szData & "|" & szData, ReadFrame().DataString & "|" & ReadFrame().DataString)
+            Assert.Equal(szData & "|" & szData & "|1.25", ReadFrame().DataString & "|" & ReadFrame().DataString & "|" & ReadFrame().DataString)
             Assert.Empty(Directory.GetFiles(szQueue))
 
             objListener.Stop()
@@ -226,6 +251,18 @@ Public Class UdpTests
             Assert.Single(Directory.GetFiles(szQueue))
             cUDPSender.ClearFailedFiles(szApp)
             Assert.Empty(Directory.GetFiles(szQueue))
+
+            ' Till 2 busy (its one waiting connection not yet taken): the first try times out, the
+            ' second gets through, and the job is not queued as well.
+            objListener.Start(0)
+            Using objWaiting As New TcpClient("127.0.0.1", 11000)
+                Dim objRun As Task = Task.Run(RunTCP)
+                Threading.Thread.Sleep(6500)
+                objListener.AcceptTcpClient().Close()
+                objRun.Wait()
+                Assert.Equal(szData, ReadFrame().DataString)
+                Assert.Empty(Directory.GetFiles(szQueue))
+            End Using
         Finally
             objListener.Stop()
         End Try
