@@ -415,6 +415,7 @@ Partial Public Class cTCPClient2
             If bIsImage Then
                 szFileName = IO.Path.GetFileName(szFile)
                 szErr = ""
+                bGoodSend = False
 
                 Dim fs As IO.FileStream
 
@@ -526,6 +527,7 @@ Partial Public Class cTCPClient2
             If bIsImage Then
                 szFileName = IO.Path.GetFileName(szFile)
                 szErr = ""
+                bGoodSend = False
 
                 Dim fs As IO.FileStream
 
@@ -823,7 +825,7 @@ Partial Public Class cTCPClient2
     Public Function GetFile(ByVal szGetFileName As String, ByVal szFolderFromEposRoot As String, ByVal szLocalFile As String) As Boolean
         Dim fs As IO.FileStream = Nothing
         Dim objRec As cTCPDataBuffer2
-        Dim bSuccess As Boolean = True
+        Dim bSuccess As Boolean = False
         Dim szErrMsg As String = ""
         Dim lFileLength As Int64 = 0
 

@@ -261,7 +261,7 @@ Partial Public Class cTCPClient2
         ' This job waits 10 seconds instead of RECIEVE_TIMEOUT_SECONDS. Its field order differs
         ' from RemoveTrackFromMaster, which puts the log-off flag first.
         sReply = Me.InitJob(cTCPServer2.IRCJobTypes.SubTrackFinalized, szTransID & "," & bWasLocal & "," & _
-                            dTransTotal & "," & szEFTTransRef & "," & eTrackType & "," & _
+                            dTransTotal.ToString(Globalization.CultureInfo.InvariantCulture) & "," & szEFTTransRef & "," & eTrackType & "," & _
                             lTrackOffset & "," & bFinalize & "," & iTransPOS, 10)
         If sReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
 
@@ -299,7 +299,7 @@ Partial Public Class cTCPClient2
         ' The RemoveTrack job is shared with RemoveTrackByName, which sends only the log-off flag
         ' and a track name.
         sReply = Me.InitJob(cTCPServer2.IRCJobTypes.RemoveTrack, bLogoffClerk & "," & szTransID & "," & bWasLocal & "," & _
-                            dTransTotal & "," & szEFTTransRef & "," & eTrackType & "," & _
+                            dTransTotal.ToString(Globalization.CultureInfo.InvariantCulture) & "," & szEFTTransRef & "," & eTrackType & "," & _
                             lTrackOffset & "," & bFinalize, 10)
         If sReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
 
@@ -549,7 +549,7 @@ Partial Public Class cTCPClient2
         ' The date is sent as year, month, day, hour, minute, second, an order that differs from
         ' SaveReceipt and TaLogoffByID.
         sReply = Me.InitJob(cTCPServer2.IRCJobTypes.TALogonLogoff, iClerkID & "," & iModeAsInt & "," & _
-                    dHoursTolerance & "," & lCurrentJob & "," & _
+                    dHoursTolerance.ToString(Globalization.CultureInfo.InvariantCulture) & "," & lCurrentJob & "," & _
                     dtNowDate.Year & "," & _
                     dtNowDate.Month & "," & _
                     dtNowDate.Day & "," & _
@@ -577,7 +577,7 @@ Partial Public Class cTCPClient2
         Dim sReply As cTCPDataBuffer2
         Dim objReturn As New EposDatabase.cTimeAttendanceRec
 
-        sReply = Me.InitJob(cTCPServer2.IRCJobTypes.TAStatus, iClerkID & "," & dHoursTolerance, RECIEVE_TIMEOUT_SECONDS)
+        sReply = Me.InitJob(cTCPServer2.IRCJobTypes.TAStatus, iClerkID & "," & dHoursTolerance.ToString(Globalization.CultureInfo.InvariantCulture), RECIEVE_TIMEOUT_SECONDS)
         If sReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
 
             'Got Response ?

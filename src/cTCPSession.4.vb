@@ -910,7 +910,7 @@ Partial Public Class cTCPSession
           Return objTA.ListReply()
         Case cTCPServer2.IRCJobTypes.TAStatus
           objTA.FindLast(CLng(arrParams(0)))
-          Return objTA.ReplyString(objTA.IsLoggedOn(Date.Now, CDbl(arrParams(1))), CLng(arrParams(0)), szError)
+          Return objTA.ReplyString(objTA.IsLoggedOn(Date.Now, Double.Parse(arrParams(1), Globalization.CultureInfo.InvariantCulture)), CLng(arrParams(0)), szError)
         Case cTCPServer2.IRCJobTypes.TaLogoffByID
           If Not objTA.FindByID(CLng(arrParams(0))) OrElse objTA.Fields("LogoffTime") IsNot Nothing Then
             szError = "Clerk Not Logged On"
@@ -922,7 +922,7 @@ Partial Public Class cTCPSession
           Dim lClerkID As Long = CLng(arrParams(0))
           Dim iMode As Integer = CInt(arrParams(1))
           Dim dtNow As New Date(CInt(arrParams(4)), CInt(arrParams(5)), CInt(arrParams(6)), CInt(arrParams(7)), CInt(arrParams(8)), CInt(arrParams(9)))
-          Dim bLoggedOn As Boolean = objTA.FindLast(lClerkID) AndAlso objTA.IsLoggedOn(dtNow, CDbl(arrParams(2)))
+          Dim bLoggedOn As Boolean = objTA.FindLast(lClerkID) AndAlso objTA.IsLoggedOn(dtNow, Double.Parse(arrParams(2), Globalization.CultureInfo.InvariantCulture))
           If bLoggedOn AndAlso iMode = cTCPClient2.eTALogonType.LogOn Then
             szError = "Clerk Already Logged On"
           ElseIf Not bLoggedOn AndAlso iMode = cTCPClient2.eTALogonType.LogOff Then

@@ -1101,7 +1101,7 @@ Partial Public Class cTCPSession
         Dim bSubTrack As Boolean = (m_eCurrentJob = cTCPServer2.IRCJobTypes.SubTrackFinalized)
         Dim iGUID As Integer = If(bSubTrack, 0, 1)
         Dim szReply As String = RemoveTrack(arrParams(iGUID), False)
-        If szReply = "1" AndAlso arrParams.Length > iGUID + 3 Then HandleEFTRefComplete(arrParams(iGUID + 3), CDec(arrParams(iGUID + 2)))
+        If szReply = "1" AndAlso arrParams.Length > iGUID + 3 Then HandleEFTRefComplete(arrParams(iGUID + 3), Decimal.Parse(arrParams(iGUID + 2), Globalization.CultureInfo.InvariantCulture))
         If szReply = "1" AndAlso Not bSubTrack AndAlso cUtilities.StringToBool(arrParams(0)) Then SetClerkLock(0, 0)
         SendReply(szReply)
     End Sub

@@ -87,6 +87,10 @@ Public Class BillListTests
         Dim szSub As String = m_objBills.Open(objTill2, 7).szFileName
         Assert.Equal(eOK, objTill2.SubTrackFinalized(szSub, False, 5D, "EFT7", True, eTable, 7, 1).m_eErrorCode)
         Assert.Equal(5D, EFTFinalValue("EFT7"))
+        ' A till whose regional setting writes a decimal comma.
+        Dim szComma As String = m_objBills.Open(objTill2, 11).szFileName
+        UnderCulture("de-DE", Sub() Assert.Equal(eOK, objTill2.SubTrackFinalized(szComma, False, 5.5D, "EFT11", True, eTable, 11, 1).m_eErrorCode))
+        Assert.Equal(5.5D, EFTFinalValue("EFT11"))
         Dim szDeleted As String = m_objBills.Open(objTill2, 8).szFileName
         Assert.Equal(eOK, objTill3.DeleteTrackFromMaster(szDeleted).m_eErrorCode)
         Assert.Equal({-1L, -1L, -1L}, {OnEcr(szByName), OnEcr(szSub), OnEcr(szDeleted)})

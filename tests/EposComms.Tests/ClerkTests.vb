@@ -65,6 +65,9 @@ Public Class ClerkTests
                        Assert.Equal(2, collList.Count)
                        Assert.Equal({lFirstID, 3L}, {collList(1).m_lID, collList(1).m_lJobNo})
                        Assert.Equal({lOpenID, dtClose.Ticks}, {collList(2).m_lID, collList(2).m_dtLogoff.Ticks})
+
+                       ' A till whose regional setting writes a decimal comma.
+                       UnderCulture("de-DE", Sub() Assert.True(objClient.TaLogonLogoff(8, cTCPClient2.eTALogonType.Auto, 1.5, 3, dtStart).m_bLoggedOn))
                    End Sub)
     End Sub
 

@@ -37,6 +37,7 @@ Public Class FileTests
             Assert.Equal(New Object() {"a.txt"}, objClient.ListFiles("Sub", "*.txt").ToArray())
             Assert.True(objClient.GetFile("a.txt", "New", szLocal & "b.txt"))
             Assert.Equal("second", File.ReadAllText(szLocal & "b.txt"))
+            Assert.False(New cTCPClient2(szLocal, Till(2)).GetFile("a.txt", "New", szLocal & "c.txt"))
             Assert.True(objClient.DeleteFile("a.txt", Nothing, "Sub"))
             Assert.False(File.Exists(Path.Combine(szApp, "Sub", "a.txt")))
         Finally
@@ -144,6 +145,18 @@ Public Class FileTests
             Assert.False(File.Exists(szLocal & "Images/Keyboard/stale.png"))
             Assert.True(objClient.DeleteALLImages(cImages.eImageType.KeyboardImage))
             Assert.Empty(Directory.GetFiles(szApp & "Images/Keyboard"))
+
+            ' The last file of a folder, which the master cannot write, is reported after others went.
+            For Each szFolder As String In {"Images/Keyboard", "BioTemplates"}
+                Dim szLast As String = Path.Combine(szApp & szFolder, Path.GetFileName(Directory.GetFiles(szLocal & szFolder).Last()))
+                File.Delete(szLast)
+                Directory.CreateDirectory(szLast)
+            Next
+            Dim objLabel As New Label
+            Assert.False(objClient.SendImages(cImages.eImageType.KeyboardImage, objLabel, Till(1)))
+            Assert.StartsWith("Failed To Send ", objLabel.Text)
+            Assert.False(objClient.SendBiometricTemplates(objLabel, Till(1)))
+            Assert.StartsWith("Failed To Send ", objLabel.Text)
 
             objClient.Disconnect()
             Assert.True(WaitFor(Function()

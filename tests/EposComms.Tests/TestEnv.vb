@@ -78,4 +78,17 @@ Public Module TestEnv
         Return True
     End Function
 
+    ''' <summary>Runs objJob with every thread under the regional setting szCulture, as a till set so runs.</summary>
+    Public Sub UnderCulture(szCulture As String, objJob As Action)
+        Dim objOld As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Globalization.CultureInfo.DefaultThreadCurrentCulture = New Globalization.CultureInfo(szCulture)
+        Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.DefaultThreadCurrentCulture
+        Try
+            objJob()
+        Finally
+            Globalization.CultureInfo.DefaultThreadCurrentCulture = Nothing
+            Threading.Thread.CurrentThread.CurrentCulture = objOld
+        End Try
+    End Sub
+
 End Module
