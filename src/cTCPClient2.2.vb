@@ -122,6 +122,7 @@ Partial Public Class cTCPClient2
         If objInfoBuffer.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
             If Not objInfoBuffer.DataArray Is Nothing Then
                 Dim lResult As Long = objInfoBuffer.GetDataArrayValue(0)
+                If lResult <> 1 Then objrec.m_bError = True
             End If
         Else
             objrec.m_bError = True

@@ -38,7 +38,7 @@ Partial Public Class cTCPClient2
                                     objChangeResult.m_szError = String.Empty    'Ok, Nothing Went Wrong, There Was No Error
                                 Else
                                     objChangeResult.m_bError = True
-                                    objChangeResult.m_szError = objBufferFirstReply(1)
+                                    objChangeResult.m_szError = objBufferFinalReply(1)
                                 End If
                             Else
                                 objChangeResult.m_bError = True

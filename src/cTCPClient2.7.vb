@@ -610,7 +610,7 @@ Partial Public Class cTCPClient2
             'timeout?
             If m_objClientSocket.Available < 1 Then
                 'timeout....
-                objResult.Status = cTCPDataBuffer2.enumStatusTypes.TIMEOUT
+                If objResult.Status <> cTCPDataBuffer2.enumStatusTypes.NOTCONNECTED Then objResult.Status = cTCPDataBuffer2.enumStatusTypes.TIMEOUT
                 Exit While
             End If
 

@@ -334,6 +334,7 @@ Partial Public Class cTCPClient2
         Dim szNoString As String = String.Empty
 
         For Each char1 In szString
+            bOK = False
             Select Case char1
                 Case CChar("0")
                     bOK = True
