@@ -8,6 +8,9 @@ Public Class cSimpleTCPClient
 
     Private m_bListening As Boolean
 
+    ' Bytes read past the end marker of the last packet; Receive hands them out before the socket's.
+    Friend m_arrUnread() As Byte
+
     Public Event OnSendData(ByVal sender As Object, ByVal e As cSimpleTCPServer.TCPServerEventArgs)
 
     Public Event OnRecieveData(ByVal sender As Object, ByVal e As cSimpleTCPServer.TCPServerEventArgs)
@@ -334,6 +337,9 @@ Public Class cSimpleTCPClient
 
         Private m_arrBytes() As Byte
 
+        ' The bytes after the end marker, which belong to the next packet.
+        Friend m_arrRest() As Byte
+
         Public Sub AddData(ByVal arrBytes() As Byte, ByVal lBytesToAdd As Integer)
             AddToArray(arrBytes, m_arrBytes, lBytesToAdd)
         End Sub
@@ -352,8 +358,8 @@ Public Class cSimpleTCPClient
 
                     'NOTE: Start / End markers of 0 denote NO MARKER
                     If m_iStartMarker > 0 Then
-                        ' Marker positions are kept between calls. -1 means not yet found. Each
-                        ' search starts again from index 0 of the whole accumulated buffer.
+                        ' Marker positions are kept between calls. -1 means not yet found. The
+                        ' start search runs from index 0 of the whole accumulated buffer.
                         If m_iStartMarkerPos = -1 Then
                             For i As Integer = 0 To m_arrBytes.Length - 1
                                 If m_arrBytes(i) = m_iStartMarker Then
@@ -363,13 +369,15 @@ Public Class cSimpleTCPClient
                             Next
                         End If
                     Else
-                        'No start marker - consider found at pos 0
-                        m_iStartMarkerPos = 0
+                        'No start marker - the packet starts at pos 0
+                        m_iStartMarkerPos = -1
                     End If
 
                     If m_iEndMarker > 0 Then
-                        If m_iEndMarkerPos = -1 Then
-                            For i As Integer = 0 To m_arrBytes.Length - 1
+                        ' The end marker is searched for only once the start marker is found, and
+                        ' only past it, so bytes before the start marker never make a packet.
+                        If m_iEndMarkerPos = -1 AndAlso (m_iStartMarker = 0 OrElse m_iStartMarkerPos <> -1) Then
+                            For i As Integer = m_iStartMarkerPos + 1 To m_arrBytes.Length - 1
                                 If m_arrBytes(i) = Me.m_iEndMarker Then
                                     m_iEndMarkerPos = i
                                     Exit For
@@ -383,9 +391,8 @@ Public Class cSimpleTCPClient
 
                     'If we have found an end marker
                     If m_iEndMarker > 0 Then
-                        ' An end marker at index 0 is not treated as a complete packet, so the
-                        ' loop keeps reading.
-                        If m_iEndMarkerPos > 0 Then
+                        ' An end marker at index 0 completes an empty packet.
+                        If m_iEndMarkerPos >= 0 Then
 
                             'If we have been told to use a start marker
                             'Then m_iStartMarkerPos must be > 0
@@ -411,6 +418,7 @@ Public Class cSimpleTCPClient
 
                             m_szData = ConvertByteArrayToString(arrSub)
                             _szRawData = ConvertByteArrayToString(m_arrBytes)
+                            m_arrRest = BytesAfter(m_arrBytes, m_iEndMarkerPos)
                             Return True
                         End If
 
@@ -544,6 +552,7 @@ Public Class cSimpleTCPClient
                 lTotalBytes += iBytesRcv
                 rPacketResult.AddData(arrBuffer, iBytesRcv)
                 If rPacketResult.PacketComplete Then
+                    m_arrUnread = rPacketResult.m_arrRest
                     Exit Do
                 End If
             End If
@@ -566,7 +575,7 @@ Public Class cSimpleTCPClient
                         ' nothing available means the peer closed, so this returns False. Readable
                         ' with data, or not readable, counts as still connected.
                         Dim b As Boolean = m_objTCPClient.Client.Poll(1000, SelectMode.SelectRead)
-                        bErrorOnly = (m_objTCPClient.Client.Available = 0)
+                        bErrorOnly = (Me.Available = 0)
                         If b Then
                             If bErrorOnly = True Then
                                 bErrorOrDataAvailable = False
@@ -708,6 +717,15 @@ Public Class cSimpleTCPClient
         Dim szData As String
         Dim BytesRcv As Integer
 
+        If m_arrUnread IsNot Nothing Then
+            ' Bytes left past the last packet's end marker come first; their event was raised
+            ' when they were read.
+            BytesRcv = Math.Min(m_arrUnread.Length, bytes.Length)
+            Array.Copy(m_arrUnread, bytes, BytesRcv)
+            m_arrUnread = BytesAfter(m_arrUnread, BytesRcv - 1)
+            Return BytesRcv
+        End If
+
         Try
             ' Reads at most bytes.Length bytes. A missing socket or a socket error returns -1, and
             ' a closed peer returns 0. Neither raises an event.
@@ -716,7 +734,8 @@ Public Class cSimpleTCPClient
             BytesRcv = -1
         End Try
 
-        If BytesRcv > 0 Then
+        ' While listening, DoWork raises OnRecieveData once per packet instead.
+        If BytesRcv > 0 AndAlso Not m_bListening Then
             szData = Encoding.Default.GetString(bytes, 0, BytesRcv)
             ' The event gets the whole buffer array. Only its first BytesRcv bytes come from this
             ' read.
@@ -739,6 +758,7 @@ Public Class cSimpleTCPClient
                     End Try
                 End If
             End If
+            If m_arrUnread IsNot Nothing Then iAvailable += m_arrUnread.Length
             Return iAvailable
         End Get
     End Property
@@ -747,6 +767,7 @@ Public Class cSimpleTCPClient
         Dim ex As Exception
         ' Cleared before closing so the DoWork loop does not start another read.
         m_bListening = False
+        m_arrUnread = Nothing
 
         If m_objTCPClient IsNot Nothing Then
             Try
@@ -770,6 +791,17 @@ Public Class cSimpleTCPClient
     End Sub
 
     Private m_objDoWorkThread As Threading.Thread = Nothing
+
+    ''' <summary>
+    ''' The bytes after index iPos, or Nothing when there are none: what one packet leaves for the
+    ''' next.
+    ''' </summary>
+    Friend Shared Function BytesAfter(ByVal arrBytes() As Byte, ByVal iPos As Integer) As Byte()
+        If iPos >= arrBytes.Length - 1 Then Return Nothing
+        Dim arrRest(arrBytes.Length - iPos - 2) As Byte
+        Array.Copy(arrBytes, iPos + 1, arrRest, 0, arrRest.Length)
+        Return arrRest
+    End Function
 
     ''' <summary>
     ''' Only packets read without error raise OnRecieveData, with thread id 0 and the framed text.

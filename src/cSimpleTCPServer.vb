@@ -18,8 +18,12 @@ Public Class cSimpleTCPServer
 		m_bLoopUntilDisconnect = bLoopUntilDisconnect
 		m_bEndMarker = bEndMarker
 		m_bStartMarker = bStartMarker
-		' The listener is built only on the first call; later calls reuse it, so it stays bound to
-		' the port it was first created with.
+		' The listener is built on the first call and again when the port changes; the old one is
+		' stopped first.
+		If Not m_Listener Is Nothing AndAlso CType(m_Listener.LocalEndpoint, System.Net.IPEndPoint).Port <> m_iPort Then
+			Call StopServer()
+			m_Listener = Nothing
+		End If
 		If m_Listener Is Nothing Then
 			Try
 				m_Listener = New System.Net.Sockets.TcpListener(System.Net.IPAddress.Any, m_iPort)
@@ -158,6 +162,11 @@ Public Class cSimpleTCPServer
 				' Polls every 50 ms; there is no timeout.
 				System.Threading.Thread.Sleep(50)
 			Loop
+		End If
+		If Not m_ListenThread Is Nothing Then
+			' The listen thread ends here, so a restart cannot find it still looping.
+			m_ListenThread.Join()
+			m_ListenThread = Nothing
 		End If
 		m_bRunning = False
 		RaiseEvent Status(Me, New TCPServerEventArgs(System.Threading.Thread.CurrentThread.ManagedThreadId, String.Empty, "Server Stopped", False, Nothing))

@@ -233,6 +233,7 @@ Public Class cSimpleTCPSession
                 GetClientPacket.AddData(btIn, lBytes)
 
                 If (GetClientPacket.PacketComplete = True) Then
+                    m_objClient.m_arrUnread = GetClientPacket.m_arrRest
                     Exit Do
                 End If
             End If
@@ -248,6 +249,7 @@ Public Class cSimpleTCPSession
 
         Private m_szData As String
         Public m_arrBytes() As Byte
+        Friend m_arrRest() As Byte  ' the bytes after the end marker, which belong to the next packet
         Public m_dValue As Double
         Public m_eTransType As eTransType
         Public m_bPromptForCashBack As Boolean
@@ -436,7 +438,8 @@ Public Class cSimpleTCPSession
                     End If
 
                     If (m_iEndMarker > 0) Then
-                        If (m_iEndMarkerPos = -1) Then
+                        ' A start marker must be found first; the end marker is searched for past it.
+                        If (m_iEndMarkerPos = -1) AndAlso (m_iStartMarker = 0 OrElse m_iStartMarkerPos <> -1) Then
                             For i = m_iStartMarkerPos + 1 To m_arrBytes.Length - 1
                                 If (m_arrBytes(i) = m_iEndMarker) Then
                                     m_iEndMarkerPos = i
@@ -450,7 +453,7 @@ Public Class cSimpleTCPSession
 
                     If (m_iEndMarker > 0) Then
                         'Getting EOF to complete the packet
-                        If (m_iEndMarkerPos <= 0) Then
+                        If (m_iEndMarkerPos < 0) Then
                             Return False
                         Else
                             'We have an EndOfpacket marker
@@ -458,10 +461,13 @@ Public Class cSimpleTCPSession
                             Dim arrBytes(lPacketLen) As Byte
                             System.Array.Copy(m_arrBytes, m_iStartMarkerPos + 1, arrBytes, 0, lPacketLen + 1)
                             m_szData = ConvertByteArrayToString(arrBytes)
+                            m_arrRest = cSimpleTCPClient.BytesAfter(m_arrBytes, m_iEndMarkerPos)
                             Return True
                         End If
                     Else
+                        'No end marker: whatever has arrived is the packet
                         m_szData = ConvertByteArrayToString(m_arrBytes)
+                        Return True
                     End If
                 End If
                 PacketComplete = False
