@@ -72,7 +72,7 @@ Public Class cTCPTimeoutConnect
     m_iTimeoutSeconds = iTimeoutSeconds
     m_bConnected = False
     m_objWaitHandle = New AutoResetEvent(False)
-    m_szError = String.Empty
+    If m_szError Is Nothing Then m_szError = String.Empty
 
     ' Out-of-range timeouts fall back to fixed values: 0 gives 3 seconds, and 250 gives 5 seconds
     ' rather than 200.

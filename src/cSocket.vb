@@ -18,6 +18,8 @@ Public Class cSocket
     Private m_szHostName As String = String.Empty
     Private m_objNetworkStream As NetworkStream = Nothing
     Private m_szLastError As String
+    ' Bytes read past the end marker of the last message; ReadBytes hands them out before the socket's.
+    Private m_arrUnread As Byte() = Nothing
     Public Enum eSSL
         eNONE = 0
         eSSL1 = 1
@@ -183,7 +185,11 @@ Public Class cSocket
 
     Public Function ReadBytes(ByRef arrRecieveByteBuffer As Byte()) As Integer
         Dim iBytesRead As Integer = 0
-        If Not Me.m_objSocket Is Nothing Then
+        If Not Me.m_arrUnread Is Nothing Then
+            iBytesRead = Math.Min(Me.m_arrUnread.Length, arrRecieveByteBuffer.Length)
+            Array.Copy(Me.m_arrUnread, arrRecieveByteBuffer, iBytesRead)
+            Me.m_arrUnread = cSimpleTCPClient.BytesAfter(Me.m_arrUnread, iBytesRead - 1)
+        ElseIf Not Me.m_objSocket Is Nothing Then
             If Me.UseSSLVersion = eSSL.eNONE Then
                 Try
                     iBytesRead = Me.m_objSocket.Receive(arrRecieveByteBuffer, 0, arrRecieveByteBuffer.Length, SocketFlags.None)
@@ -285,6 +291,8 @@ Public Class cSocket
                         End If
                         If iEndMkr <> -1 Then
                             result.m_szData = System.Text.Encoding.Default.GetString(result.m_arrBytes, 0, iEndMkr)
+                            Me.m_arrUnread = cSimpleTCPClient.BytesAfter(result.m_arrBytes, iEndMkr)
+                            ReDim Preserve result.m_arrBytes(iEndMkr)
                             result.m_bPacketComplete = True
                         Else
                             result.m_szData = System.Text.Encoding.Default.GetString(result.m_arrBytes, 0, result.m_arrBytes.Length)
@@ -363,6 +371,8 @@ Public Class cSocket
                         End If
                         If iEndMkr <> -1 Then
                             result.m_szData = System.Text.Encoding.Default.GetString(result.m_arrBytes, 0, iEndMkr)
+                            Me.m_arrUnread = cSimpleTCPClient.BytesAfter(result.m_arrBytes, iEndMkr)
+                            ReDim Preserve result.m_arrBytes(iEndMkr)
                             result.m_bPacketComplete = True
                         Else
                             result.m_szData = System.Text.Encoding.Default.GetString(result.m_arrBytes, 0, result.m_arrBytes.Length)
@@ -454,6 +464,8 @@ Public Class cSocket
                 End If
                 If iEndMkr <> -1 Then
                     result.m_szData = System.Text.Encoding.Default.GetString(result.m_arrBytes, 0, iEndMkr)
+                    Me.m_arrUnread = cSimpleTCPClient.BytesAfter(result.m_arrBytes, iEndMkr)
+                    ReDim Preserve result.m_arrBytes(iEndMkr)
                     result.m_bPacketComplete = True
                 Else
                     result.m_szData = System.Text.Encoding.Default.GetString(result.m_arrBytes, 0, result.m_arrBytes.Length)
@@ -695,7 +707,7 @@ Public Class cSocket
                             iDotCnt += 1
                         End If
                     Next
-                    If iDotCnt <> 3 Then bTestForHostName = True
+                    If iDotCnt <> 3 OrElse Not System.Net.IPAddress.TryParse(szIPorHost, Nothing) Then bTestForHostName = True
                 Else
                     bTestForHostName = True
                 End If
@@ -768,6 +780,7 @@ Public Class cSocket
                     iTot = 0
                 End Try
             End If
+            If Not Me.m_arrUnread Is Nothing Then iTot += Me.m_arrUnread.Length
             Return iTot
         End Get
     End Property
@@ -789,7 +802,7 @@ Public Class cSocket
             SyncLock Me
                 If Not Me.m_objSocket Is Nothing Then
                     Dim bSelectRead = Me.m_objSocket.Poll(1000, Net.Sockets.SelectMode.SelectRead)
-                    Dim bSAvailableZero = (Me.m_objSocket.Available = 0)
+                    Dim bSAvailableZero = (Me.Available = 0)
                     If bSelectRead AndAlso bSAvailableZero = True Then
                         bRet = False
                     Else
@@ -822,6 +835,7 @@ Public Class cSocket
         End Get
     End Property
     Public Sub Close()
+        Me.m_arrUnread = Nothing
         If Not Me.m_objNetworkStream Is Nothing Then
             Try
                 Me.m_objNetworkStream.Close()
