@@ -397,6 +397,8 @@ Public Class cHTTPListener
               objReturn.m_szError = "Failed To Start Listener Thread: " & ex.Message
             End Try
           End If
+          ' a failed start leaves no listener behind, so a later start can try again
+          If objReturn.m_bError = True Then StopServer()
         Else
           objReturn.m_bError = True
           objReturn.m_szError = "Invalid Port"
@@ -658,12 +660,16 @@ Public Class cHTTPListener
       End Get
     End Property
 
-    Private m_objContext As HttpListenerContext
+    ' each worker thread holds its own request, so the next request from the same client cannot
+    ' replace the context of a thread that is still finishing
+    <ThreadStatic> Private Shared m_objContext As HttpListenerContext
     Private m_objThread As Thread
     Public Sub Process(ByVal objContext As HttpListenerContext)
       m_dtLastComms = DateTime.Now
-      m_objContext = objContext
-      m_objThread = New Thread(AddressOf DoWork)
+      m_objThread = New Thread(Sub()
+                                 m_objContext = objContext
+                                 DoWork()
+                               End Sub)
       m_objThread.Name = "HttpListener.Worker"
       m_objThread.Start()
     End Sub
@@ -731,7 +737,7 @@ Public Class cHTTPListener
         Catch ex As Exception
         End Try
         Dim arrBody As Byte() = objBody.ToArray
-        szText1 = System.Text.Encoding.Default.GetString(arrBody, 0, arrBody.Length)
+        szText1 = System.Text.Encoding.UTF8.GetString(arrBody, 0, arrBody.Length)
         objBody.Dispose()
       End If
       If szMethod = "OPTIONS" Then
