@@ -98,6 +98,7 @@ Public Class SocketTests
         Dim objServer As New cSimpleTCPServer
         AddHandler objServer.OnPacketsRecieved, Sub(sender, e) arrSeen.Add(e.Message)
         AddHandler objServer.OnDisconnect, Sub(sender, e) Interlocked.Increment(iDisconnects)
+        Assert.True(objServer.StartServer(FreePort(), NewAppFolder()))
         Assert.True(objServer.StartServer(iPort, NewAppFolder()))
         Try
             Dim objClient As New cSimpleTCPClient
@@ -122,24 +123,28 @@ Public Class SocketTests
         Dim objServer As New cSimpleTCPServer
         AddHandler objServer.OnPacketsRecieved, Sub(sender, e)
                                                     arrSeen.Add(e.Message)
-                                                    e.ReplyData = "ECHO " & e.Message
+                                                    e.ReplyData = "ECHO " & e.Message & vbLf & vbLf & Chr(2) & "OK"
                                                 End Sub
         AddHandler objServer.OnDisconnect, Sub(sender, e) Interlocked.Increment(iDisconnects)
         Assert.True(objServer.StartServer(iPort, NewAppFolder(), True, 3, 2))
         Dim objClient As New cSimpleTCPClient
         Try
             AddHandler objClient.OnRecieveData, Sub(sender, e)
-                                                    If e.ThreadID = 0 Then SyncLock arrHeard : arrHeard.Add(e.Message) : End SyncLock
+                                                    SyncLock arrHeard : arrHeard.Add(e.Message) : End SyncLock
                                                 End Sub
             Assert.False(objClient.Connect("127.0.0.1", iPort).m_bError)
-            Assert.True(objClient.StartListening())
-            For Each szPacket As String In {"ONE", "TWO"}
-                objClient.Send("x" & Chr(2) & szPacket & Chr(3))
-                Assert.True(WaitFor(Function() arrHeard.Contains("ECHO " & szPacket), 5))
+            objClient.Send("x" & Chr(2) & "ONE" & Chr(3))
+            For Each szLine As String In {"ECHO ONE", "", Chr(2) & "OK"}
+                Assert.Equal(szLine, objClient.GetPacket(5, 0, 0).Data)
             Next
+            objClient.StartMarker = 2
+            Assert.True(objClient.StartListening())
+            objClient.Send(Chr(2) & "TWO" & Chr(3) & Chr(2) & "THREE" & Chr(3) & "junk" & Chr(3))
+            Assert.True(WaitFor(Function() arrHeard.Count = 3, 5))
             objClient.Send(Chr(2) & "DISCONNECT" & Chr(3))
             Assert.True(WaitFor(Function() iDisconnects = 1, 5))
-            Assert.Equal({"ONE", "TWO"}, arrSeen.ToArray())
+            Assert.Equal({"ONE", "TWO", "THREE"}, arrSeen.ToArray())
+            Assert.Equal({"Recv: ECHO ONE" & vbLf & vbLf & Chr(2) & "OK" & vbLf, "OK", "OK"}, arrHeard.ToArray())
         Finally
             objClient.Close()
             objServer.StopServer()
@@ -176,7 +181,7 @@ Public Class SocketTests
     <InlineData(False)>
     <InlineData(True)>
     Public Sub SocketReadsFieldsAndMarkersTimesOutAndSeesTheClose(bTls As Boolean)
-        Dim iPort As Integer = Serve({"OK" & Chr(4) & "7" & vbLf, Chr(2) & "A" & Chr(4) & "B" & vbLf, ""}, If(bTls, TestCertificate(), Nothing))
+        Dim iPort As Integer = Serve({"OK" & Chr(4) & "7" & vbLf, Chr(2) & "A" & Chr(4) & "B" & vbLf, "X" & vbLf & "Y" & vbLf & "Z" & vbLf, ""}, If(bTls, TestCertificate(), Nothing))
         Dim objSocket As New cSocket With {.TimeOutSeconds = 2, .IgnoreSSLErrors = True, .UseSSLVersion = If(bTls, cSocket.eSSL.eSSL12, cSocket.eSSL.eNONE)}
         Assert.True(objSocket.Connect("127.0.0.1", iPort), objSocket.GetLastError)
         Try
@@ -188,6 +193,8 @@ Public Class SocketTests
             objSocket.Send(Encoding.Default.GetBytes("TWO" & vbLf))
             objResult = objSocket.Read2(2, 10, Chr(4), 2)
             Assert.Equal({"A", "B"}, objResult.m_arrDataBits)
+            objSocket.Send("THREE" & vbLf)
+            Assert.Equal({"X", "Y", "Z"}, {objSocket.Read(2, 10, "").DataString, objSocket.Read(2, 10, "", 0).DataString, objSocket.Read2(2, 10, "", 0).DataString})
             Assert.Equal(cSocket.eErrorCodes.eTimeOut, objSocket.Read(1, 10, "").m_eErrorCode)
             Assert.Equal(cSocket.eErrorCodes.eTimeOut, objSocket.Read2(1, 10, "", 0).m_eErrorCode)
             objSocket.Send("BYE" & vbLf)
