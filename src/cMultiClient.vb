@@ -124,7 +124,7 @@ Public Class cMultiClient
             szLocalIP = szLocalIP & arrLocal(2) & "."
             Exit For
           Else
-            szBestMatch = arrLocal(0) & "." & arrLocal(1) & "." & arrLocal(2) & "."
+            szBestMatch = szLocalIP
           End If
         Else
           szLocalIP = ""
@@ -136,8 +136,7 @@ Public Class cMultiClient
       End If
 
 
-      ' Without a matching prefix the last local IPv4 subnet is scanned; with no local IPv4 address
-      ' the run ends in error, but AllComplete is still raised.
+      ' Without a matching prefix the run ends in error, but AllComplete is still raised.
       If szLocalIP.Length > 0 Then
         ' Hosts .1 to .254, so the network and broadcast addresses are left out and the till's own
         ' address is included.
