@@ -113,8 +113,9 @@ Public Class cUDPSession
 		ReDim arrToSend(0 To iTotalLength - 1)
 		arrToSend(0) = CByte(eCurrentJob)
 		If Not m_objThisEcr Is Nothing Then
-			arrToSend(1) = CByte(m_objThisEcr.EcrNo)
-			arrToSend(2) = CByte(m_objThisEcr.VLan)
+			' Numbers above 255 go as 255, as cUDPSender.CreateSendBuff sends them.
+			arrToSend(1) = CByte(Math.Min(m_objThisEcr.EcrNo, ENDMARKER))
+			arrToSend(2) = CByte(Math.Min(m_objThisEcr.VLan, ENDMARKER))
 		End If
 		Array.Copy(arrBytesLen, 0, arrToSend, lenHeaderData, arrBytesLen.Length)
 		Array.Copy(arrData, 0, arrToSend, lenBytesLen + lenHeaderData, lenJustData)

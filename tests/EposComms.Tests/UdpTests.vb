@@ -193,8 +193,13 @@ Public Class UdpTests
             Assert.True(objBare.SendReply(J.eLocalRecache, "OK"))
             objBare.Close()
             Dim objReply As cUDPDataBuffer2 = objRecache.GetReply(2)
-            objRecache.CloseSocket()
             Assert.Equal({"OK", "0"}, {objReply.DataString, CStr(objReply.FromEcr)})
+            ' A till numbered above 255 answers as 255.
+            Dim objHigh As New cUDPSession(szApp, New IPEndPoint(IPAddress.Loopback, 12000), Rec(300))
+            Assert.True(objHigh.SendReply(J.eLocalRecache, "OK"))
+            objHigh.Close()
+            Assert.Equal(255, CInt(objRecache.GetReply(2).FromEcr))
+            objRecache.CloseSocket()
         Finally
             objTill2.StopServer()
         End Try
