@@ -440,7 +440,7 @@ Partial Public Class cTCPSession
     Dim lBytesToRead As Long = 60000
     Dim arBuff(0 To CInt(lBytesToRead)) As Byte
     Dim lRead As Long
-    Dim lThisRead As Long = 0
+    Dim lTotalSent As Long = 0
     Dim szFileName As String = String.Empty
 
     Try
@@ -487,24 +487,24 @@ Partial Public Class cTCPSession
             If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "Sending File Exception: Failed To Send All Bytes Sent = " & CStr(lThisWrite)))
             Exit Do
           Else
-            lThisRead += (lRead)
-            If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "Sent " & CStr(lThisRead) & " Of " & CStr(lTotalLength)))
+            lTotalSent += (lRead)
+            If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "Sent " & CStr(lTotalSent) & " Of " & CStr(lTotalLength)))
           End If
 
         Loop
 
         ' Success means at least the length measured at the start was sent. A short send or a read
         ' error leaves the total short.
-        If lThisRead < lTotalLength Then
+        If lTotalSent < lTotalLength Then
           bReturnValue = False
         Else
           bReturnValue = True
         End If
 
         If bReturnValue = True Then
-          If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "Sent File: " & szFileName & " Length: " & CStr(lThisRead) & " OK"))
+          If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "Sent File: " & szFileName & " Length: " & CStr(lTotalSent) & " OK"))
         Else
-          If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "Sent File: " & szFileName & " Length: " & CStr(lThisRead) & " FAILED"))
+          If m_bWantStatusEvents Then RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "Sent File: " & szFileName & " Length: " & CStr(lTotalSent) & " FAILED"))
         End If
       End If
 
@@ -656,7 +656,7 @@ Partial Public Class cTCPSession
   End Sub
   Private Function CopyProgUpdate(ByVal szAppPath As String, ByRef szError As String, ByVal arrFiles() As String) As String
     Dim bFailed As Boolean = False
-    Dim Prog_Update_File As String = String.Empty
+    Dim szProgUpdateFile As String = String.Empty
     Dim szNewLocation As String = String.Empty
     Dim szFile As String
     Dim szCopyFrom As String = szAppPath & "ProgUpdateFiles" & IO.Path.DirectorySeparatorChar
@@ -716,14 +716,14 @@ Partial Public Class cTCPSession
 
     If bFailed = False Then
       If szNewLocation.Length > 0 Then
-        Prog_Update_File = szNewLocation
+        szProgUpdateFile = szNewLocation
       Else
         ' If no update file was in the list, a PROGUPDATE.EXE already in the application folder,
         ' in any case, is used.
-        Prog_Update_File = Array.Find(Directory.GetFiles(szAppPath), Function(szName) System.IO.Path.GetFileName(szName).ToUpper = "PROGUPDATE.EXE")
+        szProgUpdateFile = Array.Find(Directory.GetFiles(szAppPath), Function(szName) System.IO.Path.GetFileName(szName).ToUpper = "PROGUPDATE.EXE")
       End If
-      If File.Exists(Prog_Update_File) Then
-        Return Prog_Update_File
+      If File.Exists(szProgUpdateFile) Then
+        Return szProgUpdateFile
       End If
     End If
 

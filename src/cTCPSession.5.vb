@@ -40,7 +40,7 @@ Partial Public Class cTCPSession
         Dim bNoTrackHere As Boolean = False
         Dim bEscOnNoBill As Boolean
         Dim bIgnoreClerkNextPickup As Boolean
-        Dim lThisEcr As Integer
+        Dim iLocation As Integer
         Dim bPrevious As Boolean
         Dim lCurrentOffset As Long
         Dim eTrackType As EposDatabase.cTransaction.eTrackType
@@ -61,22 +61,22 @@ Partial Public Class cTCPSession
         Dim bNewTrack As Boolean = False
         Dim szError As String = String.Empty
         Dim szPrevTransGUID As String = String.Empty
-        Dim lManageQueueCourseNumber As Long
+        Dim lMaxBillNo As Long
         Dim lNextPickupClerk As Long
         Dim lSize As Long
 
         ' Split Packet Into Fields
         Dim szParams() As String = DataBuffer.JobData.Split(ChrW(&H1F))
         ' Fields are split on the unit separator (0x1F). Fifteen are required. Fields 16 and 17
-        ' are optional and fall back to an empty previous bill GUID and a course number of 0.
+        ' are optional and fall back to an empty previous bill GUID and a maximum bill number of 0.
         If szParams.Length < 15 Then
             szError = "Invalid Packet Length (" & CStr(szParams.Length) & ")"
             bContinueOnError = True
         Else
 
-            ' lThisEcr
+            ' iLocation
             Try
-                lThisEcr = CInt(szParams(0))
+                iLocation = CInt(szParams(0))
             Catch ex As Exception
                 ' Every failing field overwrites szError, so only the last failure in field order
                 ' is reported.
@@ -206,11 +206,11 @@ Partial Public Class cTCPSession
                 szPrevTransGUID = String.Empty
             End Try
 
-            ' Manage Queue Number
+            ' Maximum Bill Number
             Try
-                lManageQueueCourseNumber = CLng(szParams(16))
+                lMaxBillNo = CLng(szParams(16))
             Catch ex As Exception
-                lManageQueueCourseNumber = 0
+                lMaxBillNo = 0
             End Try
 
         End If
@@ -238,7 +238,7 @@ Partial Public Class cTCPSession
 
                                     ' If Float In Only Check Clerk Is Logged On For That Location/Terminal
                                     If bFloatInOnly Then
-                                        If oTerminalStatus.Location = lThisEcr Then
+                                        If oTerminalStatus.Location = iLocation Then
                                             lReplyTrackInUseECR = oTerminalStatus.Ecr                   ' Ecr
                                             szError = "Clerk Logged on at Terminal: " & lReplyTrackInUseECR
                                             Exit For
@@ -300,7 +300,7 @@ Partial Public Class cTCPSession
                 szTrackDescription = "Track " & lCurrentOffset
         End Select
         If m_bWantStatusEvents Then
-            RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "OpenTrackProc Location: " & lThisEcr & " TrackType: " & CInt(eTrackType) & " CurrentOffset: " & lCurrentOffset & " BillNo: " & lBillNo & " SuspendedSale: " & bPrevious & " Training: " & bTraining & " FloatInLocationOnly: " & bFloatInOnly))
+            RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "OpenTrackProc Location: " & iLocation & " TrackType: " & CInt(eTrackType) & " CurrentOffset: " & lCurrentOffset & " BillNo: " & lBillNo & " SuspendedSale: " & bPrevious & " Training: " & bTraining & " FloatInLocationOnly: " & bFloatInOnly))
         End If
 
         ' Claim this lock from the find until OnEcr is written, so two tills cannot both pass the
@@ -308,7 +308,7 @@ Partial Public Class cTCPSession
         SyncLock m_TrackUpdateLock
             ' Try To Open Existing Track
             If lBillNo > -1 Then
-                Dim cFind As cTrackingMaster.cFindTrackResult = cDB.FindTrack(False, lThisEcr, eTrackType, lCurrentOffset, lBillNo, False, bPrevious, bTraining, bFloatInOnly, False)
+                Dim cFind As cTrackingMaster.cFindTrackResult = cDB.FindTrack(False, iLocation, eTrackType, lCurrentOffset, lBillNo, False, bPrevious, bTraining, bFloatInOnly, False)
                 If cFind.m_bFound Then
 
                     ' If We Want Status Events, Send Status Event
@@ -386,7 +386,7 @@ Partial Public Class cTCPSession
                     If bEscOnNoBill Then
 
                         ' Create New Track
-                        Dim cNewTrack As New EposDatabase.cTransaction(eTrackType, lCurrentOffset, lClerkNo, m_iEcrNo, bTraining, lThisEcr, False, 0)
+                        Dim cNewTrack As New EposDatabase.cTransaction(eTrackType, lCurrentOffset, lClerkNo, m_iEcrNo, bTraining, iLocation, False, 0)
                         ' m_szAppPath must end with a separator. The stored and replied file name is
                         ' the GUID alone, and the folder and ".Bin" are added again when the file is
                         ' opened, so both places must build the path the same way.
@@ -447,7 +447,7 @@ Partial Public Class cTCPSession
                 If lNextPickupClerk > 0 Then
                     ' Try To Find First Clerk Track To Pick Up For Her
                     ' Only Applies When Trying To Open Clarks Bill
-                    cFindResult = cDB.FindNextPickupForClerkTrack(False, lThisEcr, bPrevious, bTraining, bFloatInOnly, lNextPickupClerk)
+                    cFindResult = cDB.FindNextPickupForClerkTrack(False, iLocation, bPrevious, bTraining, bFloatInOnly, lNextPickupClerk)
 
                     ' If Found Send Event Here, Otherwise We Looked For It Then Changed Mind And Ownt Look 
                     If cFindResult.m_bFound Then
@@ -465,7 +465,7 @@ Partial Public Class cTCPSession
                     ' The recordset is closed before it is reused for the next query.
                     cDB.Close()
                     'Run Search To Find Next Ready For Pickup Owned By A Clerk Which Logged Here (For Picking Up - Does Not Include Tables)
-                    cFindResult = cDB.FindTrack(False, lThisEcr, eTrackType, lCurrentOffset, -1, False, bPrevious, bTraining, bFloatInOnly, False)
+                    cFindResult = cDB.FindTrack(False, iLocation, eTrackType, lCurrentOffset, -1, False, bPrevious, bTraining, bFloatInOnly, False)
 
                     ' If We Want Status Events, Send Status Event
                     If cFindResult.m_bFound Then
@@ -567,7 +567,7 @@ Partial Public Class cTCPSession
                     If bEscOnNoBill Then
 
                         ' Create New Track
-                        Dim cNewTrack As New EposDatabase.cTransaction(eTrackType, lCurrentOffset, lClerkNo, m_iEcrNo, bTraining, lThisEcr, False, 0)
+                        Dim cNewTrack As New EposDatabase.cTransaction(eTrackType, lCurrentOffset, lClerkNo, m_iEcrNo, bTraining, iLocation, False, 0)
                         Dim szNewTrackFile As String = m_szAppPath & "TrackMaster" & IO.Path.DirectorySeparatorChar & cNewTrack.TransactionGUID & ".Bin"
 
                         ' New Track Flag
@@ -577,7 +577,7 @@ Partial Public Class cTCPSession
                         If bCreateIfMissing Then
                             ' A new bill number is used only when bCreateIfMissing is set. Otherwise
                             ' lBillNo stays at -1 and is stored as 0 below.
-                            cNewTrack.BillNo = NextOrderNo(cControl.ControlTypes.eBill, True, lManageQueueCourseNumber)
+                            cNewTrack.BillNo = NextOrderNo(cControl.ControlTypes.eBill, True, lMaxBillNo)
                             lBillNo = cNewTrack.BillNo
                         End If
 
@@ -647,7 +647,7 @@ Partial Public Class cTCPSession
                     cDB.Fields("ItemCount") = 0                                             ' Item Count
                     cDB.Fields("IsBackup") = False                                          ' Backup
                     cDB.Fields("LocalTrack") = False                                        ' Local Track
-                    cDB.Fields("Location") = lThisEcr
+                    cDB.Fields("Location") = iLocation
                     cDB.Fields("SaleSuspend") = bPrevious                                   ' Suspended Sale
                     cDB.Fields("Training") = bTraining                                      ' Training
                     cDB.Fields("Engineer") = False                                          ' Engineer Bill
@@ -695,14 +695,14 @@ Partial Public Class cTCPSession
                     ' This looks for a suspended bill belonging to the same clerk, with the
                     ' suspended argument forced to True. A match is sent to the till as the fourth
                     ' field of reply 2.
-                    If cDB.FindTrack(False, lThisEcr, eTrackType, lCurrentOffset, -1, False, True, bTraining, bFloatInOnly, True).m_bFound Then
+                    If cDB.FindTrack(False, iLocation, eTrackType, lCurrentOffset, -1, False, True, bTraining, bFloatInOnly, True).m_bFound Then
                         bCheckNewTrackForClerkSuspend = True
                     End If
                     cDB.Close()
                 End If
 
-                'store against this terminal (lThisEcr) - if you the full log on time you have been here,so not just pickups/sales 
-                SetClerkLock(lThisEcr, lCurrentOffset)
+                'store against this terminal (iLocation) - if you the full log on time you have been here,so not just pickups/sales 
+                SetClerkLock(iLocation, lCurrentOffset)
 
             End If
 

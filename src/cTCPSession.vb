@@ -165,7 +165,7 @@ Partial Public Class cTCPSession
         Dim KCounter As New cControl
         Dim objRealTracking As New cTrackingMaster
         Dim lNextNo As Long = 0
-        Dim lBackUpNextNo As Long = 0
+        Dim lCurr As Long = 0
         Dim eCounter As cControl.ControlTypes = 0
 
         Select Case eTrackType
@@ -195,16 +195,16 @@ Partial Public Class cTCPSession
                     Do While lNextNo = 0
 
                         'Get Next number from Table / Tab Sequence
-                        lBackUpNextNo = KCounter.NextNumber(eCounter)
+                        lCurr = KCounter.NextNumber(eCounter)
 
                         ' Only rows with IsBackup=0 count as clashes, so a number held only by a
                         ' backup row can be handed out again.
-                        If objRealTracking.Open("Select Offset From TrackingMaster Where TrackType=" & CInt(eTrackType) & " AND Offset=" & lBackUpNextNo & " AND IsBackup=0", True) Then
+                        If objRealTracking.Open("Select Offset From TrackingMaster Where TrackType=" & CInt(eTrackType) & " AND Offset=" & lCurr & " AND IsBackup=0", True) Then
                             If objRealTracking.EOF Then
-                                lNextNo = lBackUpNextNo
+                                lNextNo = lCurr
                             End If
                         Else
-                            lNextNo = lBackUpNextNo
+                            lNextNo = lCurr
                         End If
 
                         ' The recordset is closed each pass so it can be reopened for the next
