@@ -280,7 +280,7 @@ Partial Public Class cTCPSession
                 ' The result is reported only through the status event, and the caller gets
                 ' nothing back.
                 bRet = objComp.AddFinal(szEFTRef, dFinalValue)
-                CType(objComp, cRecordset).Close()
+                objComp.Close()
                 If m_bWantStatusEvents = True Then
                     RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, 0, cTCPServer2.IRCJobTypes.NoJobSpecified, m_szClientIP, "Out HandleEFTRefComplete" & " Ref: " & szEFTRef & " Val: " & dFinalValue & " Result: " & bRet))
                 End If

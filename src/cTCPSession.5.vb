@@ -790,7 +790,7 @@ Partial Public Class cTCPSession
             Dim cDB As New cTrackingMaster
 
             ' Update Database
-            If CType(cDB, EposDatabase.cRecordset).Execute("UPDATE TrackingMaster SET ONECR = 0 WHERE ONECR = " & m_iEcrNo & " AND TrackFileName='" & Replace(szTrackGUID, "'", "''") & "'", True) Then
+            If cDB.Execute("UPDATE TrackingMaster SET ONECR = 0 WHERE ONECR = " & m_iEcrNo & " AND TrackFileName='" & Replace(szTrackGUID, "'", "''") & "'", True) Then
 
                 ' If We Want Status Events, Send Status Event
                 If m_bWantStatusEvents Then
@@ -802,7 +802,7 @@ Partial Public Class cTCPSession
 
                 ' If We Want Status Events, Send Status Event
                 If m_bWantStatusEvents Then
-                    RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "OpenTrack Failed To Execute Track Unlock: " & CType(cDB, EposDatabase.cRecordset).GetLastError().Description))
+                    RaiseEvent Status(Me, New cTCPServer2.TCPServerEventArgs(m_lThreadID, m_iEcrNo, m_eCurrentJob, m_szClientIP, "OpenTrack Failed To Execute Track Unlock: " & cDB.GetLastError().Description))
                 End If
             End If
             cDB = Nothing
