@@ -563,7 +563,7 @@ Partial Public Class cTCPSession
             Case cTCPServer2.IRCJobTypes.CashDecRequired
                 SendCashDecRequired()
             Case cTCPServer2.IRCJobTypes.EndOfSessionMarker
-                SendReply(If(RecordEndOfSession(objBuffer.JobData.Split(ChrW(31))), "1", "0"))
+                SendReply(If(RecordEndOfSession(objBuffer.JobData.Split(ASCII.US)), "1", "0"))
             Case cTCPServer2.IRCJobTypes.HandheldWriteSales
                 WriteHandHeldSales(objBuffer.JobData.Split(ChrW(2)))
             Case cTCPServer2.IRCJobTypes.PendingSalesFilesCount

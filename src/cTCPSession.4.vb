@@ -567,7 +567,7 @@ Partial Public Class cTCPSession
     ' The data starts at offset 9, straight after the length header. A Nothing data array throws
     ' here; an empty one gives a 10-byte frame.
     System.Array.Copy(arrDataBuff, 0L, arrSendBuff, 1 + lHdrLength, lDataBuffLength)
-    arrSendBuff(CInt(lSendBuffLength - 1)) = 255
+    arrSendBuff(CInt(lSendBuffLength - 1)) = cTCPServer2.ENDMARKER
 
     Return arrSendBuff
 

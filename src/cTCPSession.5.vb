@@ -66,7 +66,7 @@ Partial Public Class cTCPSession
         Dim lSize As Long
 
         ' Split Packet Into Fields
-        Dim szParams() As String = DataBuffer.JobData.Split(ChrW(&H1F))
+        Dim szParams() As String = DataBuffer.JobData.Split(ASCII.US)
         ' Fields are split on the unit separator (0x1F). Fifteen are required. Fields 16 and 17
         ' are optional and fall back to an empty previous bill GUID and a maximum bill number of 0.
         If szParams.Length < 15 Then

@@ -223,7 +223,7 @@ Partial Public Class cTCPSession
                             ' The payload is "trackType,number", the reverse of the
                             ' "number,billType" order that NextOrderNo sends, so receivers must
                             ' parse each job type separately.
-                            Dim objUDPSender As New cUDPSender(m_szAppPath, cUDPSender.eIRCJobTypes.eIRCBroadcastTableTabSeqNo, CStr(eTrackType) & "," & CStr(lNextNo), cGlobal.gblThisEcr, cGlobalFlags.GetOption(19), 11000, 12000)
+                            Dim objUDPSender As New cUDPSender(m_szAppPath, cUDPSender.eIRCJobTypes.eIRCBroadcastTableTabSeqNo, CStr(eTrackType) & "," & CStr(lNextNo), cGlobal.gblThisEcr, cGlobalFlags.GetOption(cGlobalFlags.eFlagOptions.UseWanIPForTCP), 11000, 12000)
                             objUDPSender.RunJob(Nothing)
                             objUDPSender.CloseSocket()
                             objUDPSender = Nothing
@@ -297,7 +297,7 @@ Partial Public Class cTCPSession
                     'broadcast to other ecrs
                     If bBroadCast Then
                         If Not cGlobal.gblThisEcr Is Nothing Then
-                            Dim objUDPSender As New cUDPSender(m_szAppPath, cUDPSender.eIRCJobTypes.eIRCBroadcastNextNo, lNext.ToString & "," & CStr(eBillType), cGlobal.gblThisEcr, cGlobalFlags.GetOption(19), 11000, 12000)
+                            Dim objUDPSender As New cUDPSender(m_szAppPath, cUDPSender.eIRCJobTypes.eIRCBroadcastNextNo, lNext.ToString & "," & CStr(eBillType), cGlobal.gblThisEcr, cGlobalFlags.GetOption(cGlobalFlags.eFlagOptions.UseWanIPForTCP), 11000, 12000)
                             objUDPSender.RunJob(Nothing)
                             objUDPSender.CloseSocket()
                             objUDPSender = Nothing
@@ -380,7 +380,7 @@ Partial Public Class cTCPSession
                     'broadcast to other ecrs
                     If bBroadCast Then
                         If Not cGlobal.gblThisEcr Is Nothing Then
-                            Dim objUDPSender As New cUDPSender(m_szAppPath, cUDPSender.eIRCJobTypes.eIRCBroadcastNextNo, lNext.ToString & "," & CStr(eBillType), cGlobal.gblThisEcr, cGlobalFlags.GetOption(19), 11000, 12000)
+                            Dim objUDPSender As New cUDPSender(m_szAppPath, cUDPSender.eIRCJobTypes.eIRCBroadcastNextNo, lNext.ToString & "," & CStr(eBillType), cGlobal.gblThisEcr, cGlobalFlags.GetOption(cGlobalFlags.eFlagOptions.UseWanIPForTCP), 11000, 12000)
                             objUDPSender.RunJob(Nothing)
                             objUDPSender.CloseSocket()
                             objUDPSender = Nothing
@@ -422,7 +422,7 @@ Partial Public Class cTCPSession
                             ' The reset value goes out as an ordinary next-number broadcast in
                             ' "value,billType" form, so other tills apply it the same way as a
                             ' newly issued number.
-                            Dim objUDPSender As New cUDPSender(m_szAppPath, cUDPSender.eIRCJobTypes.eIRCBroadcastNextNo, objReset.m_lResetVal & "," & CStr(eBillType), cGlobal.gblThisEcr, cGlobalFlags.GetOption(19), 11000, 12000)
+                            Dim objUDPSender As New cUDPSender(m_szAppPath, cUDPSender.eIRCJobTypes.eIRCBroadcastNextNo, objReset.m_lResetVal & "," & CStr(eBillType), cGlobal.gblThisEcr, cGlobalFlags.GetOption(cGlobalFlags.eFlagOptions.UseWanIPForTCP), 11000, 12000)
                             objUDPSender.RunJob(Nothing)
                             objUDPSender.CloseSocket()
                             objUDPSender = Nothing
