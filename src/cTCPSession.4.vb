@@ -659,7 +659,6 @@ Partial Public Class cTCPSession
     Dim szProgUpdateFile As String = String.Empty
     Dim szNewLocation As String = String.Empty
     Dim szFile As String
-    Dim szCopyFrom As String = szAppPath & "ProgUpdateFiles" & IO.Path.DirectorySeparatorChar
     Dim szCopyTo As String = String.Empty
     For Each szFile In arrFiles
       szCopyTo = System.IO.Path.GetFileName(szFile)
@@ -669,7 +668,6 @@ Partial Public Class cTCPSession
         If Not File.Exists(szFile) Then Exit For
 
         Dim objProg As Process
-        Dim szKiller As String = String.Empty
         ' Any running process whose name contains "progupdate" is killed so that its executable
         ' can be replaced.
         For Each objProg In Process.GetProcesses
