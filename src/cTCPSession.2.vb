@@ -498,7 +498,7 @@ Partial Public Class cTCPSession
                 StoreTrackProc(objBuffer)
             Case cTCPServer2.IRCJobTypes.GetTrackFile, cTCPServer2.IRCJobTypes.GetTrackFileForBillPrint, cTCPServer2.IRCJobTypes.GetKioskTrackFile
                 SendTrackCopy(objBuffer)
-            ' Bills II
+            ' Bill lists, removal and locks
             Case cTCPServer2.IRCJobTypes.TracksList, cTCPServer2.IRCJobTypes.OpenTracksList, cTCPServer2.IRCJobTypes.GetTrackInfo, cTCPServer2.IRCJobTypes.GetTrackListFromTrackCard,
                  cTCPServer2.IRCJobTypes.GetBackupTracks, cTCPServer2.IRCJobTypes.AnySuspendedSales, cTCPServer2.IRCJobTypes.TrackCount
                 SendReply(TrackQueryReply(objBuffer.JobData))
