@@ -60,16 +60,16 @@ Partial Public Class cTCPClient2
 
     Public Function DeleteFile(ByVal szFileName As String, ByVal objProgBar As ProgressBar, ByVal szDestSubFolder As String) As Boolean
         Dim objRec As cTCPDataBuffer2
-        Dim bGoodSend As Boolean = False
+        Dim bDeleted As Boolean = False
 
         objRec = InitJob(cTCPServer2.IRCJobTypes.DeleteFile, szFileName & "," & szDestSubFolder, RECIEVE_TIMEOUT_SECONDS)
         ' Only a reply of exactly "1" with a Success status counts as deleted; any other reply
         ' returns False.
         If objRec.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK AndAlso objRec.DataString = "1"c Then
-            bGoodSend = True
+            bDeleted = True
         End If
 
-        Return bGoodSend
+        Return bDeleted
     End Function
 
     Public Function GetProgram(ByVal iEcrNo As Integer, ByVal szData As String, ByVal iTimeOutSeconds As Int32, ByVal szFileName As String) As String
@@ -121,12 +121,12 @@ Partial Public Class cTCPClient2
     '*
     '*************************************************************************
     Public Function DeleteALLImages(ByVal EnumImageType As cImages.eImageType) As Boolean
-        Dim objTest As cTCPDataBuffer2
+        Dim objReply As cTCPDataBuffer2
         Dim bGoodDelete As Boolean = False
 
-        objTest = Me.InitJob(cTCPServer2.IRCJobTypes.DeleteALLImages, EnumImageType, RECIEVE_TIMEOUT_SECONDS)
+        objReply = Me.InitJob(cTCPServer2.IRCJobTypes.DeleteALLImages, EnumImageType, RECIEVE_TIMEOUT_SECONDS)
         ' Only a reply of exactly "1" counts; any other reply or status returns False.
-        If objTest.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK AndAlso objTest.DataString = "1"c Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK AndAlso objReply.DataString = "1"c Then
             bGoodDelete = True
         End If
 
@@ -217,7 +217,7 @@ Partial Public Class cTCPClient2
         Dim szUpdateMessage As String = ""
         Dim szSendMessage As String = ""
 
-        Dim iBlockSize As Integer = 2000
+        Dim iFailPauseMs As Integer = 2000
 
         szFileName = IO.Path.GetFileName(szFile)
         szErr = ""
@@ -237,7 +237,7 @@ Partial Public Class cTCPClient2
                                 Select Case objResultRet(0)
                                     Case "1"c
                                         bGoodSend = True
-                                        iBlockSize = 2000
+                                        iFailPauseMs = 2000
                                     Case Else
                                         szErr = objResultRet(1)
                                 End Select
@@ -255,15 +255,15 @@ Partial Public Class cTCPClient2
             End If
 
             If Not bGoodSend Then
-                ' iBlockSize is local, so within one call a failure always pauses 2000 ms. The
+                ' iFailPauseMs is local, so within one call a failure always pauses 2000 ms. The
                 ' reassignment below has no later reader.
-                Threading.Thread.Sleep(iBlockSize)
-                iBlockSize = NOBYTES_DELAY_TIME
+                Threading.Thread.Sleep(iFailPauseMs)
+                iFailPauseMs = NOBYTES_DELAY_TIME
             End If
             cUtilities.CloseFileStream(fs)
         Else
-            Threading.Thread.Sleep(iBlockSize)
-            iBlockSize = NOBYTES_DELAY_TIME
+            Threading.Thread.Sleep(iFailPauseMs)
+            iFailPauseMs = NOBYTES_DELAY_TIME
         End If
 
         Return bGoodSend
@@ -276,7 +276,7 @@ Partial Public Class cTCPClient2
         Dim fs As IO.FileStream
         Dim iFileLength As Long      ' Send the Size
         Dim bGoodSend As Boolean = False
-        Dim iBlockSize As Integer = 2000
+        Dim iFailPauseMs As Integer = 2000
         Dim szErrMsg As String = ""
         szFileName = IO.Path.GetFileName(szFile)
         fs = cUtilities.OpenFileStream(szFile)
@@ -295,7 +295,7 @@ Partial Public Class cTCPClient2
                                 Select Case objResultRet(0)
                                     Case "1"c
                                         bGoodSend = True
-                                        iBlockSize = 2000
+                                        iFailPauseMs = 2000
                                     Case Else
                                         szErrMsg = objResultRet(1)
                                 End Select
@@ -314,13 +314,13 @@ Partial Public Class cTCPClient2
 
             If Not bGoodSend Then
                 ' Same pause scheme as SendImage: a failure pauses 2000 ms before returning.
-                Threading.Thread.Sleep(iBlockSize)
-                iBlockSize = NOBYTES_DELAY_TIME
+                Threading.Thread.Sleep(iFailPauseMs)
+                iFailPauseMs = NOBYTES_DELAY_TIME
             End If
             cUtilities.CloseFileStream(fs)
         Else
-            Threading.Thread.Sleep(iBlockSize)
-            iBlockSize = NOBYTES_DELAY_TIME
+            Threading.Thread.Sleep(iFailPauseMs)
+            iFailPauseMs = NOBYTES_DELAY_TIME
         End If
 
         Return bGoodSend
@@ -344,7 +344,7 @@ Partial Public Class cTCPClient2
         Dim szSendMessage As String = ""
         Dim szExtension As String = ""
         Dim iFailCount As Int32
-        Dim iBlockSize As Integer = 2000
+        Dim iFailPauseMs As Integer = 2000
 
         Select Case ImageType
             Case cImages.eImageType.BootImage
@@ -440,7 +440,7 @@ Partial Public Class cTCPClient2
                                                 UpdateControlText(lblMessage, szFileName & " Sent OK")
                                                 ' Restores the long pause so the next failure after
                                                 ' a success waits 2 seconds again.
-                                                iBlockSize = 2000
+                                                iFailPauseMs = 2000
                                             Case Else
                                                 szErr = objResultRet(1)
                                         End Select
@@ -461,18 +461,18 @@ Partial Public Class cTCPClient2
 
                     If Not bGoodSend Then
                         UpdateControlText(lblMessage, "Failed To Send " & szFile & vbCrLf & szErr & vbCrLf & "To: " & objToEcr.FormattedDescription)
-                        Threading.Thread.Sleep(iBlockSize)
-                        ' iBlockSize is reused here as a pause in milliseconds. After a success it
+                        Threading.Thread.Sleep(iFailPauseMs)
+                        ' iFailPauseMs is the pause in milliseconds. After a success it
                         ' is 2000, after a failure NOBYTES_DELAY_TIME. For example, files A fail,
                         ' B fail, C succeed, D fail gives pauses of 2000 ms, 100 ms, none, then
                         ' 2000 ms. Only the first failure in a run waits long.
-                        iBlockSize = NOBYTES_DELAY_TIME
+                        iFailPauseMs = NOBYTES_DELAY_TIME
                     End If
                     cUtilities.CloseFileStream(fs)
                 Else
                     UpdateControlText(lblMessage, "Failed To Send " & szFile & vbCrLf & "To: " & objToEcr.FormattedDescription)
-                    Threading.Thread.Sleep(iBlockSize)
-                    iBlockSize = NOBYTES_DELAY_TIME
+                    Threading.Thread.Sleep(iFailPauseMs)
+                    iFailPauseMs = NOBYTES_DELAY_TIME
                 End If
 
             End If
@@ -498,7 +498,7 @@ Partial Public Class cTCPClient2
         Dim szSendMessage As String = ""
         Dim szExtension As String = ""
         Dim iFailCount As Int32
-        Dim iBlockSize As Integer = 2000
+        Dim iFailPauseMs As Integer = 2000
 
         szFile = ""
         szFileName = ""
@@ -551,7 +551,7 @@ Partial Public Class cTCPClient2
                                             Case "1"c
                                                 bGoodSend = True
                                                 UpdateControlText(lblMessage, szFileName & " Sent OK")
-                                                iBlockSize = 2000
+                                                iFailPauseMs = 2000
                                             Case Else
                                                 szErr = objResultRet(1)
                                         End Select
@@ -572,14 +572,14 @@ Partial Public Class cTCPClient2
 
                     If Not bGoodSend Then
                         UpdateControlText(lblMessage, "Failed To Send " & szFile & vbCrLf & szErr & vbCrLf & "To: " & objToEcr.FormattedDescription)
-                        Threading.Thread.Sleep(iBlockSize)
-                        iBlockSize = NOBYTES_DELAY_TIME
+                        Threading.Thread.Sleep(iFailPauseMs)
+                        iFailPauseMs = NOBYTES_DELAY_TIME
                     End If
                     cUtilities.CloseFileStream(fs)
                 Else
                     UpdateControlText(lblMessage, "Failed To Send " & szFile & vbCrLf & "To: " & objToEcr.FormattedDescription)
-                    Threading.Thread.Sleep(iBlockSize)
-                    iBlockSize = NOBYTES_DELAY_TIME
+                    Threading.Thread.Sleep(iFailPauseMs)
+                    iFailPauseMs = NOBYTES_DELAY_TIME
                 End If
 
             End If
@@ -669,7 +669,7 @@ Partial Public Class cTCPClient2
         Dim bSuccess As Boolean = True
         Dim szErrMsg As String = ""
         Dim iImageType As Long = ImageType
-        Dim bCheckForErrors As Boolean
+        Dim bHadError As Boolean
         Dim lFileLength As Int64 = 0
         'Lets get a list of files on the Local Terminal
         Dim szFolder As String = ""
@@ -750,24 +750,24 @@ Partial Public Class cTCPClient2
                                                     Else
                                                         bSuccess = False
                                                         szErrMsg = "No Response From Terminal"
-                                                        bCheckForErrors = True
+                                                        bHadError = True
                                                     End If
                                                 Else
                                                     bSuccess = False
                                                     szErrMsg = "Failed To Send Data To Terminal"
-                                                    bCheckForErrors = True
+                                                    bHadError = True
                                                 End If
                                                 cUtilities.CloseFileStream(fs)
                                             Else
 
                                                 szErrMsg = "Cannot Open File: " & szFolder & szItem
                                                 bSuccess = False
-                                                bCheckForErrors = True
+                                                bHadError = True
                                             End If
                                         Else
                                             szErrMsg = "Cannot Open File On Remote Terminal"
                                             bSuccess = False
-                                            bCheckForErrors = True
+                                            bHadError = True
                                         End If
                                         If bSuccess Then
                                             UpdateControlText(lblMessage, "Got " & szItem & " OK")
@@ -780,15 +780,15 @@ Partial Public Class cTCPClient2
                                         If bSuccess = False Then
                                             ' This leaves the outer loop at the first failed
                                             ' fetch, so the remaining names are not fetched and,
-                                            ' because bCheckForErrors is set, nothing is deleted.
+                                            ' because bHadError is set, nothing is deleted.
                                             Exit For
                                         End If
                                     Else
-                                        bCheckForErrors = True
+                                        bHadError = True
 
                                     End If
                                 Else
-                                    bCheckForErrors = True
+                                    bHadError = True
 
                                 End If
 
@@ -797,7 +797,7 @@ Partial Public Class cTCPClient2
                     Next
                 End If
             Else
-                bCheckForErrors = True
+                bHadError = True
 
             End If
 
@@ -806,9 +806,9 @@ Partial Public Class cTCPClient2
 
                 ' Entries still non-empty in szFiles were not on the terminal's list, so deleting
                 ' them makes the folder match the terminal. This only runs when no step set
-                ' bCheckForErrors, so a failed listing or a failed transfer never deletes local
+                ' bHadError, so a failed listing or a failed transfer never deletes local
                 ' files. BootImage is left out because its folder is the application root.
-                If bCheckForErrors = False AndAlso szFiles IsNot Nothing Then
+                If bHadError = False AndAlso szFiles IsNot Nothing Then
                     For iExisting = 0 To szFiles.Length - 1
                         If szFiles(iExisting).Length > 0 Then
                             cUtilities.DeleteFile(szFiles(iExisting))
@@ -819,7 +819,7 @@ Partial Public Class cTCPClient2
         End If
         ' If the local listing came back as Nothing, nothing is requested or deleted and False is
         ' returned.
-        Return bCheckForErrors
+        Return bHadError
     End Function
 
     Public Function GetFile(ByVal szGetFileName As String, ByVal szFolderFromEposRoot As String, ByVal szLocalFile As String) As Boolean
