@@ -197,9 +197,9 @@ Partial Public Class cTCPClient2
         Dim objOut As New cGetRandomCodesResult
 
         ' The request ends with a trailing MSG_FLD_DELIM after the type.
-        Dim szRecievedString As String = iCodesToGet & MSG_FLD_DELIM & iMin & MSG_FLD_DELIM & iMax & MSG_FLD_DELIM & szType & MSG_FLD_DELIM
+        Dim szRequest As String = iCodesToGet & MSG_FLD_DELIM & iMin & MSG_FLD_DELIM & iMax & MSG_FLD_DELIM & szType & MSG_FLD_DELIM
         Dim objInfoBuffer As cTCPDataBuffer2
-        objInfoBuffer = InitJob(cTCPServer2.IRCJobTypes.GetRandomCodes, szRecievedString, RECIEVE_TIMEOUT_SECONDS)
+        objInfoBuffer = InitJob(cTCPServer2.IRCJobTypes.GetRandomCodes, szRequest, RECIEVE_TIMEOUT_SECONDS)
         If objInfoBuffer.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
             If Not objInfoBuffer.DataArray Is Nothing Then
                 For iRecordCount As Integer = 0 To objInfoBuffer.DataArray.Length - 1
@@ -240,9 +240,9 @@ Partial Public Class cTCPClient2
     Public Function ResetRandomCodes(ByVal szType As String) As cGetRandomCodesResult
         Dim objOut As New cGetRandomCodesResult
 
-        Dim szRecievedString As String = szType & MSG_FLD_DELIM
+        Dim szRequest As String = szType & MSG_FLD_DELIM
         Dim objInfoBuffer As cTCPDataBuffer2
-        objInfoBuffer = InitJob(cTCPServer2.IRCJobTypes.ResetRandomCodes, szRecievedString, RECIEVE_TIMEOUT_SECONDS)
+        objInfoBuffer = InitJob(cTCPServer2.IRCJobTypes.ResetRandomCodes, szRequest, RECIEVE_TIMEOUT_SECONDS)
         If objInfoBuffer.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
             ' "0" in the first element means failure. The second element is taken as the message
             ' on both branches, so the reply is expected to carry one either way.
@@ -533,7 +533,7 @@ Partial Public Class cTCPClient2
     End Function
 
     Public Function ListFiles(ByVal szFolderFromRoot As String, ByVal szMask As String) As ArrayList
-        Dim objTables As New ArrayList
+        Dim arrFiles As New ArrayList
 
         Dim objInfoBuffer As cTCPDataBuffer2
         ' ChrW(2) separates folder from mask here and file names in the reply. File names
@@ -547,13 +547,13 @@ Partial Public Class cTCPClient2
                 Dim szData() As String = objInfoBuffer.DataString.Split(ChrW(2))
                 For Each szRow As String In szData
                     If Not szRow Is Nothing AndAlso szRow.Length > 0 Then
-                        objTables.Add(szRow)
+                        arrFiles.Add(szRow)
                     End If
                 Next
             End If
         End If
 
-        Return objTables
+        Return arrFiles
     End Function
     Public Sub GetReceiptsList(ByVal szDateFrom As String, ByVal szDateTo As String, ByVal szTimeFrom As String, ByVal szTimeTo As String, ByVal lTerminalNo As Long, ByVal lClerkNo As Long, ByVal lTrackType As Long, ByVal lTrackOffset As Long, ByVal lMediaNo As Long, ByVal bAdjustedOnly As Boolean, ByRef objResult As cGetReceiptsListResult, ByVal iMasterTillNo As Integer)
 
