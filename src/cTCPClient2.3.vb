@@ -570,11 +570,11 @@ Partial Public Class cTCPClient2
     ''' </summary>
     Private Sub DoRunJob()
 
-        Dim fw As cIRCFile = New cIRCFile
+        Dim objIRCFile As cIRCFile = New cIRCFile
         Dim er As New EposDatabase.cECRRec
         Dim arrOffLineEPoints As New ArrayList
 
-        fw.Find()
+        objIRCFile.Find()
 
         ' On a worker thread a new socket is made, so this walk does not use the connection left
         ' by the calling thread.
@@ -586,10 +586,10 @@ Partial Public Class cTCPClient2
             m_objClientSocket = New cTCPClient2.cTcp
         End If
 
-        While fw.EOF = False
+        While objIRCFile.EOF = False
             Dim objBufferFirstResult As cTCPDataBuffer2
             er = New EposDatabase.cECRRec
-            er.InitFromIRCDatabase(fw)
+            er.InitFromIRCDatabase(objIRCFile)
             ' This till is skipped, so it never runs the job on itself and is never taken off line
             ' here.
             If Not er.EcrMatch(m_objThisEcr) Then
@@ -617,10 +617,10 @@ Partial Public Class cTCPClient2
                 ' Runs for every other till, whether or not Connect succeeded.
                 Me.Disconnect()
             End If
-            fw.MoveNext()
+            objIRCFile.MoveNext()
         End While
-        fw.Close()
-        fw = Nothing
+        objIRCFile.Close()
+        objIRCFile = Nothing
 
         'Take Off Line (But Not My Terminal)
         For Each er In arrOffLineEPoints
