@@ -38,27 +38,27 @@ Partial Public Class cTCPClient2
     ''' TIMEOUT, so callers only need to check Status.
     ''' </summary>
     Public Function SendAndReply(ByVal arrData As Byte(), ByVal iTimeOut As Integer) As cTCPDataBuffer2
-        Dim objB As cTCPDataBuffer2 = Nothing
+        Dim objReply As cTCPDataBuffer2 = Nothing
         If Me.SendData(arrData) = True Then
-            objB = Me.GetReply(iTimeOut)
+            objReply = Me.GetReply(iTimeOut)
         End If
-        If objB Is Nothing Then
-            objB = New cTCPDataBuffer2(Nothing, -1)
-            objB.Status = cTCPDataBuffer2.enumStatusTypes.TIMEOUT
+        If objReply Is Nothing Then
+            objReply = New cTCPDataBuffer2(Nothing, -1)
+            objReply.Status = cTCPDataBuffer2.enumStatusTypes.TIMEOUT
         End If
-        Return objB
+        Return objReply
     End Function
 
     Public Function SendAndReply(ByVal szData As String, ByVal iTimeout As Integer) As cTCPDataBuffer2
-        Dim objB As cTCPDataBuffer2 = Nothing
+        Dim objReply As cTCPDataBuffer2 = Nothing
         If Me.SendData(szData) = True Then
-            objB = Me.GetReply(iTimeout)
+            objReply = Me.GetReply(iTimeout)
         End If
-        If objB Is Nothing Then
-            objB = New cTCPDataBuffer2(Nothing, -1)
-            objB.Status = cTCPDataBuffer2.enumStatusTypes.TIMEOUT
+        If objReply Is Nothing Then
+            objReply = New cTCPDataBuffer2(Nothing, -1)
+            objReply.Status = cTCPDataBuffer2.enumStatusTypes.TIMEOUT
         End If
-        Return objB
+        Return objReply
     End Function
 
     Public Function CompleteReport(ByVal iEcrNo As Integer, ByVal szReport As String) As Boolean
@@ -329,13 +329,13 @@ Partial Public Class cTCPClient2
     ''' and that also returns 0.
     ''' </summary>
     Private Function MakeNumber(ByVal szString As String) As Long
-        Dim char1 As Char
+        Dim cStringChar As Char
         Dim bOK As Boolean
-        Dim szNoString As String = String.Empty
+        Dim szDigits As String = String.Empty
 
-        For Each char1 In szString
+        For Each cStringChar In szString
             bOK = False
-            Select Case char1
+            Select Case cStringChar
                 Case CChar("0")
                     bOK = True
                 Case CChar("1")
@@ -358,11 +358,11 @@ Partial Public Class cTCPClient2
                     bOK = True
             End Select
             If bOK Then
-                szNoString = szNoString & char1
+                szDigits = szDigits & cStringChar
             End If
         Next
         Try
-            Return CLng(Val(szNoString))
+            Return CLng(Val(szDigits))
         Catch ex As Exception
             Return 0
         End Try
@@ -538,7 +538,7 @@ Partial Public Class cTCPClient2
         Dim objSendData As cTCPDataBuffer2 = Nothing
         Dim objReturn As New TrackResult
         Dim bReturn As Boolean = True
-        Dim objT As cTransaction
+        Dim objTrans As cTransaction
         Dim lFilesize As Long
         Dim szEcrFile As String
         Dim objFile As System.IO.FileStream = Nothing
@@ -648,16 +648,16 @@ Partial Public Class cTCPClient2
                 bReturn = False
             End If
             If bReturn = True Then
-                objT = cTransaction.Deserialize(szEcrFile, True)
+                objTrans = cTransaction.Deserialize(szEcrFile, True)
 
-                If objT Is Nothing Then
+                If objTrans Is Nothing Then
                     objReturn.szError = "Remote Cannot DeSerialize: " & szEcrFile
                     objReturn.eReturn = eNumTrackResultReturnCodes.CommsError
                 Else
                     objReturn.szError = String.Empty
                     objReturn.eReturn = eNumTrackResultReturnCodes.TrackOK
                 End If
-                objReturn.objTrans = objT
+                objReturn.objTrans = objTrans
             End If
             ' The local .Bin copy is deleted on every path, including success. The caller gets
             ' the deserialized transaction in objTrans and never the file.
