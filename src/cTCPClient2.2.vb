@@ -536,15 +536,15 @@ Partial Public Class cTCPClient2
         Dim arrFiles As New ArrayList
 
         Dim objInfoBuffer As cTCPDataBuffer2
-        ' ChrW(2) separates folder from mask here and file names in the reply. File names
+        ' vbStxChar separates folder from mask here and file names in the reply. File names
         ' therefore cannot contain it.
-        objInfoBuffer = InitJob(cTCPServer2.IRCJobTypes.ListFiles, szFolderFromRoot & ChrW(2) & szMask, RECIEVE_TIMEOUT_SECONDS)
+        objInfoBuffer = InitJob(cTCPServer2.IRCJobTypes.ListFiles, szFolderFromRoot & vbStxChar & szMask, RECIEVE_TIMEOUT_SECONDS)
 
         If objInfoBuffer.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
             ' The reply is read from DataString rather than DataArray. Empty entries, such as
             ' those from a trailing separator, are skipped.
             If Not objInfoBuffer.DataString Is Nothing Then
-                Dim szData() As String = objInfoBuffer.DataString.Split(ChrW(2))
+                Dim szData() As String = objInfoBuffer.DataString.Split(vbStxChar)
                 For Each szRow As String In szData
                     If Not szRow Is Nothing AndAlso szRow.Length > 0 Then
                         arrFiles.Add(szRow)

@@ -829,9 +829,9 @@ Partial Public Class cTCPClient2
         Dim szErrMsg As String = ""
         Dim lFileLength As Int64 = 0
 
-        ' File and folder are separated by Chr(2), not a comma, so the terminal must split on
-        ' Chr(2) to read them.
-        objRec = InitJob(cTCPServer2.IRCJobTypes.GetFile, szGetFileName & Chr(2) & szFolderFromEposRoot, RECIEVE_TIMEOUT_SECONDS)
+        ' File and folder are separated by vbStxChar, not a comma, so the terminal must split on
+        ' vbStxChar to read them.
+        objRec = InitJob(cTCPServer2.IRCJobTypes.GetFile, szGetFileName & vbStxChar & szFolderFromEposRoot, RECIEVE_TIMEOUT_SECONDS)
         If objRec.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
             If objRec(0) = "1" Then
 

@@ -208,10 +208,10 @@ Partial Public Class cTCPClient2
     Public Function RecordEndOfSession(ByVal dtBusDate As Date, ByVal szGUID As String, ByVal szLocation As String, ByVal iSessionNo As Integer, ByVal iTillNo As Integer, ByVal iNewSessionNo As Integer, ByVal bSelected As Boolean, ByVal bSessionsFromTill As Boolean) As Boolean
         Dim objData As cTCPDataBuffer2
         Dim bReply As Boolean = False
-        ' Fields are separated by Chr(31), and the business date is sent as separate day,
+        ' Fields are separated by ASCII.US, and the business date is sent as separate day,
         ' month and year fields. Booleans go as "True" or "False". Success needs the whole
         ' reply to equal "1", not just its first item.
-        objData = Me.InitJob(cTCPServer2.IRCJobTypes.EndOfSessionMarker, szGUID & Chr(31) & szLocation & Chr(31) & dtBusDate.Day & Chr(31) & dtBusDate.Month & Chr(31) & dtBusDate.Year & Chr(31) & iSessionNo.ToString & Chr(31) & iTillNo.ToString & Chr(31) & iNewSessionNo.ToString & Chr(31) & bSelected.ToString & Chr(31) & bSessionsFromTill.ToString, RECIEVE_TIMEOUT_SECONDS)
+        objData = Me.InitJob(cTCPServer2.IRCJobTypes.EndOfSessionMarker, szGUID & ASCII.US & szLocation & ASCII.US & dtBusDate.Day & ASCII.US & dtBusDate.Month & ASCII.US & dtBusDate.Year & ASCII.US & iSessionNo.ToString & ASCII.US & iTillNo.ToString & ASCII.US & iNewSessionNo.ToString & ASCII.US & bSelected.ToString & ASCII.US & bSessionsFromTill.ToString, RECIEVE_TIMEOUT_SECONDS)
         If objData.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
             If objData.DataString = "1" Then bReply = True
         End If
