@@ -64,7 +64,7 @@ Public Class cECRRec
     End Function
 
     Public Sub InitFromEcrRec(ByVal objOther As cECRRec)
-        DecodePacket(objOther.TCPSendString().Split(ChrW(10)))
+        DecodePacket(objOther.TCPSendString().Split(ControlChars.Lf))
         Flags2 = objOther.Flags2
         NetWorkInterface = objOther.NetWorkInterface
         MultiAddressesDetected = objOther.MultiAddressesDetected
@@ -90,7 +90,7 @@ Public Class cECRRec
 
     ''' <summary>This till as LF-separated fields for the IRC replies; DecodePacket reads it back.</summary>
     Public Function TCPSendString() As String
-        Return String.Join(ChrW(10), New String() {CStr(EcrNo), Description, IPAddress, BroadcastAddress, CStr(VLan),
+        Return String.Join(vbLf, New String() {CStr(EcrNo), Description, IPAddress, BroadcastAddress, CStr(VLan),
                            CStr(IsMaster), CStr(CInt(Platform)), CStr(EcrLocation), CStr(LicenceNo), CStr(OnLine),
                            HostName, CStr(SendSalesToTerminal), LastTableStoredTime.ToString("yyyy-MM-dd HH:mm:ss")})
     End Function

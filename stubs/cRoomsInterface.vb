@@ -69,7 +69,7 @@ Public Class cExternalDeviceRoomComms
             End Function
 
             Public Sub DecodeSendString(ByVal szLine As String)
-                Dim arrFields() As String = szLine.TrimEnd(ChrW(10)).Split(vbStxChar)
+                Dim arrFields() As String = szLine.TrimEnd(ControlChars.Lf).Split(vbStxChar)
                 m_iGuestNo = cUtilities.StringToInt(arrFields(1))
                 m_szName = arrFields(2)
             End Sub
