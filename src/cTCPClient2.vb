@@ -38,27 +38,27 @@ Partial Public Class cTCPClient2
     ''' TIMEOUT, so callers only need to check Status.
     ''' </summary>
     Public Function SendAndReply(ByVal arrData As Byte(), ByVal iTimeOut As Integer) As cTCPDataBuffer2
-        Dim objB As cTCPDataBuffer2 = Nothing
+        Dim objReply As cTCPDataBuffer2 = Nothing
         If Me.SendData(arrData) = True Then
-            objB = Me.GetReply(iTimeOut)
+            objReply = Me.GetReply(iTimeOut)
         End If
-        If objB Is Nothing Then
-            objB = New cTCPDataBuffer2(Nothing, -1)
-            objB.Status = cTCPDataBuffer2.enumStatusTypes.TIMEOUT
+        If objReply Is Nothing Then
+            objReply = New cTCPDataBuffer2(Nothing, -1)
+            objReply.Status = cTCPDataBuffer2.enumStatusTypes.TIMEOUT
         End If
-        Return objB
+        Return objReply
     End Function
 
     Public Function SendAndReply(ByVal szData As String, ByVal iTimeout As Integer) As cTCPDataBuffer2
-        Dim objB As cTCPDataBuffer2 = Nothing
+        Dim objReply As cTCPDataBuffer2 = Nothing
         If Me.SendData(szData) = True Then
-            objB = Me.GetReply(iTimeout)
+            objReply = Me.GetReply(iTimeout)
         End If
-        If objB Is Nothing Then
-            objB = New cTCPDataBuffer2(Nothing, -1)
-            objB.Status = cTCPDataBuffer2.enumStatusTypes.TIMEOUT
+        If objReply Is Nothing Then
+            objReply = New cTCPDataBuffer2(Nothing, -1)
+            objReply.Status = cTCPDataBuffer2.enumStatusTypes.TIMEOUT
         End If
-        Return objB
+        Return objReply
     End Function
 
     Public Function CompleteReport(ByVal iEcrNo As Integer, ByVal szReport As String) As Boolean
@@ -208,10 +208,10 @@ Partial Public Class cTCPClient2
     Public Function RecordEndOfSession(ByVal dtBusDate As Date, ByVal szGUID As String, ByVal szLocation As String, ByVal iSessionNo As Integer, ByVal iTillNo As Integer, ByVal iNewSessionNo As Integer, ByVal bSelected As Boolean, ByVal bSessionsFromTill As Boolean) As Boolean
         Dim objData As cTCPDataBuffer2
         Dim bReply As Boolean = False
-        ' Fields are separated by Chr(31), and the business date is sent as separate day,
+        ' Fields are separated by ASCII.US, and the business date is sent as separate day,
         ' month and year fields. Booleans go as "True" or "False". Success needs the whole
         ' reply to equal "1", not just its first item.
-        objData = Me.InitJob(cTCPServer2.IRCJobTypes.EndOfSessionMarker, szGUID & Chr(31) & szLocation & Chr(31) & dtBusDate.Day & Chr(31) & dtBusDate.Month & Chr(31) & dtBusDate.Year & Chr(31) & iSessionNo.ToString & Chr(31) & iTillNo.ToString & Chr(31) & iNewSessionNo.ToString & Chr(31) & bSelected.ToString & Chr(31) & bSessionsFromTill.ToString, RECIEVE_TIMEOUT_SECONDS)
+        objData = Me.InitJob(cTCPServer2.IRCJobTypes.EndOfSessionMarker, szGUID & ASCII.US & szLocation & ASCII.US & dtBusDate.Day & ASCII.US & dtBusDate.Month & ASCII.US & dtBusDate.Year & ASCII.US & iSessionNo.ToString & ASCII.US & iTillNo.ToString & ASCII.US & iNewSessionNo.ToString & ASCII.US & bSelected.ToString & ASCII.US & bSessionsFromTill.ToString, RECIEVE_TIMEOUT_SECONDS)
         If objData.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
             If objData.DataString = "1" Then bReply = True
         End If
@@ -329,13 +329,13 @@ Partial Public Class cTCPClient2
     ''' and that also returns 0.
     ''' </summary>
     Private Function MakeNumber(ByVal szString As String) As Long
-        Dim char1 As Char
+        Dim cStringChar As Char
         Dim bOK As Boolean
-        Dim szNoString As String = String.Empty
+        Dim szDigits As String = String.Empty
 
-        For Each char1 In szString
+        For Each cStringChar In szString
             bOK = False
-            Select Case char1
+            Select Case cStringChar
                 Case CChar("0")
                     bOK = True
                 Case CChar("1")
@@ -358,11 +358,11 @@ Partial Public Class cTCPClient2
                     bOK = True
             End Select
             If bOK Then
-                szNoString = szNoString & char1
+                szDigits = szDigits & cStringChar
             End If
         Next
         Try
-            Return CLng(Val(szNoString))
+            Return CLng(Val(szDigits))
         Catch ex As Exception
             Return 0
         End Try
@@ -538,7 +538,7 @@ Partial Public Class cTCPClient2
         Dim objSendData As cTCPDataBuffer2 = Nothing
         Dim objReturn As New TrackResult
         Dim bReturn As Boolean = True
-        Dim objT As cTransaction
+        Dim objTrans As cTransaction
         Dim lFilesize As Long
         Dim szEcrFile As String
         Dim objFile As System.IO.FileStream = Nothing
@@ -648,16 +648,16 @@ Partial Public Class cTCPClient2
                 bReturn = False
             End If
             If bReturn = True Then
-                objT = cTransaction.Deserialize(szEcrFile, True)
+                objTrans = cTransaction.Deserialize(szEcrFile, True)
 
-                If objT Is Nothing Then
+                If objTrans Is Nothing Then
                     objReturn.szError = "Remote Cannot DeSerialize: " & szEcrFile
                     objReturn.eReturn = eNumTrackResultReturnCodes.CommsError
                 Else
                     objReturn.szError = String.Empty
                     objReturn.eReturn = eNumTrackResultReturnCodes.TrackOK
                 End If
-                objReturn.objTrans = objT
+                objReturn.objTrans = objTrans
             End If
             ' The local .Bin copy is deleted on every path, including success. The caller gets
             ' the deserialized transaction in objTrans and never the file.
