@@ -329,13 +329,13 @@ Partial Public Class cTCPClient2
     ''' and that also returns 0.
     ''' </summary>
     Private Function MakeNumber(ByVal szString As String) As Long
-        Dim cStringChar As Char
+        Dim ch As Char
         Dim bOK As Boolean
         Dim szDigits As String = String.Empty
 
-        For Each cStringChar In szString
+        For Each ch In szString
             bOK = False
-            Select Case cStringChar
+            Select Case ch
                 Case CChar("0")
                     bOK = True
                 Case CChar("1")
@@ -358,7 +358,7 @@ Partial Public Class cTCPClient2
                     bOK = True
             End Select
             If bOK Then
-                szDigits = szDigits & cStringChar
+                szDigits = szDigits & ch
             End If
         Next
         Try
