@@ -9,8 +9,8 @@ Partial Public Class cTCPClient2
         Dim objResult As New cOpenPortResult
         Dim iResult As Integer = 0
         Dim iCount As Integer
-        Dim iBGPS As Integer = 0
-        Dim iBSWP As Integer = 0
+        Dim iGetPaperStatus As Integer = 0
+        Dim iSendWholePacket As Integer = 0
 
         objResult.m_szError = String.Empty
         objResult.m_eResult = eComPortStatus.eNotAvailable
@@ -21,10 +21,10 @@ Partial Public Class cTCPClient2
             iSendBufferLength = 1024
         End If
         If bGetPaperStatus Then
-            iBGPS = 1
+            iGetPaperStatus = 1
         End If
         If bSendWholePacket Then
-            iBSWP = 1
+            iSendWholePacket = 1
         End If
         ' Retry loop. If iTrys is below 1 no request is sent and the caller gets eNotAvailable
         ' with an empty error. A reply whose status is not eOK is retried at once with no pause.
@@ -35,7 +35,7 @@ Partial Public Class cTCPClient2
             ' third field is the literal text "False". The paper-status and whole-packet flags go
             ' as 0 or 1, not as True or False. For example, COM1 at 9600 with the defaults gives
             ' "COM1,9600,False,1024,...".
-            objReply = InitJob(cTCPServer2.IRCJobTypes.OpenComPort, szPortName & "," & iBaudRate & "," & False & "," & iSendBufferLength & "," & eHandShake & "," & iPrinterDelay & "," & iBGPS & "," & iBSWP, RECIEVE_TIMEOUT_SECONDS)
+            objReply = InitJob(cTCPServer2.IRCJobTypes.OpenComPort, szPortName & "," & iBaudRate & "," & False & "," & iSendBufferLength & "," & eHandShake & "," & iPrinterDelay & "," & iGetPaperStatus & "," & iSendWholePacket, RECIEVE_TIMEOUT_SECONDS)
             If (objReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK) Then
                 Try
                     ' Val turns a non-numeric first field into 0, which is treated as not
@@ -88,8 +88,8 @@ Partial Public Class cTCPClient2
         Dim objResult As New cOpenPortResult
         Dim iResult As Integer = 0
         Dim iCount As Integer
-        Dim iBGPS As Integer = 0
-        Dim iBSWP As Integer = 0
+        Dim iGetPaperStatus As Integer = 0
+        Dim iSendWholePacket As Integer = 0
 
         objResult.m_szError = String.Empty
         objResult.m_eResult = eComPortStatus.eNotAvailable
@@ -99,15 +99,15 @@ Partial Public Class cTCPClient2
             iSendBufferLength = 1024
         End If
         If bGetPaperStatus Then
-            iBGPS = 1
+            iGetPaperStatus = 1
         End If
         If bSendWholePacket Then
-            iBSWP = 1
+            iSendWholePacket = 1
         End If
         For iCount = 1 To iTrys
             ' The USB payload sends the port number first and a literal "0" in the baud-rate slot.
             ' The remaining fields follow OpenComPort's order.
-            objReply = InitJob(cTCPServer2.IRCJobTypes.OpenUSBPort, iPortNo & ",0," & False & "," & iSendBufferLength & "," & eHandShake & "," & iPrinterDelay & "," & iBGPS & "," & iBSWP, RECIEVE_TIMEOUT_SECONDS)
+            objReply = InitJob(cTCPServer2.IRCJobTypes.OpenUSBPort, iPortNo & ",0," & False & "," & iSendBufferLength & "," & eHandShake & "," & iPrinterDelay & "," & iGetPaperStatus & "," & iSendWholePacket, RECIEVE_TIMEOUT_SECONDS)
             If (objReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK) Then
                 Try
                     iResult = Val(objReply(0))
@@ -153,8 +153,8 @@ Partial Public Class cTCPClient2
         Dim objResult As New cOpenPortResult
         Dim iResult As Integer = 0
         Dim iCount As Integer
-        Dim iBGPS As Integer = 0
-        Dim iBSWP As Integer = 0
+        Dim iGetPaperStatus As Integer = 0
+        Dim iSendWholePacket As Integer = 0
 
         objResult.m_szError = String.Empty
         objResult.m_eResult = eComPortStatus.eNotAvailable
@@ -163,15 +163,15 @@ Partial Public Class cTCPClient2
             iSendBufferLength = 1024
         End If
         If bGetPaperStatus Then
-            iBGPS = 1
+            iGetPaperStatus = 1
         End If
         If bSendWholePacket Then
-            iBSWP = 1
+            iSendWholePacket = 1
         End If
         For iCount = 1 To iTrys
             ' The parallel payload sends a literal "0" in the baud-rate slot. The remaining fields
             ' follow OpenComPort's order.
-            objReply = InitJob(cTCPServer2.IRCJobTypes.OpenLPTPort, szPortName & ",0," & False & "," & iSendBufferLength & "," & eHandShake & "," & iPrinterDelay & "," & iBGPS & "," & iBSWP, RECIEVE_TIMEOUT_SECONDS)
+            objReply = InitJob(cTCPServer2.IRCJobTypes.OpenLPTPort, szPortName & ",0," & False & "," & iSendBufferLength & "," & eHandShake & "," & iPrinterDelay & "," & iGetPaperStatus & "," & iSendWholePacket, RECIEVE_TIMEOUT_SECONDS)
             If (objReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK) Then
                 Try
                     iResult = Val(objReply(0))
@@ -217,8 +217,8 @@ Partial Public Class cTCPClient2
         Dim objResult As New cOpenPortResult
         Dim iResult As Integer = 0
         Dim iCount As Integer
-        Dim iBGPS As Integer = 0
-        Dim iBSWP As Integer = 0
+        Dim iGetPaperStatus As Integer = 0
+        Dim iSendWholePacket As Integer = 0
 
         objResult.m_szError = String.Empty
         objResult.m_eResult = eComPortStatus.eNotAvailable
@@ -227,16 +227,16 @@ Partial Public Class cTCPClient2
             iSendBufferLength = 1024
         End If
         If bGetPaperStatus Then
-            iBGPS = 1
+            iGetPaperStatus = 1
         End If
         If bSendWholePacket Then
-            iBSWP = 1
+            iSendWholePacket = 1
         End If
         For iCount = 1 To iTrys
             ' The OPOS payload adds the logo flag (as "True" or "False") and the code page after
             ' the printer delay. The paper-status and whole-packet flags move two places further
             ' on.
-            objReply = InitJob(cTCPServer2.IRCJobTypes.OpenOPOSPort, szPortName & ",0," & False & "," & iSendBufferLength & "," & eHandShake & "," & iPrinterDelay & "," & bSendLogo & "," & iCodePage & "," & iBGPS & "," & iBSWP, RECIEVE_TIMEOUT_SECONDS)
+            objReply = InitJob(cTCPServer2.IRCJobTypes.OpenOPOSPort, szPortName & ",0," & False & "," & iSendBufferLength & "," & eHandShake & "," & iPrinterDelay & "," & bSendLogo & "," & iCodePage & "," & iGetPaperStatus & "," & iSendWholePacket, RECIEVE_TIMEOUT_SECONDS)
             If (objReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK) Then
                 Try
                     iResult = Val(objReply(0))
@@ -281,8 +281,8 @@ Partial Public Class cTCPClient2
         Dim objResult As New cOpenPortResult
         Dim iResult As Integer = 0
         Dim iCount As Integer
-        Dim iBGPS As Integer = 0
-        Dim iBSWP As Integer = 0
+        Dim iGetPaperStatus As Integer = 0
+        Dim iSendWholePacket As Integer = 0
 
         objResult.m_szError = String.Empty
         objResult.m_eResult = eComPortStatus.eNotAvailable
@@ -291,16 +291,16 @@ Partial Public Class cTCPClient2
             iSendBufferLength = 1024
         End If
         If bGetPaperStatus Then
-            iBGPS = 1
+            iGetPaperStatus = 1
         End If
         If bSendWholePacket Then
-            iBSWP = 1
+            iSendWholePacket = 1
         End If
 
         For iCount = 1 To iTrys
             ' lPrinterNo goes between the paper-status flag and the whole-packet flag. Those last
             ' two fields therefore sit in a different position from the OPOS payload.
-            objReply = InitJob(cTCPServer2.IRCJobTypes.OpenWindowsPort, szPortName & ",0," & False & "," & iSendBufferLength & "," & eHandShake & "," & iPrinterDelay & "," & bSendLogo & "," & iCodePage & "," & iBGPS & "," & lPrinterNo & "," & iBSWP, RECIEVE_TIMEOUT_SECONDS)
+            objReply = InitJob(cTCPServer2.IRCJobTypes.OpenWindowsPort, szPortName & ",0," & False & "," & iSendBufferLength & "," & eHandShake & "," & iPrinterDelay & "," & bSendLogo & "," & iCodePage & "," & iGetPaperStatus & "," & lPrinterNo & "," & iSendWholePacket, RECIEVE_TIMEOUT_SECONDS)
             If (objReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK) Then
                 Try
                     ' Unlike the other open methods, this uses implicit conversion instead of Val.

@@ -39,23 +39,23 @@ Partial Public Class cTCPClient2
             If m_bError AndAlso m_szErrorDesc.Length > 1 Then
                 Dim iCount As Integer = 1
                 Dim objAL As New ArrayList
-                Dim szCrud As String = String.Empty
+                Dim szField As String = String.Empty
 
                 ' A field is taken only when its 16th character arrives, so a shorter tail is
                 ' dropped. Blank fields are skipped. Every "?" field is dropped after setting
                 ' bASKSeen, wherever it appears.
                 For Each szChar As String In m_szErrorDesc
-                    szCrud &= szChar
+                    szField &= szChar
                     If iCount = 16 Then
-                        szCrud = Trim(szCrud)
-                        If szCrud.Length > 0 Then
-                            If szCrud = "?" Then
+                        szField = Trim(szField)
+                        If szField.Length > 0 Then
+                            If szField = "?" Then
                                 bASKSeen = True
                             Else
-                                objAL.Add(szCrud)
+                                objAL.Add(szField)
                             End If
                         End If
-                        szCrud = String.Empty
+                        szField = String.Empty
                         iCount = 1
                     Else
                         iCount += 1
@@ -883,7 +883,7 @@ Partial Public Class cTCPClient2
     ''' When not connected, nothing is sent and False is returned. A null string goes as an empty
     ''' packet.
     ''' </summary>
-    Private Function DataTransmit(ByVal szData As String, Optional ByVal cStartChar As cTCPServer2.PacketTypes = cTCPServer2.PacketTypes.NORMAL) As Boolean
+    Private Function DataTransmit(ByVal szData As String, Optional ByVal ePktType As cTCPServer2.PacketTypes = cTCPServer2.PacketTypes.NORMAL) As Boolean
 
         Dim bWas As Boolean = False
 
@@ -894,7 +894,7 @@ Partial Public Class cTCPClient2
                 szData = String.Empty
             End If
 
-            Dim arrSend() As Byte = cTCPSession.CreateSendBuff(cTCPServer2.ConvertStringToByteArray(szData), cStartChar)
+            Dim arrSend() As Byte = cTCPSession.CreateSendBuff(cTCPServer2.ConvertStringToByteArray(szData), ePktType)
 
             bWas = m_objClientSocket.WriteBytes(arrSend)
         End If
@@ -905,12 +905,12 @@ Partial Public Class cTCPClient2
     ''' <summary>
     ''' Unlike the string overload, a call made while not connected is not logged.
     ''' </summary>
-    Private Function DataTransmit(ByVal arrDataBuff As Byte(), Optional ByVal cStartChar As cTCPServer2.PacketTypes = cTCPServer2.PacketTypes.NORMAL) As Boolean
+    Private Function DataTransmit(ByVal arrDataBuff As Byte(), Optional ByVal ePktType As cTCPServer2.PacketTypes = cTCPServer2.PacketTypes.NORMAL) As Boolean
         If Not m_objClientSocket.Connected Then
             Return False
         Else
             'create send buffer
-            Dim arrSend() As Byte = cTCPSession.CreateSendBuff(arrDataBuff, cStartChar)
+            Dim arrSend() As Byte = cTCPSession.CreateSendBuff(arrDataBuff, ePktType)
 
             'send data.
             Return m_objClientSocket.WriteBytes(arrSend)

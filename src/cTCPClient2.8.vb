@@ -327,18 +327,18 @@ Partial Public Class cTCPClient2
 
             Get
 
-                Dim lConnected As Boolean
+                Dim bConnected As Boolean
 
-                lConnected = False
+                bConnected = False
                 If m_objSocket IsNot Nothing Then
                     Try
-                        lConnected = m_objSocket.Connected
+                        bConnected = m_objSocket.Connected
                     Catch ex As Exception
-                        lConnected = False
+                        bConnected = False
                     End Try
                 End If
 
-                Connected = CBool(lConnected)
+                Connected = CBool(bConnected)
 
             End Get
 
@@ -467,7 +467,7 @@ Partial Public Class cTCPClient2
             Dim objGuestInfo As cExternalDeviceRoomComms.cRoomResult.cRoomGuest
             Dim arrData() As String
             arrData = szData.Split(vbLf)
-            Dim szData2 As String = String.Empty
+            Dim szField As String = String.Empty
             Dim szHdr As String
             Dim arrElements() As String
             For Each vData As String In arrData
@@ -483,21 +483,21 @@ Partial Public Class cTCPClient2
                                 ' m_bError False.
                                 arrElements = vData.Split(vbStxChar)
                                 For x As Integer = 0 To arrElements.Length - 1
-                                    szData2 = arrElements(x)
+                                    szField = arrElements(x)
                                     Select Case x
                                         Case FLD_HEADER_ID
                                         Case FLD_ROOM_NUMBER
-                                            m_szRoomNo = szData2
+                                            m_szRoomNo = szField
                                         Case FLD_BOOKING_NO
                                             ' CLng throws on an empty or non-numeric booking
                                             ' field.
-                                            m_lBookingNo = CLng(szData2)
+                                            m_lBookingNo = CLng(szField)
                                         Case FLD_ERROR_DESC
-                                            m_szErrorDesc = szData2
+                                            m_szErrorDesc = szField
                                         Case FLD_ERROR
                                             ' Matches the "True"/"False" text that DataString
                                             ' writes for the Boolean.
-                                            m_bError = CBool(szData2)
+                                            m_bError = CBool(szField)
                                     End Select
                                 Next
 
@@ -635,20 +635,20 @@ Partial Public Class cTCPClient2
             Const FLD_REFERENCE = 2
 
             Dim arrData() As String
-            Dim szHdr As String
+            Dim szField As String
 
             arrData = szData.Split(vbStxChar)
             ' Fields beyond the third are ignored. Missing fields leave the current values
             ' unchanged.
             For iIndex As Integer = 0 To arrData.Length - 1
-                szHdr = arrData(iIndex)
+                szField = arrData(iIndex)
                 Select Case iIndex
                     Case FLD_ERROR
-                        m_bError = cUtilities.StringToBool(szHdr)
+                        m_bError = cUtilities.StringToBool(szField)
                     Case FLD_ERROR_DESC
-                        m_szErrorDesc = cUtilities.StringtoString(szHdr)
+                        m_szErrorDesc = cUtilities.StringtoString(szField)
                     Case FLD_REFERENCE
-                        m_szReference = cUtilities.StringtoString(szHdr)
+                        m_szReference = cUtilities.StringtoString(szField)
                 End Select
             Next
 
