@@ -338,7 +338,7 @@ Partial Public Class cTCPClient2
                     End Try
                 End If
 
-                Connected = CBool(bConnected)
+                Connected = bConnected
 
             End Get
 
