@@ -572,7 +572,7 @@ Partial Public Class cTCPClient2
     ''' means the 30-second default. The wait limit is set again before every wait for bytes. Always
     ''' returns a buffer, so callers check Status.
     ''' </summary>
-    Public Function GetReply(Optional ByVal iTimeOut As Integer = 30) As cTCPDataBuffer2
+    Public Function GetReply(Optional ByVal iTimeOut As Integer = RECIEVE_TIMEOUT_SECONDS) As cTCPDataBuffer2
         Dim objResult As New cTCPDataBuffer2(Nothing, -1)
         Dim tTimer As New cTimer(0)
         Dim iByteCount As Integer
@@ -647,7 +647,7 @@ Partial Public Class cTCPClient2
     ''' <summary>
     ''' Unlike the other overload, an iTimeOut below 1 is not replaced with 30.
     ''' </summary>
-    Public Function GetReply(fs As IO.FileStream, lExpectedSize As Long, Optional ByVal iTimeOut As Integer = 30) As cTCPDataBuffer2
+    Public Function GetReply(fs As IO.FileStream, lExpectedSize As Long, Optional ByVal iTimeOut As Integer = RECIEVE_TIMEOUT_SECONDS) As cTCPDataBuffer2
         Dim tTimer As New cTimer(0)
         Dim iByteCount As Integer
         Dim Result As cTCPDataBuffer2
@@ -726,7 +726,7 @@ Partial Public Class cTCPClient2
     ''' </summary>
     Public Function InitKVJob(eJob As cTCPServer2.IRCKV2JobTypes, _
                             Optional ByVal szJobData As String = "", _
-                            Optional ByVal lTimeOut As Integer = 30) As cTCPDataBuffer2
+                            Optional ByVal lTimeOut As Integer = RECIEVE_TIMEOUT_SECONDS) As cTCPDataBuffer2
         Dim RecievedData As cTCPDataBuffer2 = Nothing
         Dim tStart As Date
 
@@ -779,7 +779,7 @@ Partial Public Class cTCPClient2
     End Function
     Public Function InitJob(eJob As cTCPServer2.IRCJobTypes, _
                             Optional ByVal szJobData As String = "", _
-                            Optional ByVal lTimeOut As Integer = 30) As cTCPDataBuffer2
+                            Optional ByVal lTimeOut As Integer = RECIEVE_TIMEOUT_SECONDS) As cTCPDataBuffer2
         Dim RecievedData As cTCPDataBuffer2 = Nothing
         Dim tStart As Date
 
