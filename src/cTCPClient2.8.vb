@@ -620,11 +620,9 @@ Partial Public Class cTCPClient2
             Get
                 ' Three STX-separated fields in a fixed order: error flag, error text, reference.
                 ' DecodePacket reads them back by position.
-                Dim szData As String = m_bError & vbStxChar _
+                Return m_bError & vbStxChar _
                         & m_szErrorDesc & vbStxChar _
                         & m_szReference
-
-                Return szData
             End Get
         End Property
 
