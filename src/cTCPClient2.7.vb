@@ -39,23 +39,23 @@ Partial Public Class cTCPClient2
             If m_bError AndAlso m_szErrorDesc.Length > 1 Then
                 Dim iCount As Integer = 1
                 Dim objAL As New ArrayList
-                Dim szCrud As String = String.Empty
+                Dim szField As String = String.Empty
 
                 ' A field is taken only when its 16th character arrives, so a shorter tail is
                 ' dropped. Blank fields are skipped. Every "?" field is dropped after setting
                 ' bASKSeen, wherever it appears.
                 For Each szChar As String In m_szErrorDesc
-                    szCrud &= szChar
+                    szField &= szChar
                     If iCount = 16 Then
-                        szCrud = Trim(szCrud)
-                        If szCrud.Length > 0 Then
-                            If szCrud = "?" Then
+                        szField = Trim(szField)
+                        If szField.Length > 0 Then
+                            If szField = "?" Then
                                 bASKSeen = True
                             Else
-                                objAL.Add(szCrud)
+                                objAL.Add(szField)
                             End If
                         End If
-                        szCrud = String.Empty
+                        szField = String.Empty
                         iCount = 1
                     Else
                         iCount += 1
@@ -572,7 +572,7 @@ Partial Public Class cTCPClient2
     ''' means the 30-second default. The wait limit is set again before every wait for bytes. Always
     ''' returns a buffer, so callers check Status.
     ''' </summary>
-    Public Function GetReply(Optional ByVal iTimeOut As Integer = 30) As cTCPDataBuffer2
+    Public Function GetReply(Optional ByVal iTimeOut As Integer = RECIEVE_TIMEOUT_SECONDS) As cTCPDataBuffer2
         Dim objResult As New cTCPDataBuffer2(Nothing, -1)
         Dim tTimer As New cTimer(0)
         Dim iByteCount As Integer
@@ -647,7 +647,7 @@ Partial Public Class cTCPClient2
     ''' <summary>
     ''' Unlike the other overload, an iTimeOut below 1 is not replaced with 30.
     ''' </summary>
-    Public Function GetReply(fs As IO.FileStream, lExpectedSize As Long, Optional ByVal iTimeOut As Integer = 30) As cTCPDataBuffer2
+    Public Function GetReply(fs As IO.FileStream, lExpectedSize As Long, Optional ByVal iTimeOut As Integer = RECIEVE_TIMEOUT_SECONDS) As cTCPDataBuffer2
         Dim tTimer As New cTimer(0)
         Dim iByteCount As Integer
         Dim Result As cTCPDataBuffer2
@@ -726,7 +726,7 @@ Partial Public Class cTCPClient2
     ''' </summary>
     Public Function InitKVJob(eJob As cTCPServer2.IRCKV2JobTypes, _
                             Optional ByVal szJobData As String = "", _
-                            Optional ByVal lTimeOut As Integer = 30) As cTCPDataBuffer2
+                            Optional ByVal lTimeOut As Integer = RECIEVE_TIMEOUT_SECONDS) As cTCPDataBuffer2
         Dim RecievedData As cTCPDataBuffer2 = Nothing
         Dim tStart As Date
 
@@ -779,7 +779,7 @@ Partial Public Class cTCPClient2
     End Function
     Public Function InitJob(eJob As cTCPServer2.IRCJobTypes, _
                             Optional ByVal szJobData As String = "", _
-                            Optional ByVal lTimeOut As Integer = 30) As cTCPDataBuffer2
+                            Optional ByVal lTimeOut As Integer = RECIEVE_TIMEOUT_SECONDS) As cTCPDataBuffer2
         Dim RecievedData As cTCPDataBuffer2 = Nothing
         Dim tStart As Date
 
@@ -883,7 +883,7 @@ Partial Public Class cTCPClient2
     ''' When not connected, nothing is sent and False is returned. A null string goes as an empty
     ''' packet.
     ''' </summary>
-    Private Function DataTransmit(ByVal szData As String, Optional ByVal cStartChar As cTCPServer2.PacketTypes = cTCPServer2.PacketTypes.NORMAL) As Boolean
+    Private Function DataTransmit(ByVal szData As String, Optional ByVal ePktType As cTCPServer2.PacketTypes = cTCPServer2.PacketTypes.NORMAL) As Boolean
 
         Dim bWas As Boolean = False
 
@@ -894,7 +894,7 @@ Partial Public Class cTCPClient2
                 szData = String.Empty
             End If
 
-            Dim arrSend() As Byte = cTCPSession.CreateSendBuff(cTCPServer2.ConvertStringToByteArray(szData), cStartChar)
+            Dim arrSend() As Byte = cTCPSession.CreateSendBuff(cTCPServer2.ConvertStringToByteArray(szData), ePktType)
 
             bWas = m_objClientSocket.WriteBytes(arrSend)
         End If
@@ -905,12 +905,12 @@ Partial Public Class cTCPClient2
     ''' <summary>
     ''' Unlike the string overload, a call made while not connected is not logged.
     ''' </summary>
-    Private Function DataTransmit(ByVal arrDataBuff As Byte(), Optional ByVal cStartChar As cTCPServer2.PacketTypes = cTCPServer2.PacketTypes.NORMAL) As Boolean
+    Private Function DataTransmit(ByVal arrDataBuff As Byte(), Optional ByVal ePktType As cTCPServer2.PacketTypes = cTCPServer2.PacketTypes.NORMAL) As Boolean
         If Not m_objClientSocket.Connected Then
             Return False
         Else
             'create send buffer
-            Dim arrSend() As Byte = cTCPSession.CreateSendBuff(arrDataBuff, cStartChar)
+            Dim arrSend() As Byte = cTCPSession.CreateSendBuff(arrDataBuff, ePktType)
 
             'send data.
             Return m_objClientSocket.WriteBytes(arrSend)
