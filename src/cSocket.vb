@@ -232,7 +232,7 @@ Public Class cSocket
     Public Function Read(ByVal iTimeOut As Integer, ByVal bEndMkr As Byte, ByVal szFieldSep As String) As cSocket.cReadResult
         Dim dtTimeOut As Date
         Dim iBytesRead As Integer
-        Dim lDataSintoBuff As Int64 = 0
+        Dim lTotalBytes As Int64 = 0
         Dim arrReadBuff(60000) As Byte
         Dim result As New cSocket.cReadResult
         result.m_bPacketComplete = False
@@ -277,7 +277,7 @@ Public Class cSocket
                     arrReadBuff.Initialize()
                     iBytesRead = Me.ReadBytes(arrReadBuff)
                     If iBytesRead > 0 Then
-                        lDataSintoBuff = lDataSintoBuff + iBytesRead
+                        lTotalBytes = lTotalBytes + iBytesRead
                         AddToArray(arrReadBuff, result.m_arrBytes, iBytesRead)
                         'check end markers this time round
                         Dim iEndMkr As Integer = -1
@@ -311,7 +311,7 @@ Public Class cSocket
     Public Function Read(ByVal iTimeOut As Integer, ByVal bEndMkr As Byte, ByVal szFieldSep As String, ByVal bStartMarker As Byte) As cSocket.cReadResult
         Dim dtTimeOut As Date
         Dim iBytesRead As Integer
-        Dim lDataSintoBuff As Int64 = 0
+        Dim lTotalBytes As Int64 = 0
         Dim arrReadBuff(60000) As Byte
         Dim result As New cSocket.cReadResult
         result.m_bPacketComplete = False
@@ -356,7 +356,7 @@ Public Class cSocket
                     arrReadBuff.Initialize()
                     iBytesRead = Me.ReadBytes(arrReadBuff)
                     If iBytesRead > 0 Then
-                        lDataSintoBuff = lDataSintoBuff + iBytesRead
+                        lTotalBytes = lTotalBytes + iBytesRead
                         AddToArray(arrReadBuff, result.m_arrBytes, iBytesRead)
 
                         'check end markers this time round
@@ -400,7 +400,7 @@ Public Class cSocket
     End Sub
     Public Function Read2(ByVal iTimeOut As Integer, ByVal bEndMkr As Byte, ByVal szFieldSep As String, ByVal bStartMarker As Byte) As cSocket.cReadResult
         Dim iBytesRead As Integer
-        Dim lDataSintoBuff As Int64 = 0
+        Dim lTotalBytes As Int64 = 0
         Dim arrReadBuff(60000) As Byte
         Dim result As New cSocket.cReadResult
         Me.m_bAbortRead = False
@@ -449,7 +449,7 @@ Public Class cSocket
             End If
             If iBytesRead > 0 Then
                 dtTimeOut = Date.Now.AddSeconds(iTimeOut)
-                lDataSintoBuff = lDataSintoBuff + iBytesRead
+                lTotalBytes = lTotalBytes + iBytesRead
                 AddToArray(arrReadBuff, result.m_arrBytes, iBytesRead)
 
                 'check end markers this time round
@@ -802,8 +802,8 @@ Public Class cSocket
             SyncLock Me
                 If Not Me.m_objSocket Is Nothing Then
                     Dim bSelectRead = Me.m_objSocket.Poll(1000, Net.Sockets.SelectMode.SelectRead)
-                    Dim bSAvailableZero = (Me.Available = 0)
-                    If bSelectRead AndAlso bSAvailableZero = True Then
+                    Dim bAvailableZero = (Me.Available = 0)
+                    If bSelectRead AndAlso bAvailableZero = True Then
                         bRet = False
                     Else
                         bRet = True
