@@ -257,20 +257,20 @@ TryAgain:
 
             'We are expecting an end marker that tells us the data transmission for this
             If szEndMarker.Length > 0 Then
-                Dim bytChars() As Char = szEndMarker.ToCharArray
-                Dim bytKeep() As Char
+                Dim arrMarkerChars() As Char = szEndMarker.ToCharArray
+                Dim arrReplyChars() As Char
                 Dim j2 As Integer
                 bNotFound = False
                 ' Start index where the marker would sit at the end of the text. Example: reply
                 ' "ABCEND" with marker "END" gives j = 3, so positions 3 to 5 are compared.
                 j = objReply.ReplyString.Length - szEndMarker.Length
-                bytKeep = objReply.ReplyString.ToCharArray()
+                arrReplyChars = objReply.ReplyString.ToCharArray()
                 ' Reply is shorter than the marker, so read again.
                 If j < 0 Then
                     'keep looking
                 Else
-                    For j2 = 0 To bytChars.Length - 1
-                        If Asc(bytChars(j2)) <> Asc(bytKeep(j)) Then
+                    For j2 = 0 To arrMarkerChars.Length - 1
+                        If Asc(arrMarkerChars(j2)) <> Asc(arrReplyChars(j)) Then
                             'Keep the flags separate as C00 is the same
                             'as END See below
                             bNotFound = True
@@ -412,17 +412,17 @@ TryAgain:
 
             'We are expecting an end marker that tells us the data transmission for this
             If szEndMarker.Length > 0 Then
-                Dim bytChars() As Char = szEndMarker.ToCharArray
-                Dim bytKeep() As Char
+                Dim arrMarkerChars() As Char = szEndMarker.ToCharArray
+                Dim arrReplyChars() As Char
                 Dim j2 As Integer
                 bNotFound = False
                 j = objReply.ReplyString.Length - szEndMarker.Length
-                bytKeep = objReply.ReplyString.ToCharArray()
+                arrReplyChars = objReply.ReplyString.ToCharArray()
                 If j < 0 Then
                     'keep looking
                 Else
-                    For j2 = 0 To bytChars.Length - 1
-                        If Asc(bytChars(j2)) <> Asc(bytKeep(j)) Then
+                    For j2 = 0 To arrMarkerChars.Length - 1
+                        If Asc(arrMarkerChars(j2)) <> Asc(arrReplyChars(j)) Then
                             'Keep the flags separate as C00 is the same
                             'as END See below
                             bNotFound = True
@@ -556,17 +556,17 @@ TryAgain:
 
             'We are expecting an end marker that tells us the data transmission for this
             If szEndMarker.Length > 0 Then
-                Dim bytChars() As Char = szEndMarker.ToCharArray
-                Dim bytKeep() As Char
+                Dim arrMarkerChars() As Char = szEndMarker.ToCharArray
+                Dim arrReplyChars() As Char
                 Dim j2 As Integer
                 bNotFound = False
                 j = objReply.ReplyString.Length - szEndMarker.Length
-                bytKeep = objReply.ReplyString.ToCharArray()
+                arrReplyChars = objReply.ReplyString.ToCharArray()
                 If j < 0 Then
                     'keep looking
                 Else
-                    For j2 = 0 To bytChars.Length - 1
-                        If Asc(bytChars(j2)) <> Asc(bytKeep(j)) Then
+                    For j2 = 0 To arrMarkerChars.Length - 1
+                        If Asc(arrMarkerChars(j2)) <> Asc(arrReplyChars(j)) Then
                             'Keep the flags separate as C00 is the same
                             'as END See below
                             bNotFound = True
