@@ -179,18 +179,18 @@ Public Class cSimpleTCPClient
         Return objResult
     End Function
 
-    Protected Sub ConnectCompletedWithTimeout(ByVal iResult As IAsyncResult)
+    Protected Sub ConnectCompletedWithTimeout(ByVal objAsyncResult As IAsyncResult)
         Dim bConn As Boolean = False
 
         Try
-            Dim objSocket As Socket = CType(iResult.AsyncState, Socket)
+            Dim objSocket As Socket = CType(objAsyncResult.AsyncState, Socket)
             If objSocket IsNot Nothing Then
                 'I HAVE NO IDEA WHY BUT WE NEED THIS EMPTY TRY CATCH OR IT CAUSES 
                 'THE SOCKET TO BLOCK IN ANOTHER THREAD****
 
                 Try
                     ' Complete the BeginConnect() request
-                    objSocket.EndConnect(iResult)
+                    objSocket.EndConnect(objAsyncResult)
                 Catch excp As Exception
                 End Try
 
@@ -273,16 +273,16 @@ Public Class cSimpleTCPClient
 
         Default ReadOnly Property ReplyString(ByVal iField As Integer) As String
             Get
-                Dim szReply() As String
+                Dim arrFields() As String
                 Dim sz As String = String.Empty
 
                 ' Fields are separated by character 4 and numbered from 1. For the data "A", char
                 ' 4, "B", field 2 gives "B". Field 0 or a field past the end gives an empty
                 ' string.
-                szReply = Me.Data.Split(Chr(4))
+                arrFields = Me.Data.Split(Chr(4))
 
                 Try
-                    sz = szReply(iField - 1)
+                    sz = arrFields(iField - 1)
                 Catch ex As Exception
                     sz = String.Empty
                 End Try
@@ -461,15 +461,15 @@ Public Class cSimpleTCPClient
         ''' array.
         ''' </summary>
         Private Sub AddToArray(ByVal arrToAdd() As Byte, ByRef arrMain() As Byte, ByVal lBytesToAdd As Long)
-            Dim lLenToAdd As Long, lPos As Long
+            Dim lOrigLen As Long, lPos As Long
             If arrMain IsNot Nothing Then
-                lLenToAdd = arrMain.Length
-                ReDim Preserve arrMain(lLenToAdd + lBytesToAdd - 1)
+                lOrigLen = arrMain.Length
+                ReDim Preserve arrMain(lOrigLen + lBytesToAdd - 1)
             Else
-                lLenToAdd = 0
+                lOrigLen = 0
                 ReDim arrMain(lBytesToAdd - 1)
             End If
-            lPos = lLenToAdd
+            lPos = lOrigLen
             Array.Copy(arrToAdd, 0, arrMain, lPos, lBytesToAdd)
         End Sub
 
@@ -563,8 +563,8 @@ Public Class cSimpleTCPClient
     End Function
 
     Public Function ConnectedWithPoll() As Boolean
-        Dim bErrorOrDataAvailable As Boolean = False
-        Dim bErrorOnly As Boolean
+        Dim bConnected As Boolean = False
+        Dim bNoneAvailable As Boolean
 
         Try
             ' No client, no socket, an unconnected client or any exception all give False.
@@ -574,17 +574,17 @@ Public Class cSimpleTCPClient
                         ' The Poll timeout is in microseconds, so 1000 waits 1 ms. Readable with
                         ' nothing available means the peer closed, so this returns False. Readable
                         ' with data, or not readable, counts as still connected.
-                        Dim b As Boolean = m_objTCPClient.Client.Poll(1000, SelectMode.SelectRead)
-                        bErrorOnly = (Me.Available = 0)
-                        If b Then
-                            If bErrorOnly = True Then
-                                bErrorOrDataAvailable = False
+                        Dim bReadable As Boolean = m_objTCPClient.Client.Poll(1000, SelectMode.SelectRead)
+                        bNoneAvailable = (Me.Available = 0)
+                        If bReadable Then
+                            If bNoneAvailable = True Then
+                                bConnected = False
                             Else
                                 ' it's closed OR there is data
-                                bErrorOrDataAvailable = True
+                                bConnected = True
                             End If
                         Else
-                            bErrorOrDataAvailable = True
+                            bConnected = True
                         End If
 
                         'Poll(aValue As Integer, aMode As System.Net.Sockets.SelectMode) As Boolean)
@@ -618,12 +618,12 @@ Public Class cSimpleTCPClient
             Return False
         End Try
 
-        If bErrorOrDataAvailable = False Then
+        If bConnected = False Then
             Thread.Sleep(0)
         End If
 
 
-        Return bErrorOrDataAvailable
+        Return bConnected
 
     End Function
 
