@@ -112,12 +112,12 @@ Public Class cSimpleTCPServer
 		End Try
 	End Sub
 	Private Sub Session_OnDisconnect(ByVal sender As Object, ByVal e As TCPServerEventArgs)
-		Dim objClient As cSimpleTCPSession = CType(sender, cSimpleTCPSession)
+		Dim objSession As cSimpleTCPSession = CType(sender, cSimpleTCPSession)
 		' Detaching here means this session raises nothing further to the host after its
 		' disconnect.
-		RemoveHandler objClient.OnDisconnect, AddressOf Session_OnDisconnect
-		RemoveHandler objClient.OnPacketsRecieved, AddressOf Session_OnPacketsRecieved
-		RemoveHandler objClient.Status, AddressOf Session_Status
+		RemoveHandler objSession.OnDisconnect, AddressOf Session_OnDisconnect
+		RemoveHandler objSession.OnPacketsRecieved, AddressOf Session_OnPacketsRecieved
+		RemoveHandler objSession.Status, AddressOf Session_Status
 		RaiseEvent OnDisconnect(sender, e)
 	End Sub
 	Private Sub Client_OnSendData(ByVal sender As Object, ByVal e As TCPServerEventArgs)
