@@ -482,14 +482,14 @@ Public Class cSimpleTCPSession
         End Function
 
         Private Sub AddToArray(ByVal arrToAdd() As Byte, ByRef arrMain() As Byte, ByVal lBytesToAdd As Long)
-            Dim lOldEndBound As Long
+            Dim lOrigLen As Long
             If (arrMain Is Nothing) = False Then
-                lOldEndBound = arrMain.Length
-                ReDim Preserve arrMain(CInt(lOldEndBound + lBytesToAdd - 1))
+                lOrigLen = arrMain.Length
+                ReDim Preserve arrMain(CInt(lOrigLen + lBytesToAdd - 1))
             Else
                 ReDim arrMain(CInt(lBytesToAdd - 1))
             End If
-            System.Array.Copy(arrToAdd, 0, arrMain, lOldEndBound, lBytesToAdd)
+            System.Array.Copy(arrToAdd, 0, arrMain, lOrigLen, lBytesToAdd)
         End Sub
 
     End Class
