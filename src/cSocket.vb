@@ -120,7 +120,7 @@ Public Class cSocket
                 Dim dblVal As Double = 0
                 If szValue.Length > 0 Then
                     Try
-                        dblVal = CDbl(Val(szValue))
+                        dblVal = Val(szValue)
                     Catch ex As Exception
                         dblVal = 0
                     End Try
@@ -575,8 +575,8 @@ Public Class cSocket
         Dim intOnByte As UInteger = &H1
         If keepAliveTime = 0 Or keepAliveInterval = 0 Then intOnByte = 0
         System.Array.Copy(System.BitConverter.GetBytes(intOnByte), 0, keepAliveOnByte, 0 * 4, 4)
-        System.Array.Copy(System.BitConverter.GetBytes(CType(keepAliveTime, UInteger)), 0, keepAliveOnByte, 1 * 4, 4)
-        System.Array.Copy(System.BitConverter.GetBytes(CType(keepAliveInterval, UInteger)), 0, keepAliveOnByte, 2 * 4, 4)
+        System.Array.Copy(System.BitConverter.GetBytes(keepAliveTime), 0, keepAliveOnByte, 1 * 4, 4)
+        System.Array.Copy(System.BitConverter.GetBytes(keepAliveInterval), 0, keepAliveOnByte, 2 * 4, 4)
         Try
             Dim bytesWrittenConnectionStatus As Byte() = System.BitConverter.GetBytes(CType(0, UInteger))
             tcpSocket.IOControl(IOControlCode.KeepAliveValues, keepAliveOnByte, bytesWrittenConnectionStatus)
