@@ -461,7 +461,7 @@ Public Class cSimpleTCPClient
         ''' array.
         ''' </summary>
         Private Sub AddToArray(ByVal arrToAdd() As Byte, ByRef arrMain() As Byte, ByVal lBytesToAdd As Long)
-            Dim lOrigLen As Long, lPos As Long
+            Dim lOrigLen As Long
             If arrMain IsNot Nothing Then
                 lOrigLen = arrMain.Length
                 ReDim Preserve arrMain(lOrigLen + lBytesToAdd - 1)
@@ -469,8 +469,7 @@ Public Class cSimpleTCPClient
                 lOrigLen = 0
                 ReDim arrMain(lBytesToAdd - 1)
             End If
-            lPos = lOrigLen
-            Array.Copy(arrToAdd, 0, arrMain, lPos, lBytesToAdd)
+            Array.Copy(arrToAdd, 0, arrMain, lOrigLen, lBytesToAdd)
         End Sub
 
     End Class
