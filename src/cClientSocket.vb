@@ -95,11 +95,11 @@ Public Class cClientSocket
 
         If Not (m_objSocket Is Nothing) Then
 
-            Try ''U1.12
+            Try
                 i = m_objSocket.Send(arrSendBuff, 0, arrSendBuff.Length, SocketFlags.None)
             Catch ex As Exception
                 i = -1
-            End Try 'U1.12
+            End Try
         End If
 
         If (i = arrSendBuff.Length) Then
@@ -175,17 +175,16 @@ Public Class cClientSocket
         Dim j As Integer
 
 
-        'if added for U1.13
         If m_objSocket Is Nothing Then
             objReply.m_eStatus = cTCPReply.enumStatusTypes.DISCONNECTED
             Return objReply
         End If
 
-        Try ''U1.12
+        Try
             lSocketbuffer = m_objSocket.GetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReceiveBuffer)
         Catch ex As Exception
             lSocketbuffer = 0
-        End Try 'U1.12
+        End Try
 
         If lSocketbuffer < 1 Then
             objReply.m_eStatus = cTCPReply.enumStatusTypes.DISCONNECTED
@@ -239,13 +238,13 @@ TryAgain:
 
         bytRecieveBuffer.Initialize()
 
-        Try 'U1.15
+        Try
             iCount = m_objSocket.Receive(bytRecieveBuffer, 0, bytRecieveBuffer.Length, SocketFlags.None)
         Catch ex As Exception
             iCount = -1
             objReply.m_eStatus = cTCPReply.enumStatusTypes.EXCEPTION
             Return objReply
-        End Try 'U1.15
+        End Try
 
         If iCount <> -1 Then
             ' Byte count and text accumulate across passes. The whole buffer is decoded again each
@@ -329,18 +328,17 @@ GotChars:
         Dim j As Integer
 
 
-        'if added for U1.13
         If m_objSocket Is Nothing Then
             objReply.m_eStatus = cTCPReply.enumStatusTypes.DISCONNECTED
             Return objReply
         End If
 
         If iBufferLen < 1 Then
-            Try 'U1.12
+            Try
                 lSocketbuffer = m_objSocket.GetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReceiveBuffer)
             Catch ex As Exception
                 lSocketbuffer = -1
-            End Try 'U1.12
+            End Try
         Else
             ' Upper bound, not length. Example: iBufferLen 512 gives bound 511, which is 512
             ' bytes.
@@ -396,13 +394,13 @@ TryAgain:
 
         bytRecieveBuffer.Initialize()
 
-        Try 'U1.15
+        Try
             iCount = m_objSocket.Receive(bytRecieveBuffer, 0, bytRecieveBuffer.Length, SocketFlags.None)
         Catch ex As Exception
             iCount = -1
             objReply.m_eStatus = cTCPReply.enumStatusTypes.EXCEPTION
             Return objReply
-        End Try 'U1.15
+        End Try
 
         If iCount <> -1 Then
             objReply.m_lBytesRecieved += iCount
@@ -478,17 +476,16 @@ GotChars:
         Dim bNotFound As Boolean
         Dim j As Integer
 
-        'U1.13
         If m_objSocket Is Nothing Then
             objReply.m_eStatus = cTCPReply.enumStatusTypes.DISCONNECTED
             Return objReply
         End If
 
-        Try 'U1.12
+        Try
             lSocketbuffer = m_objSocket.GetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReceiveBuffer)
         Catch ex As Exception
             lSocketbuffer = 0
-        End Try 'U1.12 Getsocketoption not supported
+        End Try 'Getsocketoption not supported
 
         If lSocketbuffer < 1 Then
             objReply.m_eStatus = cTCPReply.enumStatusTypes.DISCONNECTED
@@ -540,13 +537,13 @@ TryAgain:
 
         bytRecieveBuffer.Initialize()
 
-        Try 'U1.15
+        Try
             iCount = m_objSocket.Receive(bytRecieveBuffer, 0, bytRecieveBuffer.Length, SocketFlags.None)
         Catch ex As Exception
             iCount = -1
             objReply.m_eStatus = cTCPReply.enumStatusTypes.EXCEPTION
             Return objReply
-        End Try 'U1.15
+        End Try
 
         If iCount <> -1 Then
             objReply.m_lBytesRecieved += iCount
