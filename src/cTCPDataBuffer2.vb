@@ -210,21 +210,21 @@ Public Class cTCPDataBuffer2
 
     Public ReadOnly Property isPingBack() As Boolean
         Get
-            If m_arrPacket(0) = 4 Then Return True
+            If m_arrPacket(0) = cTCPServer2.PacketTypes.PINGBACK Then Return True
             Return False
         End Get
     End Property
 
     Public ReadOnly Property isPosInitPacket() As Boolean
         Get
-            If m_arrPacket(0) = 1 And m_szStringData.IndexOf("INITJOB") > -1 Then Return True
+            If m_arrPacket(0) = cTCPServer2.PacketTypes.INITJOB And m_szStringData.IndexOf("INITJOB") > -1 Then Return True
             Return False
         End Get
     End Property
 
     Public ReadOnly Property isKVInitPacket() As Boolean
         Get
-            If m_arrPacket(0) = 1 And m_szStringData.IndexOf("INKVJOB") > -1 Then Return True
+            If m_arrPacket(0) = cTCPServer2.PacketTypes.INITJOB And m_szStringData.IndexOf("INKVJOB") > -1 Then Return True
             Return False
         End Get
     End Property
@@ -237,7 +237,7 @@ Public Class cTCPDataBuffer2
 
     Public ReadOnly Property isDisconnectPacket() As Boolean
         Get
-            If m_arrPacket(0) = 3 Then Return True
+            If m_arrPacket(0) = cTCPServer2.PacketTypes.DISCONNECT Then Return True
             Return False
         End Get
     End Property
@@ -342,7 +342,7 @@ Public Class cTCPDataBuffer2
                         If m_fs Is Nothing Then
                             'actually check to see if we have an end marker.
                             If m_arrPacket.Length >= 9 Then
-                                If m_arrPacket(m_arrPacket.Length - 1) = 255 Then
+                                If m_arrPacket(m_arrPacket.Length - 1) = cTCPServer2.ENDMARKER Then
                                     m_bPacketComplete = True
                                     ReDim m_arrData(m_arrPacket.Length - 11)
 
