@@ -261,7 +261,7 @@ Public Class cTCPDataBuffer2
     End Property
 
     Public Sub AddData(ByVal arrBytes() As Byte, ByVal iBytesToAdd As Integer)
-        Dim lTemp As Long
+        Dim lOvershoot As Long
         If Not arrBytes Is Nothing Then
             'Set the number of bytes we expect to recieve the first time around.
             If m_lBytesExpected = -1 Then
@@ -316,8 +316,8 @@ Public Class cTCPDataBuffer2
                 Else
                     'We have overshot a little if the packet size matches the blocksize
                     If m_lBytesRecieved + iBytesToAdd > m_lBytesExpected Then
-                        lTemp = ((m_lBytesRecieved + iBytesToAdd) - m_lBytesExpected)
-                        iBytesToAdd -= lTemp
+                        lOvershoot = ((m_lBytesRecieved + iBytesToAdd) - m_lBytesExpected)
+                        iBytesToAdd -= lOvershoot
                     End If
                     If iBytesToAdd > 0 Then
                         Try
