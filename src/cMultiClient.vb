@@ -313,7 +313,7 @@ Public Class cMultiClient
       If objClient.Connect(m_szIPAddress, 16000) = True Then
         m_objRes = objClient.InitJob(m_eJobCode, m_szData, m_iTimeOut)
         ' Any nonzero status counts as an error and takes its message from the result.
-        If m_objRes.Status <> 0 Then
+        If m_objRes.Status <> cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
           m_bError = True
           m_szError = m_objRes.ErrorMessage
         End If
