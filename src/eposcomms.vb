@@ -232,7 +232,7 @@ Public Class cSendRemoveBackupTrack
                                                             ' Each peer must clear all of its backup tracks
                                                             ' before receiving the new set. If that job fails,
                                                             ' nothing is sent to that peer.
-                                                            If (tcpClient.InitJob(cTCPServer2.IRCJobTypes.RemoveAllBackupTracks, String.Empty, CLng(30)).Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK) Then
+                                                            If (tcpClient.InitJob(cTCPServer2.IRCJobTypes.RemoveAllBackupTracks, String.Empty, 30).Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK) Then
                                                                 For Each tr As String In arrMasterTracks
                                                                     tmp = m_szAppPath & "BackupToSend" & IO.Path.DirectorySeparatorChar & tr & ".Bin"
                                                                     If (System.IO.File.Exists((tmp))) Then
