@@ -146,28 +146,28 @@ Public Class cSendRemoveBackupTrack
             Try
                 'Check if ECR is Master
 
-                Dim thisMasterEcr As EposDatabase.cECRRec = Nothing
-                Dim lpdConfig As New EposDatabase.cTerminalConfig
-                Dim bIsMaster As Boolean = True  ' default to new master ecr
-                If (lpdConfig.Open("Select * From " & lpdConfig.TableName, True)) Then
-                    If (Not lpdConfig.EOF) Then
-                        lpdConfig.LoadEcrRec(m_szAppPath, thisMasterEcr)
+                Dim objThisEcr As EposDatabase.cECRRec = Nothing
+                Dim adoConfig As New EposDatabase.cTerminalConfig
+                Dim bDoResync As Boolean = True
+                If (adoConfig.Open("Select * From " & adoConfig.TableName, True)) Then
+                    If (Not adoConfig.EOF) Then
+                        adoConfig.LoadEcrRec(m_szAppPath, objThisEcr)
                     End If
                 End If
-                lpdConfig.Close()
+                adoConfig.Close()
 
 
-                If (Not thisMasterEcr Is Nothing) Then
-                    bIsMaster = True  ' Ecr is already the master
-                    ' Here bIsMaster means "go ahead". A resync aimed at this till's own EcrNo
+                If (Not objThisEcr Is Nothing) Then
+                    bDoResync = True
+                    ' A resync aimed at this till's own EcrNo
                     ' does nothing. If no terminal config row loads, nothing is done either.
                     If (m_iOnlyForEcrNo > 0) Then
-                        If (m_iOnlyForEcrNo = thisMasterEcr.EcrNo) Then
-                            bIsMaster = False
+                        If (m_iOnlyForEcrNo = objThisEcr.EcrNo) Then
+                            bDoResync = False
                         End If
 
                     End If
-                    If (bIsMaster) Then
+                    If (bDoResync) Then
 
                         '' Clean BackupToSend directory
 
@@ -181,23 +181,23 @@ Public Class cSendRemoveBackupTrack
                         Dim trackFile As String
 
                         Dim szWhere As String = String.Empty
-                        Dim tmp As String
+                        Dim szBackupFile As String
 
 
                         Dim bOk As Boolean
 
                         Dim arrMasterTracks As New ArrayList
 
-                        If (thisMasterEcr.IsMaster) Then
+                        If (objThisEcr.IsMaster) Then
                             ' Build list of files to send
                             If (adoTrackMaster.Open("Select * From TrackingMaster Where IsBackup = 0 AND LocalTrack = 0", True)) Then
                                 Do While Not adoTrackMaster.EOF()
                                     trackFile = adoTrackMaster.StringValue("TrackFileName")
                                     If (trackFile.Length > 0) Then
                                         ' copy file down to backup to Send Folder
-                                        tmp = m_szAppPath & "BackupToSend" & IO.Path.DirectorySeparatorChar & trackFile & ".Bin"
+                                        szBackupFile = m_szAppPath & "BackupToSend" & IO.Path.DirectorySeparatorChar & trackFile & ".Bin"
                                         If (System.IO.File.Exists((m_szAppPath + "TrackMaster" + IO.Path.DirectorySeparatorChar + trackFile + ".Bin"))) Then
-                                            bOk = cUtilities.CopyFile(m_szAppPath + "TrackMaster" + IO.Path.DirectorySeparatorChar + trackFile + ".Bin", tmp)
+                                            bOk = cUtilities.CopyFile(m_szAppPath + "TrackMaster" + IO.Path.DirectorySeparatorChar + trackFile + ".Bin", szBackupFile)
                                         Else
                                             bOk = False
                                         End If
@@ -224,18 +224,18 @@ Public Class cSendRemoveBackupTrack
                                         IRCRec.InitFromIRCDatabase(adoIRC)
                                         If (IRCRec.Platform = EposDatabase.cECRRec.eNumPlatform.EJV) Then
                                             ' This to stop problems with DB IsMaster flag being incorrect (when tech ECRs added without a central update)
-                                            If (IRCRec.VLan = thisMasterEcr.VLan) Then
+                                            If (IRCRec.VLan = objThisEcr.VLan) Then
                                                 If (IRCRec.OnLine) Then
-                                                    If (Not IRCRec.EcrNo = thisMasterEcr.EcrNo) Then
-                                                        Dim tcpClient As New cTCPClient2(m_szAppPath, thisMasterEcr)
+                                                    If (Not IRCRec.EcrNo = objThisEcr.EcrNo) Then
+                                                        Dim tcpClient As New cTCPClient2(m_szAppPath, objThisEcr)
                                                         If (tcpClient.Connect(IRCRec, 16000)) Then
                                                             ' Each peer must clear all of its backup tracks
                                                             ' before receiving the new set. If that job fails,
                                                             ' nothing is sent to that peer.
                                                             If (tcpClient.InitJob(cTCPServer2.IRCJobTypes.RemoveAllBackupTracks, String.Empty, 30).Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK) Then
                                                                 For Each tr As String In arrMasterTracks
-                                                                    tmp = m_szAppPath & "BackupToSend" & IO.Path.DirectorySeparatorChar & tr & ".Bin"
-                                                                    If (System.IO.File.Exists((tmp))) Then
+                                                                    szBackupFile = m_szAppPath & "BackupToSend" & IO.Path.DirectorySeparatorChar & tr & ".Bin"
+                                                                    If (System.IO.File.Exists((szBackupFile))) Then
                                                                         tcpClient.SendBackupTrack(tr)
                                                                     End If
                                                                 Next
@@ -258,8 +258,8 @@ Public Class cSendRemoveBackupTrack
 
                                 ' Finished with the files - Delete them
                                 For Each tr As String In arrMasterTracks
-                                    tmp = m_szAppPath & "BackupToSend" & IO.Path.DirectorySeparatorChar & tr & ".Bin"
-                                    Call cUtilities.DeleteFile(tmp)
+                                    szBackupFile = m_szAppPath & "BackupToSend" & IO.Path.DirectorySeparatorChar & tr & ".Bin"
+                                    Call cUtilities.DeleteFile(szBackupFile)
                                 Next
 
                             End If
@@ -275,10 +275,10 @@ Public Class cSendRemoveBackupTrack
                                         If (Not bDone) Then
                                             IRCRec.InitFromIRCDatabase(adoIRC)
                                             If (IRCRec.Platform = EposDatabase.cECRRec.eNumPlatform.EJV) Then
-                                                If (IRCRec.VLan = thisMasterEcr.VLan) Then
+                                                If (IRCRec.VLan = objThisEcr.VLan) Then
                                                     If (IRCRec.OnLine) Then
-                                                        If (Not IRCRec.EcrNo = thisMasterEcr.EcrNo) Then
-                                                            Dim tcpClient As New cTCPClient2(m_szAppPath, thisMasterEcr)
+                                                        If (Not IRCRec.EcrNo = objThisEcr.EcrNo) Then
+                                                            Dim tcpClient As New cTCPClient2(m_szAppPath, objThisEcr)
                                                             If (tcpClient.Connect(IRCRec, 16000)) Then
                                                                 ' If non master is going to become master We need these tracks or we will start from scratch and loose payouts 
                                                                 ' Clear this kpers backup tracks otherwise resync becomes very large after shutdown and power up
