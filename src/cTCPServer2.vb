@@ -415,17 +415,17 @@ Public Class cTCPServer2
     End Property
 
     Public Sub InitThisEcr()
-        ' The current configuration is snapshotted into objTestEcr before the reload, so the old
+        ' The current configuration is snapshotted into objPreviousEcr before the reload, so the old
         ' and new values can be compared afterwards. If nothing was loaded yet, the snapshot keeps
         ' cECRRec defaults and the call counts as a first load.
         Dim bChanged As Boolean = False
-        Dim bWasConfigChangedByOtherProgram As Boolean = False
-        Dim objTestEcr As New EposDatabase.cECRRec
+        Dim bFirstLoad As Boolean = False
+        Dim objPreviousEcr As New EposDatabase.cECRRec
         Dim szErrMsg As String = String.Empty
         If Not gblThisEcr Is Nothing Then
-            objTestEcr.InitFromEcrRec(gblThisEcr)
+            objPreviousEcr.InitFromEcrRec(gblThisEcr)
         Else
-            bWasConfigChangedByOtherProgram = True
+            bFirstLoad = True
         End If
 
         ' On failure none of the change detection, priority update or resync runs. The two status
@@ -438,19 +438,19 @@ Public Class cTCPServer2
             ' Only EcrNo, IPAddress, IsMaster, VLan and SendSalesToTerminal count as a change.
             ' Edits to the description, host name or other fields report "No Change" and do not
             ' redisplay.
-            If Not objTestEcr.EcrNo = gblThisEcr.EcrNo Then
+            If Not objPreviousEcr.EcrNo = gblThisEcr.EcrNo Then
                 bChanged = True
             End If
-            If Not objTestEcr.IPAddress = gblThisEcr.IPAddress Then
+            If Not objPreviousEcr.IPAddress = gblThisEcr.IPAddress Then
                 bChanged = True
             End If
-            If Not objTestEcr.IsMaster = gblThisEcr.IsMaster Then
+            If Not objPreviousEcr.IsMaster = gblThisEcr.IsMaster Then
                 bChanged = True
             End If
-            If Not objTestEcr.VLan = gblThisEcr.VLan Then
+            If Not objPreviousEcr.VLan = gblThisEcr.VLan Then
                 bChanged = True
             End If
-            If Not objTestEcr.SendSalesToTerminal = gblThisEcr.SendSalesToTerminal Then
+            If Not objPreviousEcr.SendSalesToTerminal = gblThisEcr.SendSalesToTerminal Then
                 bChanged = True
             End If
             ' Process priority is applied on every refresh, not only when the config changed. A
@@ -476,7 +476,7 @@ Public Class cTCPServer2
             End If
             ' This flag is true only when gblThisEcr was Nothing on entry. The backup resync
             ' therefore runs on the first successful load, and only on the Windows platform.
-            If bWasConfigChangedByOtherProgram Then
+            If bFirstLoad Then
                 If Not gblThisEcr Is Nothing AndAlso gblThisEcr.Platform = cECRRec.eNumPlatform.eWindows Then
                     Dim objBackup As New cSendRemoveBackupTrack(m_szAppPath, String.Empty, 0)
                     objBackup.StartResync()
