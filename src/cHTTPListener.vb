@@ -56,8 +56,8 @@ Public Class cHTTPListener
               End If
               If bFriendlyNameOK = True Then
                 ' check the certificate is within date range.....
-                Dim b As Boolean = (DateTime.Compare(DateTime.Now, objX509Certificate2.NotAfter) <= 0 AndAlso DateTime.Compare(DateTime.Now, objX509Certificate2.NotBefore) >= 0)
-                If b = True Then
+                Dim bInDate As Boolean = (DateTime.Compare(DateTime.Now, objX509Certificate2.NotAfter) <= 0 AndAlso DateTime.Compare(DateTime.Now, objX509Certificate2.NotBefore) >= 0)
+                If bInDate = True Then
                   ' check this certificate is for this local machine!
                   Dim bThisMachine As Boolean = False
                   If objX509Certificate2.Subject.ToUpper.IndexOf(szMachineName) >= 0 Then
@@ -78,7 +78,7 @@ Public Class cHTTPListener
                               bCertCreated = True
                               Exit For
                             End If
-                          Next '  For Each szText As String In aRet
+                          Next '  For Each szText As String In arrReturn
                         End If
                       End If
                     Else
@@ -87,7 +87,7 @@ Public Class cHTTPListener
                       Exit Do
                     End If  '  If Me.IsAdministrator = True
                   End If  '  If bThisMachine = True
-                End If  '  If b = True
+                End If  '  If bInDate = True
               End If  '  If bFriendlyNameOK = True
             End If  '  If objX509Certificate2 IsNot Nothing
             If bCertCreated = True Then
@@ -145,35 +145,35 @@ Public Class cHTTPListener
   Public Shared Function OpenStreamWriter(ByRef szFileName As String, ByVal bAppendIfExists As Boolean, _
                                           ByVal bAppendTrys As Boolean) As StreamWriter
     Dim sw As StreamWriter = Nothing
-    Dim szOK As String = String.Empty
+    Dim szTryFileName As String = String.Empty
     For i As Integer = 1 To 5
       If i = 1 Then
-        szOK = szFileName
+        szTryFileName = szFileName
       Else
         Dim iDotPos As Integer = -1
         If bAppendTrys = True Then
           iDotPos = szFileName.IndexOf(".")
         End If
         If iDotPos <> -1 Then
-          szOK = Mid(szFileName, 1, iDotPos)
-          szOK &= "(" & i & ")"
-          szOK &= System.IO.Path.GetExtension(szFileName)
+          szTryFileName = Mid(szFileName, 1, iDotPos)
+          szTryFileName &= "(" & i & ")"
+          szTryFileName &= System.IO.Path.GetExtension(szFileName)
         Else
-          szOK = szFileName
+          szTryFileName = szFileName
         End If
       End If
       If bAppendIfExists = False Then
-        DeleteFile(szOK)
+        DeleteFile(szTryFileName)
       Else
         Thread.Sleep(0)
       End If
       Try
-        sw = New StreamWriter(szOK, bAppendIfExists, System.Text.Encoding.Default)
+        sw = New StreamWriter(szTryFileName, bAppendIfExists, System.Text.Encoding.Default)
       Catch ex As Exception
         sw = Nothing
       End Try
       If sw IsNot Nothing Then
-        szFileName = szOK
+        szFileName = szTryFileName
         Exit For
       Else
         Thread.Sleep(300)
@@ -336,13 +336,13 @@ Public Class cHTTPListener
 
     '  check the http access is set for the current user....
     If IsAdministrator() = True Then
-      Dim Http As String
+      Dim szScheme As String
       If Friendlyname.Length > 0 Then
-        Http = "http"
+        szScheme = "http"
       Else
-        Http = "https"
+        szScheme = "https"
       End If
-      RunDOSCommand("netsh.exe", "http delete urlacl url=""" & Http & "://*:" & iport & "/""", Nothing, True)
+      RunDOSCommand("netsh.exe", "http delete urlacl url=""" & szScheme & "://*:" & iport & "/""", Nothing, True)
     End If
 
     If Friendlyname.Length > 0 Then
@@ -496,7 +496,7 @@ Public Class cHTTPListener
               End If
               m_arrWorkers.Remove(szKey)
             End If
-          Next  ' For Each szKey As String In arrItemsToRemove
+          Next  ' For Each szKey As String In objItemsToRemove
         End If
       End If
     End SyncLock
@@ -724,7 +724,7 @@ Public Class cHTTPListener
       Dim objHttpListenerEventArgs As HttpListenerEventArgs = Nothing
 
       Dim objInputStream As System.IO.Stream = m_objContext.Request.InputStream
-      Dim szText1 As String = String.Empty
+      Dim szBody As String = String.Empty
       If objInputStream IsNot Nothing AndAlso m_objContext.Request.ContentLength64 > 0 Then
         Dim objBody As New MemoryStream
         Dim arrStream(4095) As Byte
@@ -737,7 +737,7 @@ Public Class cHTTPListener
         Catch ex As Exception
         End Try
         Dim arrBody As Byte() = objBody.ToArray
-        szText1 = System.Text.Encoding.UTF8.GetString(arrBody, 0, arrBody.Length)
+        szBody = System.Text.Encoding.UTF8.GetString(arrBody, 0, arrBody.Length)
         objBody.Dispose()
       End If
       If szMethod = "OPTIONS" Then
@@ -748,7 +748,7 @@ Public Class cHTTPListener
         m_objContext.Response.Headers.Add("Content-Type", "text/plain")
         m_objContext.Response.Headers.Add("X-Frame-Options", "DENY")
       Else
-        objHttpListenerEventArgs = New HttpListenerEventArgs(szMethod, String.Empty, szURL, szText1, m_szIP, 0, String.Empty, szContentType)
+        objHttpListenerEventArgs = New HttpListenerEventArgs(szMethod, String.Empty, szURL, szBody, m_szIP, 0, String.Empty, szContentType)
       End If
 
       If objHttpListenerEventArgs IsNot Nothing Then
