@@ -288,7 +288,6 @@ Public Class cHTTPListener
       End If
     End If
     DeleteFile(szBatchFile)
-    Dim idlArrayList As Integer = arrLines.Count
     Return rv
   End Function
 
@@ -675,7 +674,7 @@ Public Class cHTTPListener
     End Sub
 
     Private Sub DoWork()
-      Console.WriteLine(String.Concat(New String() {m_objContext.Request.HttpMethod, " ", m_objContext.Request.RawUrl.ToString(), " Http/", m_objContext.Request.ProtocolVersion.ToString()}))
+      Console.WriteLine(String.Concat(New String() {m_objContext.Request.HttpMethod, " ", m_objContext.Request.RawUrl, " Http/", m_objContext.Request.ProtocolVersion.ToString()}))
       Dim szUser As String = String.Empty
       Dim szPass As String = String.Empty
       For i As Integer = 0 To m_objContext.Request.Headers.Count - 1
@@ -718,7 +717,7 @@ Public Class cHTTPListener
       ' return data to client....
       Dim objStringBuilder As New StringBuilder
 
-      Dim szURL As String = m_objContext.Request.RawUrl.ToString
+      Dim szURL As String = m_objContext.Request.RawUrl
       Dim szMethod As String = m_objContext.Request.HttpMethod.ToUpper
       Dim szContentType As String = m_objContext.Request.ContentType
       Dim objHttpListenerEventArgs As HttpListenerEventArgs = Nothing
