@@ -95,11 +95,11 @@ Public Class cClientSocket
 
         If Not (m_objSocket Is Nothing) Then
 
-            Try ''U1.12
+            Try
                 i = m_objSocket.Send(arrSendBuff, 0, arrSendBuff.Length, SocketFlags.None)
             Catch ex As Exception
                 i = -1
-            End Try 'U1.12
+            End Try
         End If
 
         If (i = arrSendBuff.Length) Then
@@ -175,17 +175,16 @@ Public Class cClientSocket
         Dim j As Integer
 
 
-        'if added for U1.13
         If m_objSocket Is Nothing Then
             objReply.m_eStatus = cTCPReply.enumStatusTypes.DISCONNECTED
             Return objReply
         End If
 
-        Try ''U1.12
+        Try
             lSocketbuffer = m_objSocket.GetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReceiveBuffer)
         Catch ex As Exception
             lSocketbuffer = 0
-        End Try 'U1.12
+        End Try
 
         If lSocketbuffer < 1 Then
             objReply.m_eStatus = cTCPReply.enumStatusTypes.DISCONNECTED
@@ -239,13 +238,13 @@ TryAgain:
 
         bytRecieveBuffer.Initialize()
 
-        Try 'U1.15
+        Try
             iCount = m_objSocket.Receive(bytRecieveBuffer, 0, bytRecieveBuffer.Length, SocketFlags.None)
         Catch ex As Exception
             iCount = -1
             objReply.m_eStatus = cTCPReply.enumStatusTypes.EXCEPTION
             Return objReply
-        End Try 'U1.15
+        End Try
 
         If iCount <> -1 Then
             ' Byte count and text accumulate across passes. The whole buffer is decoded again each
@@ -257,20 +256,20 @@ TryAgain:
 
             'We are expecting an end marker that tells us the data transmission for this
             If szEndMarker.Length > 0 Then
-                Dim bytChars() As Char = szEndMarker.ToCharArray
-                Dim bytKeep() As Char
+                Dim arrMarkerChars() As Char = szEndMarker.ToCharArray
+                Dim arrReplyChars() As Char
                 Dim j2 As Integer
                 bNotFound = False
                 ' Start index where the marker would sit at the end of the text. Example: reply
                 ' "ABCEND" with marker "END" gives j = 3, so positions 3 to 5 are compared.
                 j = objReply.ReplyString.Length - szEndMarker.Length
-                bytKeep = objReply.ReplyString.ToCharArray()
+                arrReplyChars = objReply.ReplyString.ToCharArray()
                 ' Reply is shorter than the marker, so read again.
                 If j < 0 Then
                     'keep looking
                 Else
-                    For j2 = 0 To bytChars.Length - 1
-                        If Asc(bytChars(j2)) <> Asc(bytKeep(j)) Then
+                    For j2 = 0 To arrMarkerChars.Length - 1
+                        If Asc(arrMarkerChars(j2)) <> Asc(arrReplyChars(j)) Then
                             'Keep the flags separate as C00 is the same
                             'as END See below
                             bNotFound = True
@@ -329,18 +328,17 @@ GotChars:
         Dim j As Integer
 
 
-        'if added for U1.13
         If m_objSocket Is Nothing Then
             objReply.m_eStatus = cTCPReply.enumStatusTypes.DISCONNECTED
             Return objReply
         End If
 
         If iBufferLen < 1 Then
-            Try 'U1.12
+            Try
                 lSocketbuffer = m_objSocket.GetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReceiveBuffer)
             Catch ex As Exception
                 lSocketbuffer = -1
-            End Try 'U1.12
+            End Try
         Else
             ' Upper bound, not length. Example: iBufferLen 512 gives bound 511, which is 512
             ' bytes.
@@ -396,13 +394,13 @@ TryAgain:
 
         bytRecieveBuffer.Initialize()
 
-        Try 'U1.15
+        Try
             iCount = m_objSocket.Receive(bytRecieveBuffer, 0, bytRecieveBuffer.Length, SocketFlags.None)
         Catch ex As Exception
             iCount = -1
             objReply.m_eStatus = cTCPReply.enumStatusTypes.EXCEPTION
             Return objReply
-        End Try 'U1.15
+        End Try
 
         If iCount <> -1 Then
             objReply.m_lBytesRecieved += iCount
@@ -412,17 +410,17 @@ TryAgain:
 
             'We are expecting an end marker that tells us the data transmission for this
             If szEndMarker.Length > 0 Then
-                Dim bytChars() As Char = szEndMarker.ToCharArray
-                Dim bytKeep() As Char
+                Dim arrMarkerChars() As Char = szEndMarker.ToCharArray
+                Dim arrReplyChars() As Char
                 Dim j2 As Integer
                 bNotFound = False
                 j = objReply.ReplyString.Length - szEndMarker.Length
-                bytKeep = objReply.ReplyString.ToCharArray()
+                arrReplyChars = objReply.ReplyString.ToCharArray()
                 If j < 0 Then
                     'keep looking
                 Else
-                    For j2 = 0 To bytChars.Length - 1
-                        If Asc(bytChars(j2)) <> Asc(bytKeep(j)) Then
+                    For j2 = 0 To arrMarkerChars.Length - 1
+                        If Asc(arrMarkerChars(j2)) <> Asc(arrReplyChars(j)) Then
                             'Keep the flags separate as C00 is the same
                             'as END See below
                             bNotFound = True
@@ -478,17 +476,16 @@ GotChars:
         Dim bNotFound As Boolean
         Dim j As Integer
 
-        'U1.13
         If m_objSocket Is Nothing Then
             objReply.m_eStatus = cTCPReply.enumStatusTypes.DISCONNECTED
             Return objReply
         End If
 
-        Try 'U1.12
+        Try
             lSocketbuffer = m_objSocket.GetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReceiveBuffer)
         Catch ex As Exception
             lSocketbuffer = 0
-        End Try 'U1.12 Getsocketoption not supported
+        End Try 'Getsocketoption not supported
 
         If lSocketbuffer < 1 Then
             objReply.m_eStatus = cTCPReply.enumStatusTypes.DISCONNECTED
@@ -540,13 +537,13 @@ TryAgain:
 
         bytRecieveBuffer.Initialize()
 
-        Try 'U1.15
+        Try
             iCount = m_objSocket.Receive(bytRecieveBuffer, 0, bytRecieveBuffer.Length, SocketFlags.None)
         Catch ex As Exception
             iCount = -1
             objReply.m_eStatus = cTCPReply.enumStatusTypes.EXCEPTION
             Return objReply
-        End Try 'U1.15
+        End Try
 
         If iCount <> -1 Then
             objReply.m_lBytesRecieved += iCount
@@ -556,17 +553,17 @@ TryAgain:
 
             'We are expecting an end marker that tells us the data transmission for this
             If szEndMarker.Length > 0 Then
-                Dim bytChars() As Char = szEndMarker.ToCharArray
-                Dim bytKeep() As Char
+                Dim arrMarkerChars() As Char = szEndMarker.ToCharArray
+                Dim arrReplyChars() As Char
                 Dim j2 As Integer
                 bNotFound = False
                 j = objReply.ReplyString.Length - szEndMarker.Length
-                bytKeep = objReply.ReplyString.ToCharArray()
+                arrReplyChars = objReply.ReplyString.ToCharArray()
                 If j < 0 Then
                     'keep looking
                 Else
-                    For j2 = 0 To bytChars.Length - 1
-                        If Asc(bytChars(j2)) <> Asc(bytKeep(j)) Then
+                    For j2 = 0 To arrMarkerChars.Length - 1
+                        If Asc(arrMarkerChars(j2)) <> Asc(arrReplyChars(j)) Then
                             'Keep the flags separate as C00 is the same
                             'as END See below
                             bNotFound = True
