@@ -190,17 +190,17 @@ Public Class cTCPTimeoutConnect
   End Function
 
   '===================================================================================================
-  Protected Sub ConnectCompletedWithTimeout(ByVal iResult As System.IAsyncResult)
+  Protected Sub ConnectCompletedWithTimeout(ByVal objAsyncResult As System.IAsyncResult)
     '===================================================================================================
     Dim objSocket As Socket
 
     Try
-      objSocket = CType(iResult.AsyncState, System.Net.Sockets.Socket)
+      objSocket = CType(objAsyncResult.AsyncState, System.Net.Sockets.Socket)
       If objSocket IsNot Nothing Then
         Try
           ' An EndConnect failure is recorded, but Connected is still read, so m_bConnected
           ' reflects the socket's actual state.
-          objSocket.EndConnect(iResult)
+          objSocket.EndConnect(objAsyncResult)
         Catch ex As Exception
           m_szError = "EndConnect Error: " & ex.Message
         End Try

@@ -11,7 +11,7 @@ Imports System.Security.Cryptography.X509Certificates
 
 Public Class cHTTPListener
   Public Shared m_objLock As New Object
-  Private m_objnewHttpListener As HttpListener
+  Private m_objHttpListener As HttpListener
   Private m_objListenThread As Thread
   Private m_bRunning As Boolean
   Private m_sslFriendlyname As String = String.Empty
@@ -328,7 +328,7 @@ Public Class cHTTPListener
     bListenerStartFail = False
     objRet.m_bError = False
     objRet.m_szError = String.Empty
-    m_objnewHttpListener = New HttpListener
+    m_objHttpListener = New HttpListener
 
     Dim szUserName As String = System.Security.Principal.WindowsIdentity.GetCurrent.Name
     Dim szHttpRoot As String = ""
@@ -348,7 +348,7 @@ Public Class cHTTPListener
       szHttpRoot = "https"
       SetupSsl(iport, Friendlyname)
       Try
-        m_objnewHttpListener.Prefixes.Add("https://*:" & iport & "/")
+        m_objHttpListener.Prefixes.Add("https://*:" & iport & "/")
       Catch ex As Exception
         objRet.m_bError = True
         objRet.m_szError = "Failed To Start HTTPS Listener On Port: " & iport & " " & ex.Message
@@ -356,7 +356,7 @@ Public Class cHTTPListener
     Else
       szHttpRoot = "http"
       Try
-        m_objnewHttpListener.Prefixes.Add("http://*:" & iport & "/")
+        m_objHttpListener.Prefixes.Add("http://*:" & iport & "/")
       Catch ex As Exception
         objRet.m_bError = True
         objRet.m_szError = "Failed To Start HTTP Listener On Port: " & iport & " " & ex.Message
@@ -365,7 +365,7 @@ Public Class cHTTPListener
 
     If objRet.m_bError = False Then
       Try
-        m_objnewHttpListener.Start()
+        m_objHttpListener.Start()
       Catch ex As Exception
         objRet.m_bError = True
         objRet.m_szError = "Failed To Start Listener On Port: " & iport & " " & ex.Message
@@ -380,7 +380,7 @@ Public Class cHTTPListener
 
   Public Function StartServer(ByVal iport As Integer, ByVal sslFriendlyname As String) As cStartResult
     Dim objReturn As New cStartResult
-    If m_objnewHttpListener Is Nothing Then
+    If m_objHttpListener Is Nothing Then
       m_sslFriendlyname = sslFriendlyname
       If m_bRunning = False Then
         If iport > 0 Then
@@ -415,17 +415,17 @@ Public Class cHTTPListener
 
   Public Sub StopServer()
     m_bRunning = False
-    If m_objnewHttpListener IsNot Nothing Then
+    If m_objHttpListener IsNot Nothing Then
       Try
-        m_objnewHttpListener.Stop()
+        m_objHttpListener.Stop()
       Catch ex As Exception
       End Try
       Try
-        m_objnewHttpListener.Close()
+        m_objHttpListener.Close()
       Catch ex As Exception
       End Try
       Try
-        m_objnewHttpListener = Nothing
+        m_objHttpListener = Nothing
       Catch ex As Exception
       End Try
     End If
@@ -509,7 +509,7 @@ Public Class cHTTPListener
     Try
       Do While m_bRunning = True
         Try
-          objListenerContext = m_objnewHttpListener.GetContext
+          objListenerContext = m_objHttpListener.GetContext
         Catch ex As Exception
           objListenerContext = Nothing
         End Try
