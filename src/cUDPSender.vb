@@ -25,7 +25,7 @@ Public Class cUDPSender
     Private m_iPort As Integer         'The port number to open
     Private m_iBindPort As Integer
     Private m_eJobCode As eIRCJobTypes    'Data 1st Byte Job Code
-    Private m_Encrp As IPEndPoint
+    Private m_objRemoteEndPoint As IPEndPoint
     Private m_szData As String
     Private m_objThisEcr As cECRRec
     Private m_objNoLanEcr As cECRRec = Nothing
@@ -194,7 +194,7 @@ Public Class cUDPSender
         If szData Is Nothing Then szData = String.Empty
 
         Try
-            m_Encrp = New IPEndPoint(IPAddress.Parse(szIP), m_iPort)
+            m_objRemoteEndPoint = New IPEndPoint(IPAddress.Parse(szIP), m_iPort)
         Catch ex As Exception
             Return False
         End Try
@@ -204,7 +204,7 @@ Public Class cUDPSender
         While lIndex < arrBuff.Length
 
             Try
-                lWrittenBufferSize = m_objSocket.SendTo(arrBuff, 0, arrBuff.Length, System.Net.Sockets.SocketFlags.None, m_Encrp)
+                lWrittenBufferSize = m_objSocket.SendTo(arrBuff, 0, arrBuff.Length, System.Net.Sockets.SocketFlags.None, m_objRemoteEndPoint)
             Catch ex As Exception
                 lWrittenBufferSize = 0
             End Try
@@ -330,13 +330,13 @@ Public Class cUDPSender
                             If bCheckOk Then
 
                                 cLog.Log(m_szAppPath, m_eLogType, "Im DoProcessTCP OK True")
-                                Dim bIsUvProc As Boolean = True
+                                Dim bIsThisTerminal As Boolean = True
 
                                 ' A terminal is skipped when either its till number or its IP
                                 ' address matches this terminal.
-                                If objEcr.EcrNo <> m_objThisEcr.EcrNo AndAlso objEcr.IPAddress <> m_objThisEcr.IPAddress Then bIsUvProc = False
+                                If objEcr.EcrNo <> m_objThisEcr.EcrNo AndAlso objEcr.IPAddress <> m_objThisEcr.IPAddress Then bIsThisTerminal = False
 
-                                If Not bIsUvProc Then
+                                If Not bIsThisTerminal Then
                                     cLog.Log(m_szAppPath, m_eLogType, "Im DoProcessTCP Processing For: " & objEcr.FormattedDescriptionWithIP)
                                     ' The queue folder is FailedTCP under the app path plus the
                                     ' till number padded to three digits, so till 7 uses
@@ -479,7 +479,7 @@ Public Class cUDPSender
         If szData Is Nothing Then szData = String.Empty
 
         Try
-            m_Encrp = New IPEndPoint(IPAddress.Parse(szIP), m_iPort)
+            m_objRemoteEndPoint = New IPEndPoint(IPAddress.Parse(szIP), m_iPort)
         Catch ex As Exception
             Return False
         End Try
@@ -498,7 +498,7 @@ Public Class cUDPSender
         While iByteOffset < arrSendBuff.Length
 
             Try
-                iBufferSize = m_objSocket.SendTo(arrSendBuff, 0, arrSendBuff.Length, System.Net.Sockets.SocketFlags.None, m_Encrp)
+                iBufferSize = m_objSocket.SendTo(arrSendBuff, 0, arrSendBuff.Length, System.Net.Sockets.SocketFlags.None, m_objRemoteEndPoint)
             Catch ex As Exception
                 iBufferSize = 0
             End Try
@@ -637,17 +637,17 @@ Public Class cUDPSender
                         Dim objEcr As cECRRec = entry.Value
                         If objEcr IsNot Nothing Then
 
-                            Dim bIsUvProc As Boolean = False
+                            Dim bSendToTerminal As Boolean = False
 
                             ' SendToAllTerminals also includes this terminal. Otherwise this
                             ' terminal is skipped when its till number or IP matches.
                             If Me.SendToAllTerminals Then
-                                bIsUvProc = True
+                                bSendToTerminal = True
                             ElseIf objEcr.EcrNo <> m_objThisEcr.EcrNo AndAlso objEcr.IPAddress <> m_objThisEcr.IPAddress Then
-                                bIsUvProc = True
+                                bSendToTerminal = True
                             End If
 
-                            If bIsUvProc Then
+                            If bSendToTerminal Then
 
                                 Dim bDoIt As Boolean
                                 If m_bLocationOnly Then
@@ -751,22 +751,22 @@ Public Class cUDPSender
             Case eIRCJobTypes.eFindTerminal
 
                 m_objFoundTerminal = Nothing
-                Dim lLongVal As Long = 0
+                Dim lTillNo As Long = 0
                 Try
-                    lLongVal = CLng(m_szData)
+                    lTillNo = CLng(m_szData)
                 Catch ex As Exception
 
                 End Try
 
                 ' The data must parse to a till number above 0, and the reply only counts if it
                 ' decodes to that same number. Otherwise FoundTerminal stays Nothing.
-                If lLongVal > 0 AndAlso SendData(m_eJobCode, m_szData, szIP) Then
+                If lTillNo > 0 AndAlso SendData(m_eJobCode, m_szData, szIP) Then
                     m_objJobResponse = GetReply(2)
                     If m_objJobResponse IsNot Nothing Then
                         If m_objJobResponse.Status = cUDPDataBuffer2.enumStatusTypes.PACKETOK Then
                             Dim objEcr As cECRRec = New cECRRec
                             objEcr.DecodePacket(m_objJobResponse.DataArray)
-                            If objEcr.EcrNo = lLongVal Then
+                            If objEcr.EcrNo = lTillNo Then
                                 m_objFoundTerminal = objEcr
                                 Return True
                             End If
@@ -1125,7 +1125,7 @@ Public Class cUDPSender
 
         Dim arrRead() As Byte
         Dim iBytesRead As Integer
-        Dim lTtlBytes As Long = 0
+        Dim lReplyCount As Long = 0
         Dim objEcr As cECRRec
         Dim arrTerminalsReplied As ArrayList = New ArrayList
 
@@ -1147,7 +1147,7 @@ Public Class cUDPSender
                 ' DetectSameTerminal runs on both exits, so a clash in this read is counted even
                 ' when it ends on a timeout.
                 DetectSameTerminal(arrTerminalsReplied)
-                Return lTtlBytes
+                Return lReplyCount
             End If
 
             ' The buffer is sized to what Available reports, and ReDim Preserve then trims it to
@@ -1156,7 +1156,7 @@ Public Class cUDPSender
             Dim objFrom As EndPoint = New IPEndPoint(IPAddress.Any, 0)
             Try
                 iBytesRead = m_objSocket.ReceiveFrom(arrRead, System.Net.Sockets.SocketFlags.None, objFrom)
-                m_Encrp = objFrom
+                m_objRemoteEndPoint = objFrom
             Catch ex As Net.Sockets.SocketException
                 'we can get a <>0 on available  but if we call receive before all
                 'the bytes come in we could possible get an exception thrown
@@ -1169,7 +1169,7 @@ Public Class cUDPSender
                 Dim objDataBuff As cUDPDataBuffer2 = New cUDPDataBuffer2
                 objDataBuff.Reset()
                 objDataBuff.AddData(arrRead)
-                objDataBuff.IPAddress = m_Encrp.Address.ToString
+                objDataBuff.IPAddress = m_objRemoteEndPoint.Address.ToString
 
                 ' Each pass starts a new buffer, so a datagram that does not form a complete
                 ' packet on its own is discarded.
@@ -1212,22 +1212,22 @@ Public Class cUDPSender
 
                         'add this reply if we have not got
                         'data from this ecr before
-                        Dim bIsUniqueMessage As Boolean = False
+                        Dim bIsRepeat As Boolean = False
                         ' The flag is set when a reply from the same ECR and VLAN is already in
                         ' m_arrReplys. Such a repeat is not counted or stored again, but it still
                         ' raises DataRecieved. Only ClearReplys empties the list, so repeats are
                         ' matched across every DoRunJob in one RunJob.
                         For Each objEcrBuff As cUDPDataBuffer2 In m_arrReplys
                             If objDataBuff.FromEcr = objEcrBuff.FromEcr AndAlso objDataBuff.VLan = objEcrBuff.VLan Then
-                                bIsUniqueMessage = True
+                                bIsRepeat = True
                             End If
                         Next
-                        If Not bIsUniqueMessage Then
-                            lTtlBytes = lTtlBytes + 1
+                        If Not bIsRepeat Then
+                            lReplyCount = lReplyCount + 1
                             m_arrReplys.Add(objDataBuff)
                         End If
 
-                        RaiseEvent DataRecieved(Me, New UDPSenderEventArgs(m_Encrp, objDataBuff))
+                        RaiseEvent DataRecieved(Me, New UDPSenderEventArgs(m_objRemoteEndPoint, objDataBuff))
 
                     End If
 
@@ -1235,11 +1235,11 @@ Public Class cUDPSender
 
             End If
 
-        Loop Until lMaxReplys > 0 AndAlso (lTtlBytes >= lMaxReplys And Me.Available < 1)
+        Loop Until lMaxReplys > 0 AndAlso (lReplyCount >= lMaxReplys And Me.Available < 1)
 
         DetectSameTerminal(arrTerminalsReplied)
 
-        Return lTtlBytes
+        Return lReplyCount
     End Function
 
     ''' <summary>
@@ -1332,14 +1332,14 @@ Public Class cUDPSender
                 Dim objFrom As EndPoint = New IPEndPoint(IPAddress.Any, 0)
                 Try
                     iBytesRead = m_objSocket.ReceiveFrom(arrRead, 0, arrRead.Length, SocketFlags.None, objFrom)
-                    m_Encrp = objFrom
+                    m_objRemoteEndPoint = objFrom
                 Catch ex As SocketException
                     iBytesRead = 0
                 End Try
 
                 If iBytesRead > 0 Then
                     ReDim Preserve arrRead(iBytesRead - 1)
-                    objDataBuff.IPAddress = m_Encrp.Address.ToString
+                    objDataBuff.IPAddress = m_objRemoteEndPoint.Address.ToString
                     objDataBuff.AddData(arrRead)
                 End If
             End If
@@ -1350,7 +1350,7 @@ Public Class cUDPSender
 
     ''' <summary>
     ''' Sends an already framed buffer unchanged. An empty or unparsable IP returns False and clears
-    ''' m_Encrp.
+    ''' m_objRemoteEndPoint.
     ''' </summary>
     Public Function DataTransmit(ByVal sBuff() As Byte, ByVal szIP As String) As Boolean
 
@@ -1362,16 +1362,16 @@ Public Class cUDPSender
         If szIP.Length = 0 Then Return False
 
         Try
-            m_Encrp = New IPEndPoint(IPAddress.Parse(szIP), m_iPort)
+            m_objRemoteEndPoint = New IPEndPoint(IPAddress.Parse(szIP), m_iPort)
         Catch ex As Exception
-            m_Encrp = Nothing
+            m_objRemoteEndPoint = Nothing
             Return False
         End Try
 
         While iByteOffset < sBuff.Length
 
             Try
-                iBufferSize = m_objSocket.SendTo(sBuff, 0, sBuff.Length, System.Net.Sockets.SocketFlags.None, m_Encrp)
+                iBufferSize = m_objSocket.SendTo(sBuff, 0, sBuff.Length, System.Net.Sockets.SocketFlags.None, m_objRemoteEndPoint)
             Catch ex As Exception
                 iBufferSize = 0
             End Try
@@ -1472,10 +1472,10 @@ Public Class cUDPSender
 
                                 For Each FileName As String In arrTxtFiles
 
-                                    Dim szSpit() As String = Path.GetFileNameWithoutExtension(FileName).Split("-")
+                                    Dim szParts() As String = Path.GetFileNameWithoutExtension(FileName).Split("-")
                                     Dim eJob As eIRCJobTypes
                                     Try
-                                        eJob = CByte(cUtilities.StringToInt(szSpit(0)))
+                                        eJob = CByte(cUtilities.StringToInt(szParts(0)))
                                     Catch ex As Exception
                                         eJob = eIRCJobTypes.eIRCNoJobSpecified
                                     End Try
