@@ -225,7 +225,6 @@ Public Class cUDPSender
         Dim szSalesData As String = String.Empty
 
         If objTransItem IsNot Nothing Then
-            Dim eLineType As cTransItem.eLineTypes = objTransItem.LineType
             szSalesData = objTransItem.SalesString()
         End If
 
@@ -1355,7 +1354,6 @@ Public Class cUDPSender
     Public Function DataTransmit(ByVal sBuff() As Byte, ByVal szIP As String) As Boolean
 
         Dim iBufferSize As Integer
-        Dim iBytesSent As Integer = 0
         Dim iByteOffset As Integer = 0
 
         If szIP Is Nothing Then szIP = String.Empty
