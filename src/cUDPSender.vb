@@ -941,7 +941,7 @@ Public Class cUDPSender
 
             Case eIRCJobTypes.eLocalRecache
                 If SendData(m_eJobCode, m_szData, szIP) Then
-                    m_objJobResponse = GetReply(6)
+                    m_objJobResponse = GetReply(TIMEOUT_SECONDS)
                     If m_objJobResponse.Status = cUDPDataBuffer2.enumStatusTypes.PACKETOK Then
                         Return True
                     End If
@@ -950,7 +950,7 @@ Public Class cUDPSender
 
             Case eIRCJobTypes.eSetSessionNo
                 If SendData(m_eJobCode, m_szData, szIP) Then
-                    m_objJobResponse = GetReply(6)
+                    m_objJobResponse = GetReply(TIMEOUT_SECONDS)
                     If m_objJobResponse.Status = cUDPDataBuffer2.enumStatusTypes.PACKETOK Then
                         Return True
                     End If
@@ -959,7 +959,7 @@ Public Class cUDPSender
 
             Case eIRCJobTypes.eSendMessage
                 If SendData(m_eJobCode, m_szData, szIP) Then
-                    m_objJobResponse = GetReply(6)
+                    m_objJobResponse = GetReply(TIMEOUT_SECONDS)
                     If m_objJobResponse.Status = cUDPDataBuffer2.enumStatusTypes.PACKETOK Then
                         Return True
                     End If
@@ -968,7 +968,7 @@ Public Class cUDPSender
 
             Case eIRCJobTypes.eReadBioTemplates
                 If SendData(m_eJobCode, m_szData, szIP) Then
-                    m_objJobResponse = GetReply(6)
+                    m_objJobResponse = GetReply(TIMEOUT_SECONDS)
                     If m_objJobResponse.Status = cUDPDataBuffer2.enumStatusTypes.PACKETOK Then
                         Return True
                     End If
@@ -977,7 +977,7 @@ Public Class cUDPSender
 
             Case eIRCJobTypes.eReadBackgroundImages
                 If SendData(m_eJobCode, m_szData, szIP) Then
-                    m_objJobResponse = GetReply(6)
+                    m_objJobResponse = GetReply(TIMEOUT_SECONDS)
                     If m_objJobResponse.Status = cUDPDataBuffer2.enumStatusTypes.PACKETOK Then
                         Return True
                     End If
@@ -986,7 +986,7 @@ Public Class cUDPSender
 
             Case eIRCJobTypes.eRemoteLogoffClerk
                 If SendData(m_eJobCode, m_szData, szIP) Then
-                    m_objJobResponse = GetReply(6)
+                    m_objJobResponse = GetReply(TIMEOUT_SECONDS)
                     If m_objJobResponse.Status = cUDPDataBuffer2.enumStatusTypes.PACKETOK Then
                         Return True
                     End If
