@@ -39,20 +39,20 @@ Public Class cGlobal
     ' Find another terminal
     Public Shared Function FindTerminal(szAppPath As String, iTerminalNo As Integer, objThisEcr As cECRRec) As cECRRec
 
-        Dim iUDPJP As New cUDPSender(szAppPath, cUDPSender.eIRCJobTypes.eFindTerminal, iTerminalNo.ToString(),
+        Dim objUDPSender As New cUDPSender(szAppPath, cUDPSender.eIRCJobTypes.eFindTerminal, iTerminalNo.ToString(),
                                 objThisEcr, cGlobalFlags.GetOption(cGlobalFlags.eFlagOptions.WriteUdpFile),
                                 11000, 12000)
         Dim objFoundEcr As cECRRec = Nothing
 
         ' Returns Nothing unless the job succeeds.
-        If iUDPJP.RunJob(Nothing) Then
+        If objUDPSender.RunJob(Nothing) Then
 
-            objFoundEcr = iUDPJP.FoundTerminal
+            objFoundEcr = objUDPSender.FoundTerminal
 
         End If
 
         ' The UDP socket is closed whether or not the terminal was found.
-        iUDPJP.CloseSocket()
+        objUDPSender.CloseSocket()
 
         Return objFoundEcr
 
