@@ -19,32 +19,32 @@ Public Class cUDPSession
 	Private m_objThisEcr As cECRRec
 
 
-	Private t As System.Threading.Thread = Nothing
+	Private m_objThread As System.Threading.Thread = Nothing
 
 	Public Sub Start()
-		t = New Thread(AddressOf Me.DoWork)
-		t.Name = "UDPSession Start"
-		t.Start()
+		m_objThread = New Thread(AddressOf Me.DoWork)
+		m_objThread.Name = "UDPSession Start"
+		m_objThread.Start()
 	End Sub
 
 	Public Sub DoWork()
-		Dim lS As Long
+		Dim lTillNo As Long
 
 		m_eCurrentJob = m_DataRecieved.JobCode
 
 		Select Case m_eCurrentJob
 			Case cUDPSender.eIRCJobTypes.eFindTerminal
-				lS = 0
+				lTillNo = 0
 				If m_DataRecieved.DataString.Length > 0 Then
 					Try
-						lS = CLng(m_DataRecieved.DataString)
+						lTillNo = CLng(m_DataRecieved.DataString)
 					Catch exS As Exception
-						lS = 0
+						lTillNo = 0
 					End Try
 
 				End If
 
-				If lS > 0 AndAlso Not m_objThisEcr Is Nothing AndAlso m_objThisEcr.EcrNo = lS Then
+				If lTillNo > 0 AndAlso Not m_objThisEcr Is Nothing AndAlso m_objThisEcr.EcrNo = lTillNo Then
 					SendReply(m_objThisEcr.TCPSendString())
 				End If
 			Case cUDPSender.eIRCJobTypes.eIRCInit
