@@ -74,13 +74,13 @@ Public Class cUDPDataBuffer2
 		End Get
 	End Property
 
-	Default Public ReadOnly Property DataArray_String(ByVal iPps As Integer) As String
+	Default Public ReadOnly Property DataArray_String(ByVal iIndex As Integer) As String
 		Get
 			Dim szRec As String
 
 			szRec = String.Empty
 			Try
-				szRec = DataArray(iPps)
+				szRec = DataArray(iIndex)
 			Catch ex As Exception
 			End Try
 
@@ -92,12 +92,12 @@ Public Class cUDPDataBuffer2
 		End Get
 	End Property
 
-	Public ReadOnly Property DataArray_Bool(ByVal iPps As Integer) As Boolean
+	Public ReadOnly Property DataArray_Bool(ByVal iIndex As Integer) As Boolean
 		Get
 			Dim szRec As String = String.Empty
 
 			Try
-				szRec = DataArray(iPps)
+				szRec = DataArray(iIndex)
 			Catch ex As Exception
 			End Try
 
@@ -105,12 +105,12 @@ Public Class cUDPDataBuffer2
 		End Get
 	End Property
 
-	Public ReadOnly Property DataArray_Long(ByVal iPps As Integer) As Long
+	Public ReadOnly Property DataArray_Long(ByVal iIndex As Integer) As Long
 		Get
 			Dim szRec As String = String.Empty
 
 			Try
-				szRec = DataArray(iPps)
+				szRec = DataArray(iIndex)
 			Catch ex As Exception
 			End Try
 
@@ -118,12 +118,12 @@ Public Class cUDPDataBuffer2
 		End Get
 	End Property
 
-	Public ReadOnly Property DataArray_Int(ByVal iPps As Integer) As Integer
+	Public ReadOnly Property DataArray_Int(ByVal iIndex As Integer) As Integer
 		Get
 			Dim szRec As String = String.Empty
 
 			Try
-				szRec = DataArray(iPps)
+				szRec = DataArray(iIndex)
 			Catch ex As Exception
 			End Try
 
@@ -131,12 +131,12 @@ Public Class cUDPDataBuffer2
 		End Get
 	End Property
 
-	Public ReadOnly Property DataArray_Double(ByVal iPps As Integer) As Double
+	Public ReadOnly Property DataArray_Double(ByVal iIndex As Integer) As Double
 		Get
 			Dim szRec As String = String.Empty
 
 			Try
-				szRec = DataArray(iPps)
+				szRec = DataArray(iIndex)
 			Catch ex As Exception
 			End Try
 
