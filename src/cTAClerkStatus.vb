@@ -38,8 +38,8 @@ Public Class cTAClerkStatus
         End SyncLock
 
         If bBroadCastSetting Then
-            Dim c As New cSendStatus(szAppPath, lClerkID, eStatus, objThisEcr)
-            c.Start()
+            Dim objSendStatus As New cSendStatus(szAppPath, lClerkID, eStatus, objThisEcr)
+            objSendStatus.Start()
         End If
     End Sub
 
@@ -66,22 +66,22 @@ Public Class cTAClerkStatus
                     Dim fil As New EposDatabase.cIRCFile
                     Dim objCache As Hashtable = fil.GetCache(True)
                     If objCache IsNot Nothing Then
-                        Dim objEcrs As cECRRec
-                        Dim c As New cUDPSender(m_szAppPath, cUDPSender.eIRCJobTypes.eSetTALogonStatus, m_lClerkID.ToString & vbLf & CInt(m_eStatus), m_objThisEcr, cGlobalFlags.GetOption(cGlobalFlags.eFlagOptions.UseWanIPForTCP), 11000, 12000)
+                        Dim objEcr As cECRRec
+                        Dim objSender As New cUDPSender(m_szAppPath, cUDPSender.eIRCJobTypes.eSetTALogonStatus, m_lClerkID.ToString & vbLf & CInt(m_eStatus), m_objThisEcr, cGlobalFlags.GetOption(cGlobalFlags.eFlagOptions.UseWanIPForTCP), 11000, 12000)
                         Try
                             For Each x As DictionaryEntry In objCache
-                                objEcrs = x.Value
-                                If objEcrs IsNot Nothing Then
-                                    If objEcrs.OnLine Then
+                                objEcr = x.Value
+                                If objEcr IsNot Nothing Then
+                                    If objEcr.OnLine Then
                                         'Don't send to the one we are connected to
-                                        If m_objThisEcr.EcrNo <> objEcrs.EcrNo Then
-                                            c.RunJob(objEcrs)
+                                        If m_objThisEcr.EcrNo <> objEcr.EcrNo Then
+                                            objSender.RunJob(objEcr)
                                         End If
                                     End If
                                 End If
                             Next
                         Finally
-                            c.CloseSocket()
+                            objSender.CloseSocket()
                         End Try
                     End If
                     fil.Close()
