@@ -1410,17 +1410,17 @@ Public Class cUDPSender
 
         Dim lDataStartPos As Long
         Dim lBufferSize As Long = arrDataBuff.Length
-        Dim lHeaderSize As Long = 8
+        Dim lLengthSize As Long = 8
         Dim lOffSet As Long = 3
-        Dim arrHeader(lHeaderSize - 1) As Byte
+        Dim arrLength(lLengthSize - 1) As Byte
         Dim arrTotal() As Byte
         Dim lTotalSize As Long
 
-        lTotalSize = lOffSet + lHeaderSize + lBufferSize + 1
+        lTotalSize = lOffSet + lLengthSize + lBufferSize + 1
 
         ' The length counts the whole frame, including the three leading bytes and the end marker,
-        ' not just the data. GetBytes of a Long always gives 8 bytes, which matches lHeaderSize.
-        arrHeader = BitConverter.GetBytes(lTotalSize)
+        ' not just the data. GetBytes of a Long always gives 8 bytes, which matches lLengthSize.
+        arrLength = BitConverter.GetBytes(lTotalSize)
 
         ReDim arrTotal(lTotalSize - 1)
 
@@ -1433,9 +1433,9 @@ Public Class cUDPSender
 
             arrTotal(2) = 0 'debug only
         End Try
-        Array.Copy(arrHeader, 0, arrTotal, lOffSet, arrHeader.Length)
+        Array.Copy(arrLength, 0, arrTotal, lOffSet, arrLength.Length)
 
-        lDataStartPos = lHeaderSize + lOffSet
+        lDataStartPos = lLengthSize + lOffSet
 
         Array.Copy(arrDataBuff, 0, arrTotal, lDataStartPos, lBufferSize)
 
