@@ -114,32 +114,32 @@ Public Class cUDPServer
 				End If
 				If Not receiveBytes Is Nothing Then
 					Dim szFrom As String
-					Dim objRUDP As cUDPSession
+					Dim objSession As cUDPSession
 					Dim bVLAnOK As Boolean
 
 					szFrom = m_RemoteIpEndPoint.Address.ToString
 					If Not szFrom Is Nothing Then
 						If m_Collection.ContainsKey(szFrom) Then
-							objRUDP = CType(m_Collection.Item(szFrom), cUDPSession)
+							objSession = CType(m_Collection.Item(szFrom), cUDPSession)
 						Else
-							objRUDP = New cUDPSession(m_szAppPath, m_RemoteIpEndPoint, m_ThisEcr)
-							m_Collection.Add(szFrom, objRUDP)
+							objSession = New cUDPSession(m_szAppPath, m_RemoteIpEndPoint, m_ThisEcr)
+							m_Collection.Add(szFrom, objSession)
 						End If
 
-						objRUDP.m_DataRecieved.AddData(receiveBytes)
-						If objRUDP.m_DataRecieved.PacketComplete Then
-							If objRUDP.m_DataRecieved.VLan = m_ThisEcr.VLan Then
+						objSession.m_DataRecieved.AddData(receiveBytes)
+						If objSession.m_DataRecieved.PacketComplete Then
+							If objSession.m_DataRecieved.VLan = m_ThisEcr.VLan Then
 								bVLAnOK = True
 							Else
 								bVLAnOK = False
 							End If
-							If objRUDP.m_DataRecieved.VLan = 0 Then bVLAnOK = True
+							If objSession.m_DataRecieved.VLan = 0 Then bVLAnOK = True
 
 							If bVLAnOK Then
-								objRUDP.m_DataRecieved.IPAddress = szFrom
+								objSession.m_DataRecieved.IPAddress = szFrom
 
-								objRUDP.Start()
-								TriggerDataRecieved(m_RemoteIpEndPoint, objRUDP)
+								objSession.Start()
+								TriggerDataRecieved(m_RemoteIpEndPoint, objSession)
 
 							End If
 							m_Collection.Remove(szFrom)
