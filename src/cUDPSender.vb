@@ -28,7 +28,7 @@ Public Class cUDPSender
     Private m_objRemoteEndPoint As IPEndPoint
     Private m_szData As String
     Private m_objThisEcr As cECRRec
-    Private m_objNoLanEcr As cECRRec = Nothing
+    Private m_objVLanEcr As cECRRec = Nothing
     Private m_lReplys As Long
     Private m_bDontBroadcastUDP As Boolean
     Private m_szAppPath As String = String.Empty
@@ -486,8 +486,8 @@ Public Class cUDPSender
         arrData = cTCPServer2.ConvertStringToByteArray(szData)
         ' Once RunJob with a VLAN has set this record, it supplies the header till and VLAN for
         ' this send and every later one.
-        If m_objNoLanEcr IsNot Nothing Then
-            arrSendBuff = CreateSendBuff(m_objNoLanEcr, arrData, eJobCode)
+        If m_objVLanEcr IsNot Nothing Then
+            arrSendBuff = CreateSendBuff(m_objVLanEcr, arrData, eJobCode)
         Else
             arrSendBuff = CreateSendBuff(m_objThisEcr, arrData, eJobCode)
         End If
@@ -572,21 +572,21 @@ Public Class cUDPSender
 
     ''' <summary>
     ''' Works on copies, so the caller's records keep their VLAN. The copy of this terminal is kept
-    ''' in m_objNoLanEcr and supplies the header for every later DataTransmit by this instance.
+    ''' in m_objVLanEcr and supplies the header for every later DataTransmit by this instance.
     ''' </summary>
     Public Function RunJob(ByVal ECRRec As cECRRec, ByVal iVlan As Integer) As Boolean
 
         'Create a temp ECR to send to other terms
         Dim objTempTermialInfo As cECRRec = Nothing
-        Dim objThisNoLanEcrInfo As cECRRec = Nothing
+        Dim objThisVLanEcr As cECRRec = Nothing
         If ECRRec IsNot Nothing Then
             objTempTermialInfo = ECRRec.CreateCopy()
             objTempTermialInfo.VLan = iVlan
         End If
         If m_objThisEcr IsNot Nothing Then
-            objThisNoLanEcrInfo = m_objThisEcr.CreateCopy()
-            objThisNoLanEcrInfo.VLan = iVlan
-            m_objNoLanEcr = objThisNoLanEcrInfo
+            objThisVLanEcr = m_objThisEcr.CreateCopy()
+            objThisVLanEcr.VLan = iVlan
+            m_objVLanEcr = objThisVLanEcr
         End If
         Return RunJob(objTempTermialInfo)
 

@@ -8,7 +8,7 @@ Imports System.Text
 Imports EposDatabase
 
 Public Class cUDPSession
-	Private m_rEnd As IPEndPoint
+	Private m_objRemoteEndPoint As IPEndPoint
 	Private m_szAppPath As String = String.Empty
 	Private m_Buffer() As Byte
 	Private m_UDPClient As New UdpClient
@@ -122,12 +122,12 @@ Public Class cUDPSession
 		arrToSend(iTotalLength - 1) = ENDMARKER
 
 		Dim lSend As Long = 0
-		cLog.Log(m_szAppPath, cLog.eLogType.UDPData_Deail, "Sending Reply To: " & m_rEnd.Address.ToString & " DATA: " & szData & " JOB: " & eCurrentJob)
+		cLog.Log(m_szAppPath, cLog.eLogType.UDPData_Deail, "Sending Reply To: " & m_objRemoteEndPoint.Address.ToString & " DATA: " & szData & " JOB: " & eCurrentJob)
 		While lSend < arrToSend.Length
 			Dim iSent As Integer
 
 			Try
-				iSent = m_UDPClient.Send(arrToSend, arrToSend.Length, m_rEnd)
+				iSent = m_UDPClient.Send(arrToSend, arrToSend.Length, m_objRemoteEndPoint)
 			Catch ex As Exception
 				cLog.Log(m_szAppPath, cLog.eLogType.UDPData_Deail, "SendReply EX: " & ex.Message)
 				Return False
@@ -153,7 +153,7 @@ Public Class cUDPSession
 	End Sub
 
 	Public Sub New(ByVal szAppPath As String, ByVal objIPEndPoint As IPEndPoint, ByVal objThisEcr As cECRRec)
-		m_rEnd = objIPEndPoint
+		m_objRemoteEndPoint = objIPEndPoint
 		m_objThisEcr = objThisEcr
 		m_DataRecieved = New cUDPDataBuffer2
 		m_szAppPath = szAppPath
