@@ -396,7 +396,9 @@ Public Class cHTTPListener
               objReturn.m_szError = "Failed To Start Listener Thread: " & ex.Message
             End Try
           End If
-          ' a failed start leaves no listener behind, so a later start can try again
+          ' a failed start leaves no listener behind, so a later start can try again; a listener that never
+          ' started lets go of its prefixes first, so closing it cannot take them from the listener that holds the port
+          If bListenerStartFail = True Then m_objHttpListener.Prefixes.Clear()
           If objReturn.m_bError = True Then StopServer()
         Else
           objReturn.m_bError = True

@@ -85,8 +85,15 @@ Public Class SocketTests
             Assert.Equal("http://till.example", String.Join(",", objReply.Headers.GetValues("Access-Control-Allow-Origin")))
             Assert.Single(arrSeen)
 
+            ' a second listener that fails on the same port leaves the first one answering, and can start once the port is free
+            Dim objSecond As New cHTTPListener
+            Assert.Equal("Failed To Start Listener On Port: " & iPort & " Prefix already in use.", objSecond.StartServer(iPort, "").m_szError)
+            Assert.Equal(201, CInt(objHttp.GetAsync(szUrl).Result.StatusCode))
+
             objListener.StopServer()
             Assert.ThrowsAny(Of Exception)(Sub() objHttp.GetAsync(szUrl).Wait())
+            Assert.False(objSecond.StartServer(iPort, "").m_bError)
+            objSecond.StopServer()
         End Using
     End Sub
 
