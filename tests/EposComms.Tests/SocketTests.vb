@@ -93,6 +93,9 @@ Public Class SocketTests
             objListener.StopServer()
             Assert.ThrowsAny(Of Exception)(Sub() objHttp.GetAsync(szUrl).Wait())
             Assert.False(objSecond.StartServer(iPort, "").m_bError)
+            Using objNext As New HttpClient
+                Assert.Equal(200, CInt(objNext.GetAsync(szUrl).Result.StatusCode))
+            End Using
             objSecond.StopServer()
         End Using
     End Sub
